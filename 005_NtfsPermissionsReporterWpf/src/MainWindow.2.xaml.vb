@@ -1,0 +1,511 @@
+Imports Microsoft.Win32
+Imports System.Windows
+Imports System.IO
+Imports System.Windows.Controls
+Imports System.Threading
+Imports Prinovan.NtfsPermissions
+
+Partial Public Class MainWindow
+    Inherits Global.Infragistics.Windows.Ribbon.XamRibbonWindow
+
+
+#Region "Private fields"
+
+
+#End Region
+
+
+#Region "Ribbon - Report"
+
+    ''' <summary>
+    ''' Enables/disables options related to group members
+    ''' </summary>
+    Private Sub GetGroupMembersRibbonChk_Unchecked(sender As Object, e As RoutedEventArgs) Handles GetGroupMembersRibbonChk.Unchecked
+        ' Primary and nested group member options depend on group members, so both are cleared
+        ' with it. IsLoaded prevents this from overwriting their initial state while the window is
+        ' still being set up.
+        If Me.IsLoaded Then
+            GetPrimaryGroupMembersRibbonChk.IsChecked = False
+            GetNestedGroupMembersRibbonChk.IsChecked = False
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Loads saved settings from file
+    ''' </summary>
+    Private Sub LoadReportSettingsRibbonBtn_Click(sender As Object, e As RoutedEventArgs) Handles LoadReportSettingsRibbonBtn.Click
+        PromptLoadReportSettings()
+    End Sub
+
+    ''' <summary>
+    ''' Saves settings to file
+    ''' </summary>
+    Private Sub SaveReportSettingsRibbonBtn_Click(sender As Object, e As RoutedEventArgs) Handles SaveReportSettingsRibbonBtn.Click
+        PromptSaveReportSettings()
+    End Sub
+
+    ''' <summary>
+    ''' Cancels the running report
+    ''' </summary>
+    Private Sub CancelReportRibbonBtn_Click(sender As Object, e As RoutedEventArgs) Handles CancelReportRibbonBtn.Click
+        ' This only sets a shared flag that the running report checks, so the report stops at its
+        ' next check rather than at once. The button is disabled so cancel cannot be requested
+        ' twice, and the status text stays until the report ends.
+        PermissionsReporter.Cancelled = True
+        CancelReportRibbonBtn.IsEnabled = False
+        StatusLbl.Text = "Cancelling..."
+
+    End Sub
+
+    ''' <summary>
+    ''' Exports report to file
+    ''' </summary>
+    Private Sub ExportReportRibbonBtn_Click(sender As Object, e As RoutedEventArgs) Handles ExportReportRibbonBtn.Click
+        ExportReportToFile()
+    End Sub
+
+    ''' <summary>
+    ''' Exports the current permissions report to file
+    ''' </summary>
+    Private Sub ExportReportToFile()
+        If ReportIsRunning Then
+            MessageBox.Show("Please wait for the report to finish running",
+                            "Report Running", MessageBoxButton.OK, MessageBoxImage.Exclamation)
+            Exit Sub
+        End If
+
+        If ReportResultsTable.Count = 0 Then
+            MessageBox.Show("Please run a report that returns at least one result before attempting to use " &
+                            "this feature", "No Results Found",
+                            MessageBoxButton.OK, MessageBoxImage.Exclamation)
+            Exit Sub
+        End If
+
+        Try
+            Dim exportOptions As New ExportOptionsDialog
+            'Configure report options
+            exportOptions.ReportIncludesMembers = SettingsForOpenReport.ExpandGroups
+
+            'Abort if escape is pressed
+            If Not exportOptions.ShowDialog.GetValueOrDefault Then Exit Sub
+
+
+            Dim saveDialog As New SaveFileDialog
+            'Configure the save dialog
+            saveDialog.FileName = "NTFS Permissions Report"
+
+            ' Each format gets its own file filter. A format not listed here leaves the filter
+            ' empty.
+            If exportOptions.SelectedSettings.SelectedFormat = ExportSettings.ExportFormat.Csv Then
+                saveDialog.Filter = "CSV Files (*.csv)|*.csv"
+
+            ElseIf exportOptions.SelectedSettings.SelectedFormat = ExportSettings.ExportFormat.Html OrElse
+                exportOptions.SelectedSettings.SelectedFormat = ExportSettings.ExportFormat.CollapsibleHtml Then
+                saveDialog.Filter = "HTML Files (*.html)|*.html"
+
+            ElseIf exportOptions.SelectedSettings.SelectedFormat = ExportSettings.ExportFormat.Excel_2007OrLater Then
+                saveDialog.Filter = "Excel Files (*.xlsx)|*.xlsx"
+
+            ElseIf exportOptions.SelectedSettings.SelectedFormat = ExportSettings.ExportFormat.Excel_97_2003 Then
+                saveDialog.Filter = "Excel 97-2003 Files (*.xls)|*.xls"
+
+            ElseIf exportOptions.SelectedSettings.SelectedFormat = ExportSettings.ExportFormat.Xceed Then
+                saveDialog.Filter = "NTFS Permissions Reports (*.ntpr)|*.ntpr"
+            End If
+
+            'Show the dialog
+            If saveDialog.ShowDialog = False Then Exit Sub
+
+            'Pass the file path and options to the export dialog
+            Dim exportProgressDialog As New LoadSaveProgressDialog With
+                {
+                    .FilePath = saveDialog.FileName,
+                    .ExportOptions = exportOptions.SelectedSettings,
+                    .ExcludeDisabledAccounts = SettingsForOpenReport.ExcludeDisabled,
+                    .ExcludeUnresolvable = SettingsForOpenReport.ExcludeUnresolvable
+                }
+            exportProgressDialog.ShowDialog()
+        Catch ex As Exception
+            ' ToString includes the stack trace, unlike the other error messages in this window.
+            MessageBox.Show("Error exporting results to file: " & ex.ToString,
+                            "Error Exporting Results", MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+
+    End Sub
+
+    ''' <summary>
+    ''' Loads a previously saved report
+    ''' </summary>
+    Private Sub LoadReportRibbonBtn_Click(sender As Object, e As RoutedEventArgs) Handles LoadReportRibbonBtn.Click
+        LoadReportFile()
+    End Sub
+
+    ''' <summary>
+    ''' Loads the report from disk
+    ''' </summary>
+    Private Sub LoadReportFile()
+        Try
+            ' Loading replaces the results in the window, so a running report must finish first.
+            If ReportIsRunning Then
+                MessageBox.Show("Please wait for the current report to finish",
+                                "Report Running", MessageBoxButton.OK, MessageBoxImage.Exclamation)
+                Exit Sub
+            Else
+                Dim openFileDialog As New OpenFileDialog With
+                    {
+                        .Filter = "NTFS Permissions Report Files (*.ntpr)|*.ntpr"
+                    }
+
+                If openFileDialog.ShowDialog = True Then
+                    'Load the open report on a seperate thread
+                    Dim loadReportProgress As New LoadSaveProgressDialog With
+                        {
+                            .IsLoad = True,
+                            .FilePath = openFileDialog.FileName
+                        }
+
+                    ' The window is only updated when the progress dialog reports success.
+                    ' ReportLoaded runs after the results are in place.
+                    If loadReportProgress.ShowDialog = True Then
+                        LoadReportToWindow(loadReportProgress.Report)
+                        ReportLoaded()
+                    End If
+
+                End If
+            End If
+        Catch ex As Exception
+            MessageBox.Show("The following error was encountered whilst attempting to load the report: " & ex.Message,
+                            "Error Loading Report", MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Launches the report comparison window
+    ''' </summary>
+    Private Sub CompareReportsRibbonBtn_Click(sender As Object, e As RoutedEventArgs) Handles CompareReportsRibbonBtn.Click
+        ' Comparison is refused in the free edition before any dialog opens.
+        If Activation.IsFreeEdition Then
+            MessageBox.Show("The report comparison feature is only available in the Standard Edition " &
+                            "of NTFS Permissions Reporter",
+                            "Standard Edition Feature", MessageBoxButton.OK, MessageBoxImage.Information)
+            Exit Sub
+        End If
+
+        Dim selectionDialog As New ComparisonSelectionDialog
+        ' The dialog may offer the main window's results as the later report only when there is at
+        ' least one result.
+        selectionDialog.ReportLoadedInMainWindow = ReportResultsTable.Count <> 0
+
+        If selectionDialog.ShowDialog = True Then
+            Dim initialReport As NtprFile = selectionDialog.InitialReport
+            Dim laterReport As NtprFile = Nothing
+
+            ' Wraps the results in memory as if they were a saved file. DateExported is the time
+            ' of the comparison, not when the report was run.
+            If selectionDialog.UseLoadedReport Then
+                'Use main window results
+                laterReport = New NtprFile With
+                {
+                    .DateExported = Now(),
+                    .Settings = SettingsForOpenReport,
+                    .Results = ReportResults
+                }
+            Else
+                laterReport = selectionDialog.LaterReport
+            End If
+
+            'Let the user choose the comparison options
+            Dim compareOptions As New CompareOptionsDialog With
+            {
+                .InitialReport = initialReport,
+                .LaterReport = laterReport
+            }
+
+            ' ShowDialog returns a nullable Boolean, and Nothing counts as False here.
+            If compareOptions.ShowDialog Then
+
+                Dim compareWindow As New ComparisonWindow With
+                    {
+                        .InitialReportRootNodes = compareOptions.InitialRoot,
+                        .LaterReportRootNodes = compareOptions.LaterRoot,
+                        .ChangesOnly = compareOptions.OnlyShowDifferences,
+                        .CompareByAccountName = compareOptions.CompareByAccountName,
+                        .IgnoreServerNamesInUncPaths = compareOptions.IgnoreServerNames,
+                        .InitialReportSettings = initialReport.Settings,
+                        .LaterReportSettings = laterReport.Settings
+                    }
+
+                'Release these memory resources
+                initialReport = Nothing
+                laterReport = Nothing
+                compareOptions.InitialReport = Nothing
+                compareOptions.LaterReport = Nothing
+
+                compareWindow.ShowDialog()
+            End If
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Toggles listbox item checkboxes on/off when the user double-clicks on the row
+    ''' </summary>
+    Private Sub TargetDirectoriesListbox_MouseDoubleClick(sender As Object, e As Input.MouseButtonEventArgs)
+        'Only fire if the user has double-clicked on a row (not a scrollbar)
+        If e.OriginalSource.GetType IsNot GetType(Microsoft.Windows.Themes.ScrollChrome) Then
+            'Just to be safe
+            If TargetDirectoriesListbox.SelectedItem IsNot Nothing Then
+                ' The cast throws if the list holds anything other than CheckableItem.
+                With CType(TargetDirectoriesListbox.SelectedItem, CheckableItem)
+                    .Checked = Not .Checked
+                End With
+            End If
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Configures the context menu when it is opened
+    ''' </summary>
+    Private Sub ResultsTreeContextMenu_Opened(sender As Object, e As RoutedEventArgs)
+        Try
+            ' With no selection, every menu entry is disabled. Only exact MenuItem entries are
+            ' touched, so separators and MenuItem subclasses are skipped.
+            If ResultsTree.SelectedItem Is Nothing Then
+                'Just disable everything on the menu
+                For Each menuEntry In ResultsTreeContextMenu.Items
+                    If menuEntry.GetType Is GetType(MenuItem) Then
+                        CType(menuEntry, MenuItem).IsEnabled = False
+                    End If
+                Next
+                Exit Sub
+            Else
+                'Enable all menu items
+                For Each menuEntry In ResultsTreeContextMenu.Items
+                    If menuEntry.GetType Is GetType(MenuItem) Then
+                        CType(menuEntry, MenuItem).IsEnabled = True
+                    End If
+                Next
+            End If
+
+            Dim selectedItem As PermissionsTreeNode = CType(ResultsTree.SelectedItem, PermissionsTreeNode)
+
+            ' Copying an account name or SID only makes sense on a node that holds permissions.
+            If selectedItem.IsPermissionsNode Then
+                CopyAccountNameMenuItem.IsEnabled = True
+                CopyAccountSidMenuItem.IsEnabled = True
+            Else
+                CopyAccountNameMenuItem.IsEnabled = False
+                CopyAccountSidMenuItem.IsEnabled = False
+            End If
+        Catch ex As Exception
+            ' Errors are only logged, so opening the menu never shows a message box.
+            Log.WriteDebugEntry("Error setting up context menu: " & ex.Message)
+        End Try
+    End Sub
+
+#End Region
+
+#Region "AppMenu"
+
+    ''' <summary>
+    ''' This has no Handles clause and is wired from the markup. It shares LoadReportFile with the
+    ''' ribbon button.
+    ''' </summary>
+    Private Sub LoadReportAppMenuBtn_Click(sender As Object, e As RoutedEventArgs)
+        LoadReportFile()
+    End Sub
+
+    ''' <summary>
+    ''' This has no Handles clause and is wired from the markup. It shares ExportReportToFile with
+    ''' the ribbon button.
+    ''' </summary>
+    Private Sub ExportReportAppMenuBtn_Click(sender As Object, e As RoutedEventArgs)
+        ExportReportToFile()
+    End Sub
+
+#End Region
+
+#Region "About Window and updates"
+
+    Private Sub AboutBtn_Click(sender As Object, e As RoutedEventArgs) Handles AboutBtn.Click
+        Dim window As New AboutWindow
+        ' Shown modeless, so the main window stays usable.
+        window.Show()
+    End Sub
+
+    Private Sub CheckForUpdatesBtn_Click(sender As Object, e As RoutedEventArgs) Handles CheckForUpdatesBtn.Click
+        CheckForUpdates(False)
+    End Sub
+
+    Private Sub ConfigProxyBtn_Click(sender As Object, e As RoutedEventArgs) Handles ConfigProxyBtn.Click
+        Try
+            Prinovan.Updater.UpdateManager.ShowProxySettingsDialog()
+        Catch ex As Exception
+            MessageBox.Show("Error showing proxy settings window: " & ex.Message,
+                         "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+    End Sub
+
+    Private Sub CheckForUpdatesOnLaunchChk_Checked(sender As Object, e As RoutedEventArgs) Handles CheckForUpdatesOnLaunchChk.Checked
+        ' IsLoaded skips the initial state applied while the window is built. The registry value
+        ' is written before the in-memory flag, so if the write throws, CheckForUpdatesOnLaunch
+        ' keeps its old value.
+        If Me.IsLoaded AndAlso _IgnoreUpdateChkChange = False Then
+            Try
+                SettingsEditor.CheckForUpdates = True
+                CheckForUpdatesOnLaunch = True
+            Catch ex As Exception
+                MessageBox.Show("Error setting CheckForUpdates registry value: " & ex.Message,
+                             "Error Setting Registry Value", MessageBoxButton.OK, MessageBoxImage.Error)
+            End Try
+        End If
+    End Sub
+
+    Private Sub RefreshUpdateCheckbox()
+        ' The flag must be raised before IsChecked is set. The Checked and Unchecked handlers run
+        ' during that assignment, and the flag stops them from writing a value that only came from
+        ' the setting.
+        _IgnoreUpdateChkChange = True
+        CheckForUpdatesOnLaunchChk.IsChecked = CheckForUpdatesOnLaunch
+        _IgnoreUpdateChkChange = False
+    End Sub
+
+    Private Sub CheckForUpdatesOnLaunchChk_Unchecked(sender As Object, e As RoutedEventArgs) Handles CheckForUpdatesOnLaunchChk.Unchecked
+        ' Same guards as the Checked handler. The registry value is written first, and the
+        ' in-memory flag changes only if that write succeeds.
+        If Me.IsLoaded AndAlso _IgnoreUpdateChkChange = False Then
+            Try
+                SettingsEditor.CheckForUpdates = False
+                CheckForUpdatesOnLaunch = False
+            Catch ex As Exception
+                MessageBox.Show("Error setting CheckForUpdates registry value: " & ex.Message,
+                             "Error Setting Registry Value", MessageBoxButton.OK, MessageBoxImage.Error)
+            End Try
+        End If
+
+    End Sub
+
+#End Region
+
+#Region "Command line"
+
+    Private Sub CreateCmdLineBtn_Click(sender As Object, e As RoutedEventArgs) Handles CreateCmdLineBtn.Click
+        Dim window As New EditCmdConfigWindow
+        window.Show()
+    End Sub
+
+    Private Sub EditCmdLineBtn_Click(sender As Object, e As RoutedEventArgs) Handles EditCmdLineBtn.Click
+        Try
+            Dim openFileDlg As New OpenFileDialog With
+            {
+                .Filter = "XML Files (*.xml)|*.xml"
+            }
+
+            If openFileDlg.ShowDialog Then
+                Dim configFile As NtfsStandardLibrary.CommandLineConfigFile
+                ' If the file cannot be read, the catch below reports it and no editor window
+                ' opens.
+                configFile = NtfsStandardLibrary.CommandLineConfigFile.LoadFromFile(openFileDlg.FileName)
+
+                Dim window As New EditCmdConfigWindow With
+                {
+                    .CurrentConfig = configFile
+                }
+                ' Modeless, so several config editors can be open at once.
+                window.Show()
+
+            End If
+        Catch ex As Exception
+            MessageBox.Show("Error loading config file: " & ex.Message, "Error Loading File", MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+    End Sub
+
+    Private Sub CmdLineHelpBtn_Click(sender As Object, e As RoutedEventArgs) Handles CmdLineHelpBtn.Click
+        Dim window As New CommandLineHelpWindow
+        window.Show()
+    End Sub
+
+    ''' <summary>
+    ''' Exports only the selected node and everything below it, always in the ntpr format, with that
+    ''' node as the root.
+    ''' </summary>
+    Private Sub TreeExportNtprFromHereMenuItem_Click(sender As Object, e As RoutedEventArgs)
+        Try
+            If ResultsTree.SelectedItem IsNot Nothing Then
+                If ReportIsRunning Then
+                    MessageBox.Show("Please wait for the report to finish running",
+                                "Report Running", MessageBoxButton.OK, MessageBoxImage.Exclamation)
+                    Exit Sub
+                End If
+
+                Dim saveDialog As New SaveFileDialog With
+                    {
+                        .FileName = "NTFS Permissions Report",
+                        .Filter = "NTFS Permissions Reports (*.ntpr)|*.ntpr"
+                    }
+
+                If saveDialog.ShowDialog = True Then
+                    Dim exporter As New LoadSaveProgressDialog With
+                    {
+                        .FilePath = saveDialog.FileName,
+                        .ExportOptions = New ExportSettings With {.SelectedFormat = ExportSettings.ExportFormat.Xceed},
+                        .ExportManualRoot = CType(ResultsTree.SelectedItem, PermissionsTreeNode)
+                    }
+                    exporter.ShowDialog()
+                End If
+            End If
+        Catch ex As Exception
+            MessageBox.Show("Error configuring export: " & ex.Message, "Error Exporting", MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+    End Sub
+
+#End Region
+
+#Region "Activation"
+
+    Private Sub ActivateBtn_Click(sender As Object, e As RoutedEventArgs) Handles ActivateBtn.Click
+        ActivateProduct()
+    End Sub
+
+    Private Sub ActivateAppMenuBtn_Click(sender As Object, e As RoutedEventArgs)
+        ActivateProduct()
+    End Sub
+
+    Private Sub ActivateProduct()
+        Try
+            ' The product key is only requested while the free edition is active.
+            If Activation.IsFreeEdition = False Then
+                MessageBox.Show(Me, "You are already using the Standard Edition of NTFS Permissions Reporter and " &
+                                "do not need to enter a product key again. ",
+                                "Already Activated", MessageBoxButton.OK, MessageBoxImage.Information)
+            Else
+                Dim window As New ActivationWindow
+                ' True only after a successful activation. The edition checks in this window are
+                ' not refreshed, hence the restart message.
+                If window.ShowDialog = True Then
+                    MessageBox.Show(Me, "Activation successful. Thank you for purchasing the Standard Edition!" & vbNewLine &
+                                    vbNewLine & "Please restart the application for the changes to take effect",
+                                    "Activation Successful",
+                                    MessageBoxButton.OK, MessageBoxImage.Information)
+                End If
+            End If
+        Catch ex As Exception
+            MessageBox.Show(Me, "Error encountering during activation: " & ex.Message,
+                            "Error Activating", MessageBoxButton.OK, MessageBoxImage.Warning)
+        End Try
+    End Sub
+
+    Private Sub PurchaseBtn_Click(sender As Object, e As RoutedEventArgs)
+        Try
+            ' The URL is opened through the shell, which uses the default browser. If that fails,
+            ' the message shows the address so it can be opened by hand.
+            Process.Start("http://www.vendor.example/Software/NtfsReports/Purchase.html")
+        Catch ex As Exception
+            MessageBox.Show(Me, "Error launching browser: " & ex.Message & vbNewLine & vbNewLine &
+                            "Please manually browse to http://www.vendor.example/Software/NtfsReports/Purchase.html",
+                                  "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+    End Sub
+
+#End Region
+
+End Class
