@@ -107,15 +107,15 @@ Public Class NativeFileSystem
                 ' lLen is the stride between consecutive entries in the returned array, and it
                 ' is never less than 12 bytes.
                 Dim lLen = Math.Max(12, Marshal.SizeOf(GetType(ApiDefinitions.SHARE_INFO_1)))
-                Dim lBase = shBuf.ToInt32()
+                Dim lBase = shBuf.ToInt64()
 
                 For i = 0 To dwEntriesRead - 1
                     shiBuff = CType(Marshal.PtrToStructure(New IntPtr(lBase), GetType(ApiDefinitions.SHARE_INFO_1)), ApiDefinitions.SHARE_INFO_1)
 
-                    ' Only entries that pass this type test are returned, but lBase still
-                    ' advances past every entry.
-                    If (shiBuff.shi1_type And ShareType.STYPE_DISKTREE) = 0 OrElse _
-                        ((shiBuff.shi1_type And ShareType.STYPE_SPECIAL) = ShareType.STYPE_SPECIAL) Then
+                    ' Only disk shares (hidden ones such as C$ included) are returned, but lBase
+                    ' still advances past every entry. STYPE_DISKTREE is 0, so the type bits are
+                    ' compared, not tested with And.
+                    If (shiBuff.shi1_type And ShareType.STYPE_MASK) = ShareType.STYPE_DISKTREE Then
                         lShares.Add(New SharedFolderInfo(shiBuff.shi1_netname, shiBuff.shi1_remark))
                     End If
 
