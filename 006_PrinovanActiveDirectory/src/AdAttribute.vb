@@ -2603,9 +2603,9 @@ Public Class AdAttribute
     ''' <remarks></remarks>
     Public Function CompareTo(ByVal other As AdAttribute) As Integer Implements IComparable(Of AdAttribute).CompareTo
         Try
-            ' other comes first, so sorting puts display names in descending order. A null
-            ' other throws inside the Try and is returned as -1.
-            Return String.Compare(other.DisplayName, DisplayName)
+            ' Sorting puts display names in ascending order. A null other throws inside the Try
+            ' and is returned as -1.
+            Return String.Compare(DisplayName, other.DisplayName)
         Catch ex As Exception
             Return -1
         End Try

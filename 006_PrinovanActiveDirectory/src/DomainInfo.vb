@@ -33,6 +33,7 @@ Public Class DomainInfo
         ManagedServiceAccount
         GroupManagedServiceAccount
         GroupPolicyObject
+        WellKnown
     End Enum
 
     Public ReadOnly Property Icon As ImageSource
@@ -42,6 +43,13 @@ Public Class DomainInfo
     End Property
 
     Public Property Name As String
+
+    ''' <summary>
+    ''' Shown under the name of the current domain in the domain picker.
+    ''' </summary>
+    Public Property Description As String
+
+    Public Property IsCurrentDomain As Boolean
 
     Public Sub New()
 
@@ -96,7 +104,7 @@ Public Class DomainInfo
         Dim Domains As New List(Of DomainInfo)
 
         Using Domain = System.DirectoryServices.ActiveDirectory.Domain.GetCurrentDomain
-            Domains.Add(New DomainInfo(Domain.Name))
+            Domains.Add(New DomainInfo(Domain.Name) With {.IsCurrentDomain = True, .Description = "Current domain"})
 
             For Each DomainTrust As TrustRelationshipInformation In Domain.GetAllTrustRelationships
                 If DomainTrust.TrustDirection = TrustDirection.Outbound OrElse DomainTrust.TrustDirection = TrustDirection.Bidirectional Then

@@ -230,6 +230,41 @@ Public Class DomainSearcher
 
                 End Using
 
+                ' Well-known security principals (Everyone, Authenticated Users...) live in the
+                ' forest's configuration partition, not in the domain. They are named as Windows
+                ' names their SID, e.g. NT AUTHORITY\Authenticated Users, not with the domain's name.
+                If Filter.Contains(Paths.GetLdapFilterFromObjectType(DomainInfo.AdObjectType.WellKnown)) Then
+                    ' As above, credentials only when a username is given.
+                    Dim User As String = If(String.IsNullOrWhiteSpace(Username), Nothing, Username)
+                    Dim Pass As String = If(User Is Nothing, Nothing, Password)
+                    Using RootDse As New DirectoryEntry("LDAP://" & DomainToSearch & "/RootDSE", User, Pass, AuthenticationTypes.Secure),
+                        WellKnownEntry As New DirectoryEntry("LDAP://" & DomainToSearch & "/CN=WellKnown Security Principals," & CStr(RootDse.Properties("configurationNamingContext").Value),
+                                                             User, Pass, AuthenticationTypes.Secure),
+                        Searcher As New DirectorySearcher(WellKnownEntry, Filter, New String() {"cn", "objectSid", "distinguishedName"}),
+                        AllResults As SearchResultCollection = Searcher.FindAll()
+
+                        For Each Result As SearchResult In AllResults
+                            Dim Principal As New PrincipalInfo With {.DnsDomainName = DomainToSearch,
+                                                                     .Type = DomainInfo.AdObjectType.WellKnown,
+                                                                     .PrincipalName = CStr(Result.Properties("cn")(0)),
+                                                                     .DisplayName = CStr(Result.Properties("cn")(0)),
+                                                                     .DistinguishedName = CStr(Result.Properties("distinguishedName")(0)),
+                                                                     .Sid = New SecurityIdentifier(DirectCast(Result.Properties("objectSid")(0), Byte()), 0)}
+                            Try
+                                ' If the lookup fails, the principal keeps its directory name and no domain.
+                                Dim Account As WindowsApi.NativeSecurity.SecurityPrincipalInfo = WindowsApi.NativeSecurity.TranslateSidToPrincipal(Principal.Sid)
+                                Principal.NetbiosDomainName = Account.Domain
+                                Principal.PrincipalName = Account.Name
+                                Principal.DisplayName = Account.Name
+                            Catch ex As Exception
+
+                            End Try
+                            Results.Add(Principal)
+                        Next
+
+                    End Using
+                End If
+
             End Using
         End Using
 

@@ -60,7 +60,9 @@ Public Class Paths
     ''' <returns>a DN or a valid LDAP path for use with the ADSI provider in .NET/COM.</returns>
     ''' <remarks></remarks>
     Public Shared Function ReplaceDnSpecialChars(ByVal DistinguishedName As String, AdsiSafe As Boolean) As String
-        Return ReplaceDnSpecialChars(DistinguishedName).Replace("/", "\/")
+        ' AdsiSafe also escapes "/", which ADSI paths use as a separator.
+        If AdsiSafe Then Return ReplaceDnSpecialChars(DistinguishedName).Replace("/", "\/")
+        Return ReplaceDnSpecialChars(DistinguishedName)
     End Function
 
     ''' <summary>
@@ -302,6 +304,8 @@ Public Class Paths
                 Return "(objectClass=msDS-GroupManagedServiceAccount)"
             Case AdObjectType.Contact
                 Return "(objectClass=contact)"
+            Case AdObjectType.WellKnown
+                Return "(objectClass=foreignSecurityPrincipal)"
             Case Else
                 Throw New NotImplementedException("Unsupported AD object type")
         End Select
@@ -332,6 +336,8 @@ Public Class Paths
                 Return "(&(objectClass=msDS-GroupManagedServiceAccount)(|(sAMAccountName=*" & cleanName & "*)(name=*" & cleanName & "*)))"
             Case AdObjectType.Contact
                 Return "(&(objectClass=contact)(|(cn=*" & cleanName & "*)(displayName=*" & cleanName & "*)))"
+            Case AdObjectType.WellKnown
+                Return "(&(objectClass=foreignSecurityPrincipal)(cn=*" & cleanName & "*))"
             Case Else
                 Throw New NotImplementedException("Unsupported AD object type")
         End Select
