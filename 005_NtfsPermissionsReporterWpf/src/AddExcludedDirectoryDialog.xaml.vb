@@ -22,7 +22,7 @@ Public Class AddExcludedDirectoryDialog
         SelectedDirectory.Type = ExcludedDirectory.ExcludedDirectoryType.Path
         SelectedDirectory.Path = DirectoryPathBox.Text
       Else
-        SelectedDirectory.Type = ExcludedDirectory.ExcludedDirectoryType.Name
+        SelectedDirectory.Type = ExcludedDirectory.ExcludedDirectoryType.DirectoryName
         ' Name mode also stores its value in Path; Type tells the two apart.
         SelectedDirectory.Path = DirectoryNameBox.Text
       End If

@@ -28,24 +28,22 @@ Public Class CompareTypeToIconConverter
         ' Each listed change type has its own 16-pixel icon, and a new BitmapImage is built on
         ' every call.
         Select Case DirectCast(value, ComparisonResultItem.ChangeType)
-            Case ComparisonResultItem.ChangeType.FolderMissing
+            Case ComparisonResultItem.ChangeType.DeletedDirectory
                 Return New BitmapImage(New Uri("\..\Images\folder_close_16.png", UriKind.Relative))
-            Case ComparisonResultItem.ChangeType.FolderMissingPermissions
+            Case ComparisonResultItem.ChangeType.DeletedPermission
                 Return New BitmapImage(New Uri("\..\Images\application_list_close_16.png", UriKind.Relative))
-            Case ComparisonResultItem.ChangeType.FolderNew
+            Case ComparisonResultItem.ChangeType.NewDirectory
                 Return New BitmapImage(New Uri("\..\Images\folder_add_16.png", UriKind.Relative))
-            Case ComparisonResultItem.ChangeType.FolderNewPermissions
+            Case ComparisonResultItem.ChangeType.NewPermission
                 Return New BitmapImage(New Uri("\..\Images\application_list_add_16.png", UriKind.Relative))
-            Case ComparisonResultItem.ChangeType.FolderUnlocked
+            Case ComparisonResultItem.ChangeType.NowInheriting
                 Return New BitmapImage(New Uri("\..\Images\folder_unlock_16.png", UriKind.Relative))
-            Case ComparisonResultItem.ChangeType.FolderLocked
+            Case ComparisonResultItem.ChangeType.NoLongerInheriting
                 Return New BitmapImage(New Uri("\..\Images\folder_lock_16.png", UriKind.Relative))
-            Case ComparisonResultItem.ChangeType.PrincipleRename
+            Case ComparisonResultItem.ChangeType.OwnerChanged
                 Return New BitmapImage(New Uri("\..\Images\user_config_16.png", UriKind.Relative))
-            Case ComparisonResultItem.ChangeType.FolderOk
+            Case ComparisonResultItem.ChangeType.DirectoryNoChange
                 Return New BitmapImage(New Uri("\..\Images\folder_ok_16.png", UriKind.Relative))
-            Case ComparisonResultItem.ChangeType.FolderDifferentPermissions
-                Return New BitmapImage(New Uri("\..\Images\application_list_16.png", UriKind.Relative))
             ' A change type without a case here shows no icon. A value added to ChangeType
             ' therefore needs a case in this converter as well as a display text.
             Case Else

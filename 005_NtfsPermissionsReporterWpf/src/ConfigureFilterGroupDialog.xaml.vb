@@ -38,7 +38,7 @@ Public Class ConfigureFilterGroupDialog
 
             ' Index 0 is AND and 1 is OR, following the ComboBox item order in the XAML. Any
             ' value other than AND shows as OR.
-            If FilterGroup.OperatorToPrevious = FilterItem.FilterCombinationOperator.AND_ Then
+            If FilterGroup.OperatorToPrevious = FilterItem.FilterCombinationOperator.AndOperator Then
                 OperatorBox.SelectedIndex = 0
             Else
                 OperatorBox.SelectedIndex = 1
@@ -78,9 +78,9 @@ Public Class ConfigureFilterGroupDialog
         ' disabled box.
         If PreviousItem IsNot Nothing Then
             If OperatorBox.SelectedIndex = 0 Then
-                FilterItem.OperatorToPrevious = FilterItem.FilterCombinationOperator.AND_
+                FilterItem.OperatorToPrevious = FilterItem.FilterCombinationOperator.AndOperator
             Else
-                FilterItem.OperatorToPrevious = FilterItem.FilterCombinationOperator.OR_
+                FilterItem.OperatorToPrevious = FilterItem.FilterCombinationOperator.OrOperator
             End If
 
         End If

@@ -137,59 +137,59 @@ Partial Public Class ConfigureFilterItemDialog
 
         ' Branches are tested in order and the first match wins, so the permission value types
         ' take precedence over the principal Type checks below.
-        If selectedProperty.ExpectedValueType = FilterTargetProperty.TargetPropertyValueType.AdvancedPermission Then
+        If selectedProperty.ExpectedValueType = FilterTargetProperty.TargetPropertyValueType.AdvancedPermissionType Then
             'Advanced permissions
             'Show the advanced permission dialog
             selectedDialog = New EnterAdvancedPermissionDialog
             DirectCast(selectedDialog, EnterAdvancedPermissionDialog).PromptLbl.Text = promptString
 
-        ElseIf selectedProperty.ExpectedValueType = FilterTargetProperty.TargetPropertyValueType.SimplePermission Then
+        ElseIf selectedProperty.ExpectedValueType = FilterTargetProperty.TargetPropertyValueType.SimplePermissionType Then
             'Simple permissions.
             'Show the simple permissions dialog
             selectedDialog = New EnterSimplePermissionsDialog
             DirectCast(selectedDialog, EnterSimplePermissionsDialog).PromptLbl.Text = promptString
 
-        ElseIf selectedProperty.Type = FilterTargetProperty.TargetPropertyType.PermissionPrincipal OrElse selectedProperty.Type = FilterTargetProperty.TargetPropertyType.PermissionOwner Then
+        ElseIf selectedProperty.Type = FilterTargetProperty.TargetPropertyType.PrincipalName Then
             'Principal based property, either a specific ace or the owner
             selectedDialog = New EnterPrincipalDialog
             DirectCast(selectedDialog, EnterPrincipalDialog).PromptLbl.Text = promptString
 
-        ElseIf selectedProperty.Type = FilterTargetProperty.TargetPropertyType.PermissionPrincipalType Then
+        ElseIf selectedProperty.Type = FilterTargetProperty.TargetPropertyType.PrincipalType Then
             'Principal based property, account type
             selectedDialog = New EnterPrincipalTypeDialog
             DirectCast(selectedDialog, EnterPrincipalTypeDialog).PromptLbl.Text = promptString
 
-        ElseIf selectedProperty.Type = FilterTargetProperty.TargetPropertyType.PermissionPrincipalSid Then
+        ElseIf selectedProperty.Type = FilterTargetProperty.TargetPropertyType.PrincipalSid Then
             'Principal based property, sid
             selectedDialog = New EnterPrincipalDialog
             DirectCast(selectedDialog, EnterPrincipalDialog).PromptLbl.Text = promptString
             ' The same principal dialog is reused, but it takes a SID instead.
             DirectCast(selectedDialog, EnterPrincipalDialog).IsSid = True
 
-        ElseIf selectedProperty.ExpectedValueType = FilterTargetProperty.TargetPropertyValueType.Boolean Then
+        ElseIf selectedProperty.ExpectedValueType = FilterTargetProperty.TargetPropertyValueType.BooleanType Then
             'Boolean
             'Show the boolean dialog
             selectedDialog = New EnterBooleanDialog
             DirectCast(selectedDialog, EnterBooleanDialog).PromptLbl.Text = promptString
             'Add specific wording for explicit ace
-            If selectedProperty.Type = FilterTargetProperty.TargetPropertyType.PermissionExplicit Then
+            If selectedProperty.Type = FilterTargetProperty.TargetPropertyType.AllowOrDeny Then
                 DirectCast(selectedDialog, EnterBooleanDialog).TrueRadioLbl.Text = "Allow"
                 DirectCast(selectedDialog, EnterBooleanDialog).FalseRadioLbl.Text = "Deny"
             End If
 
-        ElseIf selectedProperty.ExpectedValueType = FilterTargetProperty.TargetPropertyValueType.String Then
+        ElseIf selectedProperty.ExpectedValueType = FilterTargetProperty.TargetPropertyValueType.StringType Then
             'String.
             'Show the string dialog
             selectedDialog = New EnterStringDialog
             DirectCast(selectedDialog, EnterStringDialog).PromptLbl.Text = promptString
 
-        ElseIf selectedProperty.ExpectedValueType = FilterTargetProperty.TargetPropertyValueType.ApplyTo Then
+        ElseIf selectedProperty.ExpectedValueType = FilterTargetProperty.TargetPropertyValueType.ApplyToType Then
             'Apply to
             'Show the apply to string dialog
             selectedDialog = New EnterApplyToDialog
             DirectCast(selectedDialog, EnterApplyToDialog).PromptLbl.Text = promptString
 
-        ElseIf selectedProperty.ExpectedValueType = FilterTargetProperty.TargetPropertyValueType.GroupScope Then
+        ElseIf selectedProperty.ExpectedValueType = FilterTargetProperty.TargetPropertyValueType.GroupScopeType Then
             'Group scope
             selectedDialog = New EnterGroupScopeDialog
             DirectCast(selectedDialog, EnterGroupScopeDialog).PromptLbl.Text = promptString
@@ -231,9 +231,9 @@ Partial Public Class ConfigureFilterItemDialog
         If Me.PreviousItem IsNot Nothing Then
             'Need to add the operator
             If Me.OperatorBox.SelectedIndex = 0 Then
-                newFilterItem.OperatorToPrevious = FilterItem.FilterCombinationOperator.AND_
+                newFilterItem.OperatorToPrevious = FilterItem.FilterCombinationOperator.AndOperator
             Else
-                newFilterItem.OperatorToPrevious = FilterItem.FilterCombinationOperator.OR_
+                newFilterItem.OperatorToPrevious = FilterItem.FilterCombinationOperator.OrOperator
             End If
         End If
 

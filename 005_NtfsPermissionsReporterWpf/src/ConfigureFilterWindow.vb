@@ -214,101 +214,68 @@ Public Class ConfigureFilterWindow
         ' position through AddNewItemToTree, the same way a manually added item is added.
         Dim SelectedQuickFilterType As QuickFilterItem.QuickFilterType = DirectCast(QuickFilterListBox.SelectedItem, QuickFilterItem).Type
         Select Case SelectedQuickFilterType
-            Case QuickFilterItem.QuickFilterType.CommentIsBlank
-                AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.Comment),
-                                                      .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.EqualTo),
-                                                      .Value = New FilterValue With {.RawValue = False}})
-
-            Case QuickFilterItem.QuickFilterType.UnresolvedSids
+            Case QuickFilterItem.QuickFilterType.UnknownPrincipal
                 ' Matches identities whose SID string starts with S-1-5-21, the prefix of domain
                 ' and local account SIDs.
-                AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.IdentityReferenceSid),
-                                                      .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.StartsWith),
+                AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.PrincipalSid),
+                                                      .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.BeginsWith),
                                                       .Value = New FilterValue With {.RawValue = "S-1-5-21"}})
 
-            Case QuickFilterItem.QuickFilterType.FolderNotOwnedBy
-                'GET ACCOUNT NAME
-                Dim PrincipalWindow As New EnterPrincipalDialog
-                PrincipalWindow.PromptLbl.Text = "Account name is not: "
-                ' Both group expansion options are disabled, so they cannot be chosen for an owner
-                ' comparison.
-                PrincipalWindow.ExpandGroupsRadio.IsEnabled = False
-                PrincipalWindow.ExpandNestedGroupsRadio.IsEnabled = False
-
-                ' ShowDialog returns a Nullable Boolean. In an If, Nothing counts as False, so
-                ' closing the dialog without a result adds nothing. The dialog hands back its
-                ' value through Tag as a FilterValue.
-                If PrincipalWindow.ShowDialog Then
-                    AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.IdentityReference),
-                                                      .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.NotEqualTo),
-                                                      .Value = DirectCast(PrincipalWindow.Tag, FilterValue)})
-                End If
-
-            Case QuickFilterItem.QuickFilterType.FilesAndFolders
-                AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.IsContainer),
-                                                      .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.EqualTo),
-                                                      .Value = New FilterValue With {.RawValue = False}})
-
-            Case QuickFilterItem.QuickFilterType.ExplicitPermissionsForAccount
+            Case QuickFilterItem.QuickFilterType.SpecifiedPrincipalExplicitAllowed
                 'GET ACCOUNT NAME
                 Dim PrincipalWindow As New EnterPrincipalDialog
                 PrincipalWindow.PromptLbl.Text = "Account name is: "
                 If PrincipalWindow.ShowDialog Then
-                    AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.IdentityReference),
-                                         .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.EqualTo),
+                    AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.PrincipalName),
+                                         .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.IsOperator),
                                          .Value = DirectCast(PrincipalWindow.Tag, FilterValue)})
 
                     ' Added as a second condition joined to the account condition with AND, so
                     ' both must match.
-                    AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.IsExplicit),
-                                                      .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.EqualTo),
-                                                      .Value = New FilterValue With {.RawValue = True, .Options = FilterValue.ValueOption.IsExplicitOnly},
+                    AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.Inherited),
+                                                      .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.IsOperator),
+                                                      .Value = New FilterValue With {.RawValue = False},
                                                       .OperatorToPrevious = FilterItem.FilterCombinationOperator.AndOperator})
                 End If
 
-            Case QuickFilterItem.QuickFilterType.FilesAndFoldersTargetPathDoesNotStartWith
+            Case QuickFilterItem.QuickFilterType.SpecifiedDomain
                 'GET DOMAIN
                 Dim StringWindow As New EnterStringDialog
                 StringWindow.PromptLbl.Text = "Domain name is:"
                 If StringWindow.ShowDialog Then
-                    Dim TargetPathItem As New FilterItem With {.PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.EqualTo),
+                    Dim TargetPathItem As New FilterItem With {.PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.IsOperator),
                            .Value = DirectCast(StringWindow.Tag, FilterValue),
-                           .TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.TargetPath)}
+                           .TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.DomainNetbiosName)}
 
-                    Dim LinkTargetItem As New FilterItem With {.PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.EqualTo),
+                    Dim LinkTargetItem As New FilterItem With {.PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.IsOperator),
                            .Value = DirectCast(StringWindow.Tag, FilterValue),
-                           .TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.LinkTarget),
+                           .TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.DomainDnsName),
                            .OperatorToPrevious = FilterItem.FilterCombinationOperator.OrOperator}
 
                     AddNewItemToTree(TargetPathItem)
                     ' Both conditions use the one value from the dialog and are joined with OR, so
-                    ' either the target path or the link target may match.
+                    ' either the NetBIOS or the DNS domain name may match.
                     AddNewItemToTree(LinkTargetItem)
                 End If
 
-            Case QuickFilterItem.QuickFilterType.IsLink
-                AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.IsLink),
-                                                      .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.EqualTo),
-                                                      .Value = New FilterValue With {.RawValue = False}})
-
-            Case QuickFilterItem.QuickFilterType.ExplicitOnlyForAccount
+            Case QuickFilterItem.QuickFilterType.SpecifiedPrincipalExplicitDenied
                 Dim PrincipalWindow As New EnterPrincipalDialog
                 PrincipalWindow.PromptLbl.Text = "Account name is: "
                 PrincipalWindow.ExpandGroupsRadio.IsEnabled = False
                 PrincipalWindow.ExpandNestedGroupsRadio.IsEnabled = False
 
                 If PrincipalWindow.ShowDialog Then
-                    AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.IdentityReference),
-                                         .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.EqualTo),
+                    AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.PrincipalName),
+                                         .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.IsOperator),
                                          .Value = DirectCast(PrincipalWindow.Tag, FilterValue)})
 
-                    AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.IsExplicit),
-                                                      .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.EqualTo),
-                                                      .Value = New FilterValue With {.RawValue = False, .Options = FilterValue.ValueOption.IsExplicitOnly},
+                    AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.Inherited),
+                                                      .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.IsOperator),
+                                                      .Value = New FilterValue With {.RawValue = True},
                                                       .OperatorToPrevious = FilterItem.FilterCombinationOperator.AndOperator})
                 End If
 
-            Case QuickFilterItem.QuickFilterType.ExplicitOrMissingGroupExpansionForAccount
+            Case QuickFilterItem.QuickFilterType.SpecifiedPrincipalIncludeGroupMembershipAllowed
                 Dim PrincipalWindow As New EnterPrincipalDialog
                 PrincipalWindow.PromptLbl.Text = "Account name is: "
                 PrincipalWindow.ExplicitRadio.IsEnabled = False
@@ -317,45 +284,45 @@ Public Class ConfigureFilterWindow
                 PrincipalWindow.ExpandGroupsRadio.IsChecked = True
 
                 If PrincipalWindow.ShowDialog Then
-                    AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.IdentityReference),
-                                         .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.EqualTo),
+                    AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.PrincipalName),
+                                         .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.IsOperator),
                                          .Value = DirectCast(PrincipalWindow.Tag, FilterValue)})
 
-                    AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.IsExplicit),
-                                                          .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.EqualTo),
-                                                          .Value = New FilterValue With {.RawValue = True, .Options = FilterValue.ValueOption.IsExplicitOnly},
+                    AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.Inherited),
+                                                          .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.IsOperator),
+                                                          .Value = New FilterValue With {.RawValue = False},
                                                           .OperatorToPrevious = FilterItem.FilterCombinationOperator.AndOperator})
                 End If
 
-            Case QuickFilterItem.QuickFilterType.ExplicitOrMissingNestedGroupExpansionForAccount
+            Case QuickFilterItem.QuickFilterType.SpecifiedPrincipalIncludeGroupMembershipDenied
                 Dim PrincipalWindow As New EnterPrincipalDialog
                 PrincipalWindow.PromptLbl.Text = "Account name is: "
                 PrincipalWindow.ExplicitRadio.IsEnabled = False
                 PrincipalWindow.ExpandGroupsRadio.IsChecked = True
 
                 If PrincipalWindow.ShowDialog Then
-                    AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.IdentityReference),
-                                         .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.EqualTo),
+                    AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.PrincipalName),
+                                         .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.IsOperator),
                                          .Value = DirectCast(PrincipalWindow.Tag, FilterValue)})
 
-                    AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.IsExplicit),
-                                                          .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.EqualTo),
-                                                          .Value = New FilterValue With {.RawValue = False, .Options = FilterValue.ValueOption.IsExplicitOnly},
+                    AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.Inherited),
+                                                          .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.IsOperator),
+                                                          .Value = New FilterValue With {.RawValue = True},
                                                           .OperatorToPrevious = FilterItem.FilterCombinationOperator.AndOperator})
                 End If
 
-            Case QuickFilterItem.QuickFilterType.ItemsWithInheritanceDisabled
-                AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.InheritanceDisabled),
-                                                      .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.EqualTo),
-                                                      .Value = New FilterValue With {.RawValue = True}})
+            Case QuickFilterItem.QuickFilterType.DirectoryNotInheriting
+                AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.DirectoryInherits),
+                                                      .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.IsOperator),
+                                                      .Value = New FilterValue With {.RawValue = False}})
 
-            Case QuickFilterItem.QuickFilterType.MissingAccount
+            Case QuickFilterItem.QuickFilterType.DirectoriesWithoutSpecifiedPermission
                 Dim PrincipalWindow As New EnterPrincipalDialog
                 PrincipalWindow.PromptLbl.Text = "Directory does not contain permission entry for account: "
 
                 If PrincipalWindow.ShowDialog Then
-                    AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.HasIdentityReference),
-                                                      .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.NotStartsWith),
+                    AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.DirectoryFullPermissionsList),
+                                                      .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.DoesNotBeginWith),
                                                       .Value = DirectCast(PrincipalWindow.Tag, FilterValue)})
                 End If
             ' Quick filter types not listed here add nothing.

@@ -22,7 +22,7 @@ Public Class EditCmdConfigWindow
         New ExportFormatVM(ExportSettings.ExportFormat.Excel2003),
         New ExportFormatVM(ExportSettings.ExportFormat.Csv),
         New ExportFormatVM(ExportSettings.ExportFormat.Html),
-        New ExportFormatVM(ExportSettings.ExportFormat.Html_v2),
+        New ExportFormatVM(ExportSettings.ExportFormat.HtmlTree),
         New ExportFormatVM(ExportSettings.ExportFormat.Ntpr)}
     Private _CurrentExportSettings As New ExportSettings
     Private _CurrentSmtpSettings As SmtpSettings
@@ -335,7 +335,7 @@ Public Class EditCmdConfigWindow
             'Set the dialog's filter according to the selected format
             If Format = ExportSettings.ExportFormat.Csv Then
                 Dialog.Filter = "CSV Files (*.csv)|*.csv"
-            ElseIf Format = ExportSettings.ExportFormat.Html OrElse Format = ExportSettings.ExportFormat.Html_v2 Then
+            ElseIf Format = ExportSettings.ExportFormat.Html OrElse Format = ExportSettings.ExportFormat.HtmlTree Then
                 Dialog.Filter = "HTML Files (*.html)|*.html"
             ElseIf Format = ExportSettings.ExportFormat.Excel2007 Then
                 Dialog.Filter = "Excel Files (*.xlsx)|*.xlsx"
@@ -526,7 +526,7 @@ Public Class EditCmdConfigWindow
                                                     "Invalid Extension", MessageBoxButton.OK, MessageBoxImage.Warning)
                                     Exit Sub
                                 End If
-                            Case ExportSettings.ExportFormat.Html, ExportSettings.ExportFormat.Html_v2
+                            Case ExportSettings.ExportFormat.Html, ExportSettings.ExportFormat.HtmlTree
                                 ' Both HTML formats share this case and accept either .html or
                                 ' .htm.
                                 If Not ExportFilePathBox.Text.EndsWith(".html", StringComparison.CurrentCultureIgnoreCase) AndAlso Not ExportFilePathBox.Text.EndsWith(".htm", StringComparison.CurrentCultureIgnoreCase) Then

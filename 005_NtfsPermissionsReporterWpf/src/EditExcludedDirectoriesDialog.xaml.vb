@@ -128,11 +128,11 @@ Public Class EditExcludedDirectoriesDialog
                     Dim AddedCount As Integer = 0
 
                     For Each Folder As String In Dlg.ExcludedDirList
-                        ' Imported folders always get the DirectoryWithSubfolders type, and
+                        ' Imported folders always get the Path type, and
                         ' duplicates are skipped without a prompt; a file of 5 paths with 2
                         ' already listed reports "Imported 3".
                         If AddToList(New ExcludedDirectory With {.Path = Folder,
-                                                                    .Type = ExcludedDirectory.ExcludedDirectoryType.DirectoryWithSubfolders},
+                                                                    .Type = ExcludedDirectory.ExcludedDirectoryType.Path},
                                      False) Then AddedCount += 1
                     Next
 

@@ -21,15 +21,15 @@ Public Class EnterApplyToDialog
     Private Sub Window_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         'Set combo's options
         Dim ComboValues As New List(Of FilterValue)
-        ' Every item is marked ApplyToOption so the FilterValue knows its RawValue is an
+        ' Every item is marked IsApplyTo so the FilterValue knows its RawValue is an
         ' ApplyToOption.
-        ComboValues.Add(New FilterValue With {.Options = FilterValue.ValueOption.ApplyToOption, .RawValue = PermissionsReporter.ApplyToOption.ContainersOnly})
-        ComboValues.Add(New FilterValue With {.Options = FilterValue.ValueOption.ApplyToOption, .RawValue = PermissionsReporter.ApplyToOption.FilesOnly})
-        ComboValues.Add(New FilterValue With {.Options = FilterValue.ValueOption.ApplyToOption, .RawValue = PermissionsReporter.ApplyToOption.ObjectAndContainers})
-        ComboValues.Add(New FilterValue With {.Options = FilterValue.ValueOption.ApplyToOption, .RawValue = PermissionsReporter.ApplyToOption.ObjectAndFiles})
-        ComboValues.Add(New FilterValue With {.Options = FilterValue.ValueOption.ApplyToOption, .RawValue = PermissionsReporter.ApplyToOption.ObjectAndSubcontainers})
-        ComboValues.Add(New FilterValue With {.Options = FilterValue.ValueOption.ApplyToOption, .RawValue = PermissionsReporter.ApplyToOption.ObjectOnly})
-        ComboValues.Add(New FilterValue With {.Options = FilterValue.ValueOption.ApplyToOption, .RawValue = PermissionsReporter.ApplyToOption.SubcontainersOnly})
+        ComboValues.Add(New FilterValue With {.Options = FilterValue.ValueOption.IsApplyTo, .RawValue = PermissionsReporter.ApplyToOption.SubFoldersAndFilesOnly})
+        ComboValues.Add(New FilterValue With {.Options = FilterValue.ValueOption.IsApplyTo, .RawValue = PermissionsReporter.ApplyToOption.FilesOnly})
+        ComboValues.Add(New FilterValue With {.Options = FilterValue.ValueOption.IsApplyTo, .RawValue = PermissionsReporter.ApplyToOption.ThisFolderSubFoldersAndFiles})
+        ComboValues.Add(New FilterValue With {.Options = FilterValue.ValueOption.IsApplyTo, .RawValue = PermissionsReporter.ApplyToOption.ThisFolderAndFiles})
+        ComboValues.Add(New FilterValue With {.Options = FilterValue.ValueOption.IsApplyTo, .RawValue = PermissionsReporter.ApplyToOption.ThisFolderAndSubFolders})
+        ComboValues.Add(New FilterValue With {.Options = FilterValue.ValueOption.IsApplyTo, .RawValue = PermissionsReporter.ApplyToOption.ThisFolderOnly})
+        ComboValues.Add(New FilterValue With {.Options = FilterValue.ValueOption.IsApplyTo, .RawValue = PermissionsReporter.ApplyToOption.SubFoldersOnly})
 
         Me.ValueBox.ItemsSource = ComboValues
         ' Preselect the first option so OK never returns an empty choice.

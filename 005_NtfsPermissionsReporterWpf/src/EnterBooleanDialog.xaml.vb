@@ -21,7 +21,7 @@ Public Class EnterBooleanDialog
         Filter.RawValue = TrueRadio.IsChecked
         ' The label text sets the mode. When the labels read Allow, the value is marked AllowDeny.
         If TrueRadioLbl.Text = "Allow" Then
-            Filter.Options = FilterValue.ValueOption.AllowDeny
+            Filter.Options = FilterValue.ValueOption.IsAllowOrDeny
         End If
         Me.Tag = Filter
 

@@ -22,12 +22,11 @@ Partial Public Class EnterGroupScopeDialog
 
     Private Sub Window_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         Me.ValueBox.ItemsSource = New List(Of FilterValue) From {
-        New FilterValue() With {.RawValue = PermissionsReporter.GroupScopeOption.Any},
         New FilterValue() With {.RawValue = PermissionsReporter.GroupScopeOption.DomainLocal},
         New FilterValue() With {.RawValue = PermissionsReporter.GroupScopeOption.[Global]},
         New FilterValue() With {.RawValue = PermissionsReporter.GroupScopeOption.Universal},
         New FilterValue() With {.RawValue = PermissionsReporter.GroupScopeOption.BuiltIn}}
-        ' Preselecting the first option, Any, means Tag is not left empty when OK is pressed.
+        ' Preselecting the first option means Tag is not left empty when OK is pressed.
         Me.ValueBox.SelectedIndex = 0
     End Sub
 End Class

@@ -29,9 +29,9 @@ Public Class EnterPrincipalDialog
         Dim value As New FilterValue With {.RawValue = ValueBox.Text}
         ' With Explicit checked, Options stays at its default value.
         If ExpandGroupsRadio.IsChecked.GetValueOrDefault Then
-          value.Options = FilterValue.ValueOption.ExpandGroupMembers
+          value.Options = FilterValue.ValueOption.ExpandGroupMembership
         ElseIf ExpandNestedGroupsRadio.IsChecked.GetValueOrDefault Then
-          value.Options = FilterValue.ValueOption.ExpandNestedGroupMembers
+          value.Options = FilterValue.ValueOption.ExpandNestedGroupMembership
         End If
         ' Callers read the FilterValue from Tag once DialogResult is True.
         Tag = value

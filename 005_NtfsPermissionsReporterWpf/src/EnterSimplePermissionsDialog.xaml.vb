@@ -8,7 +8,7 @@ Public Class EnterSimplePermissionsDialog
     Dim choices As New List(Of SimplePermissionItem) From {New SimplePermissionItem(PermissionsReporter.SimplePermission.FullControl),
                                                          New SimplePermissionItem(PermissionsReporter.SimplePermission.Modify),
                                                          New SimplePermissionItem(PermissionsReporter.SimplePermission.ReadAndExecute),
-                                                         New SimplePermissionItem(PermissionsReporter.SimplePermission.ListFolderContents),
+                                                         New SimplePermissionItem(PermissionsReporter.SimplePermission.ListDirectory),
                                                          New SimplePermissionItem(PermissionsReporter.SimplePermission.Read),
                                                          New SimplePermissionItem(PermissionsReporter.SimplePermission.Write),
                                                          New SimplePermissionItem(PermissionsReporter.SimplePermission.Special)}

@@ -22,14 +22,12 @@ Public Class ErrorSeverityToIconConverter
     ''' <param name="value">The source data being passed to the target.</param>
     Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
 
-        ' The value must be a boxed ErrorSeverity. Only Critical, Warn and Info have icons.
+        ' The value must be a boxed ErrorSeverity. Only MinorError and Warning have icons.
         Select Case DirectCast(value, ErrorDetails.ErrorSeverity)
-            Case ErrorDetails.ErrorSeverity.Critical
+            Case ErrorDetails.ErrorSeverity.MinorError
                 Return New BitmapImage(New Uri("\..\Images\hijack_16.png", UriKind.Relative))
-            Case ErrorDetails.ErrorSeverity.Warn
+            Case ErrorDetails.ErrorSeverity.Warning
                 Return New BitmapImage(New Uri("\..\Images\close_16.png", UriKind.Relative))
-            Case ErrorDetails.ErrorSeverity.Info
-                Return New BitmapImage(New Uri("\..\Images\close_b_16.png", UriKind.Relative))
             ' Any other severity gives no image rather than a fallback icon.
             Case Else
                 Return Nothing

@@ -4,15 +4,15 @@ Imports Prinovan.NtfsPermissions
 Public Class ExportOptionsDialog
 
     ''' <summary>
-    ''' The order sets the default (index 0, XLSX) and the index used to restore a saved format.
+    ''' The order sets the default (index 0, Excel2007) and the index used to restore a saved format.
     ''' </summary>
     Private _FormatList As New List(Of ExportFormatVM) From {
-        New ExportFormatVM(ExportSettings.ExportFormat.XLSX),
-        New ExportFormatVM(ExportSettings.ExportFormat.XLS),
+        New ExportFormatVM(ExportSettings.ExportFormat.Excel2007),
+        New ExportFormatVM(ExportSettings.ExportFormat.Excel2003),
         New ExportFormatVM(ExportSettings.ExportFormat.Csv),
         New ExportFormatVM(ExportSettings.ExportFormat.Html),
         New ExportFormatVM(ExportSettings.ExportFormat.HtmlTree),
-        New ExportFormatVM(ExportSettings.ExportFormat.AccessVik)}
+        New ExportFormatVM(ExportSettings.ExportFormat.Ntpr)}
 
     ''' <summary>
     ''' This is both input and output: if set before showing, it pre-fills the dialog; on Export it
@@ -45,9 +45,9 @@ Public Class ExportOptionsDialog
             End If
         Next
 
-        ' AccessVik may be exported with no columns because its column list is disabled. Every
+        ' Ntpr may be exported with no columns because its column list is disabled. Every
         ' other format needs at least one ticked column.
-        If f <> ExportSettings.ExportFormat.AccessVik AndAlso cl.Count = 0 Then
+        If f <> ExportSettings.ExportFormat.Ntpr AndAlso cl.Count = 0 Then
             MessageBox.Show("Please select at least one column to be included in the export", "No Columns Selected", MessageBoxButton.OK, MessageBoxImage.Exclamation)
             Return
         End If
@@ -65,12 +65,12 @@ Public Class ExportOptionsDialog
 
         ' Excel formats take paths-once, wrap, errors and separate members. HtmlTree takes
         ' separate members and the tree options. Other formats leave those settings unset here.
-        If f = ExportSettings.ExportFormat.XLSX OrElse f = ExportSettings.ExportFormat.XLS Then
+        If f = ExportSettings.ExportFormat.Excel2007 OrElse f = ExportSettings.ExportFormat.Excel2003 Then
             'Check for other errors, particularly if show group members on separate sheet was checked
             If SeparateMembersChk.IsChecked.Value Then
                 ' The Account column is the hyperlink to each group's member list, so it must be
                 ' included.
-                If Not cl.Contains(PermissionsColumnType.Account) Then
+                If Not cl.Contains(PermissionsColumnType.PrincipalName) Then
                     MessageBox.Show("When using the option to show members on a separate sheet you must select to include the Account column as this will be used as a hyperlink to view the group members", "Invalid Selection", MessageBoxButton.OK, MessageBoxImage.Exclamation)
                     Return
                 End If
@@ -86,7 +86,7 @@ Public Class ExportOptionsDialog
         End If
 
         ' These three are stored for every format. The column list may be empty only for
-        ' AccessVik.
+        ' Ntpr.
         settings.ResultsOnly = ResultsOnlyChk.IsChecked.Value
         settings.SelectedColumnTypes = cl
         settings.SelectedFormat = f
@@ -109,7 +109,7 @@ Public Class ExportOptionsDialog
         For i = 0 To PermissionsColumn.AllColumns.Keys.Count - 1
             Dim ct = PermissionsColumn.AllColumns.Keys(i)
             Dim bProp As Boolean
-            ' A saved column list is used only if it is non-empty. An empty list, as an AccessVik
+            ' A saved column list is used only if it is non-empty. An empty list, as an Ntpr
             ' export can save, falls back to Core.VisibleColumns.
             If SelectedSettings IsNot Nothing AndAlso SelectedSettings.SelectedColumnTypes.Count <> 0 Then
                 bProp = SelectedSettings.SelectedColumnTypes.Contains(ct)
@@ -125,7 +125,7 @@ Public Class ExportOptionsDialog
 
         ' The saved format is picked after the columns are built. Setting SelectedIndex raises
         ' SelectionChanged, which shows that format's options. If the saved format is not in
-        ' _FormatList, the first entry (XLSX) stays selected.
+        ' _FormatList, the first entry (Excel2007) stays selected.
         If SelectedSettings IsNot Nothing Then
             'Set the previously saved settings
             For i = 0 To _FormatList.Count - 1
@@ -170,11 +170,11 @@ Public Class ExportOptionsDialog
                 ColumnsLbl.Foreground = Media.Brushes.Black
                 DescriptionLbl.Text = "Results are shown in table format in a web page that can be viewed in any web browser"
                 ResultsOnlyChk.Visibility = Visibility.Visible
-            Case ExportSettings.ExportFormat.AccessVik
+            Case ExportSettings.ExportFormat.Ntpr
                 DescriptionLbl.Text = "A file format that can be loaded back into NTFS Permissions Reporter for viewing at a later date or for using with the Compare Reports feature"
                 ColumnsListbox.IsEnabled = False
                 ColumnsLbl.Foreground = Media.Brushes.Gray
-            Case ExportSettings.ExportFormat.XLSX
+            Case ExportSettings.ExportFormat.Excel2007
                 ResultsOnlyChk.Visibility = Visibility.Visible
                 ExcelWrapChk.Visibility = Visibility.Visible
                 SeparateMembersLbl.Text = "Show group members on a separate sheet"
@@ -184,7 +184,7 @@ Public Class ExportOptionsDialog
                 ColumnsListbox.IsEnabled = True
                 ColumnsLbl.Foreground = Media.Brushes.Black
                 DescriptionLbl.Text = "A native Excel XLSX file with results shown in table format"
-            Case ExportSettings.ExportFormat.XLS
+            Case ExportSettings.ExportFormat.Excel2003
                 ResultsOnlyChk.Visibility = Visibility.Visible
                 ExcelWrapChk.Visibility = Visibility.Visible
                 SeparateMembersLbl.Text = "Show group members on a separate sheet"

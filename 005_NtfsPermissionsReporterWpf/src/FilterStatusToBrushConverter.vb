@@ -24,20 +24,20 @@ Public Class FilterStatusToBrushConverter
         ' Brushes members are shared frozen instances, so no new brush is created per call.
         ' The value must be a boxed FilterMatchStatus.
         Select Case DirectCast(value, FilterItem.FilterMatchStatus)
-            Case FilterItem.FilterMatchStatus.Testing
+            Case FilterItem.FilterMatchStatus.CheckingFilter
                 Return Brushes.Blue
-            ' All three no-match states share dark grey: NoMatchSubdir, NoMatch and
-            ' NoMatchSibling.
-            Case FilterItem.FilterMatchStatus.NoMatchSubdir
+            ' All three no-match states share dark grey: ChildMatchesFilter, DoesNotMatchFilter
+            ' and SiblingMatchesFilter.
+            Case FilterItem.FilterMatchStatus.ChildMatchesFilter
                 Return Brushes.DarkGray
-            Case FilterItem.FilterMatchStatus.NoMatch
+            Case FilterItem.FilterMatchStatus.DoesNotMatchFilter
                 Return Brushes.DarkGray
-            ' Match and MatchMember both show in black.
-            Case FilterItem.FilterMatchStatus.Match
+            ' MatchesFilter and ParentGroupMatchesFilter both show in black.
+            Case FilterItem.FilterMatchStatus.MatchesFilter
                 Return Brushes.Black
-            Case FilterItem.FilterMatchStatus.NoMatchSibling
+            Case FilterItem.FilterMatchStatus.SiblingMatchesFilter
                 Return Brushes.DarkGray
-            Case FilterItem.FilterMatchStatus.MatchMember
+            Case FilterItem.FilterMatchStatus.ParentGroupMatchesFilter
                 Return Brushes.Black
             Case Else
                 ' A status without a case shows red, not Nothing, so an unmapped status stands

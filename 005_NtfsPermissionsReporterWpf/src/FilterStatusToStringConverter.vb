@@ -23,19 +23,19 @@ Public Class FilterStatusToStringConverter
         ' These cases mirror FilterStatusToBrushConverter, so a new status needs a case in
         ' both converters. The value must be a boxed FilterMatchStatus.
         Select Case DirectCast(value, FilterItem.FilterMatchStatus)
-            Case FilterItem.FilterMatchStatus.Testing
+            Case FilterItem.FilterMatchStatus.CheckingFilter
                 Return "Checking filter..."
-            Case FilterItem.FilterMatchStatus.NoMatchSubdir
+            Case FilterItem.FilterMatchStatus.ChildMatchesFilter
                 Return "A sub directory beneath this directory matches the current filter"
-            Case FilterItem.FilterMatchStatus.NoMatch
-                ' NoMatch is the only state described as possibly temporary: the entry may
+            Case FilterItem.FilterMatchStatus.DoesNotMatchFilter
+                ' DoesNotMatchFilter is the only state described as possibly temporary: the entry may
                 ' still go once all sub directories have been scanned.
                 Return "This entry does not match the current filter and may be removed once all sub directories have been scanned"
-            Case FilterItem.FilterMatchStatus.Match
+            Case FilterItem.FilterMatchStatus.MatchesFilter
                 Return "This entry matches the current filter"
-            Case FilterItem.FilterMatchStatus.NoMatchSibling
+            Case FilterItem.FilterMatchStatus.SiblingMatchesFilter
                 Return "This entry does not match the current filter but another permissions entry on this directory does"
-            Case FilterItem.FilterMatchStatus.MatchMember
+            Case FilterItem.FilterMatchStatus.ParentGroupMatchesFilter
                 Return "This account is a member of a group that matches the current filter"
             Case Else
                 ' An unmapped status shows no text, while the brush converter shows the same

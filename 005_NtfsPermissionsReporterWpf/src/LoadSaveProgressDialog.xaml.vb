@@ -22,13 +22,13 @@ Public Class LoadSaveProgressDialog
             TitleLbl.Text = "Exporting report to file..."
         End If
 
-        Dim thrExportReport As Threading.Thread = Nothing
+        Dim thrExportReport As System.Threading.Thread = Nothing
 
         If IsLoad Then
-            thrExportReport = New Threading.Thread(AddressOf LoadReport)
+            thrExportReport = New System.Threading.Thread(AddressOf LoadReport)
             thrExportReport.Name = "LOAD_NTPR_THREAD"
         Else
-            thrExportReport = New Threading.Thread(AddressOf ExportReport)
+            thrExportReport = New System.Threading.Thread(AddressOf ExportReport)
             thrExportReport.Name = "EXPORT_REPORT_THREAD"
         End If
         ' A background thread does not keep the process alive if the application exits during a

@@ -23,29 +23,23 @@ Public Class PermissionsNodeTypeToTooltipConverter
         ' The value must be a boxed PermissionsTreeNodeType; a value of another type throws
         ' InvalidCastException.
         Select Case DirectCast(value, PermissionsTreeNode.PermissionsTreeNodeType)
-            ' Folder and NoPermissions set apart folders that inherit permissions from folders
+            ' DirectoryComplete and DirectoryNotInheriting set apart folders that inherit permissions from folders
             ' that do not.
-            Case PermissionsTreeNode.PermissionsTreeNodeType.Folder
+            Case PermissionsTreeNode.PermissionsTreeNodeType.DirectoryComplete
                 Return "Folder inherits permissions"
-            Case PermissionsTreeNode.PermissionsTreeNodeType.Loading
+            Case PermissionsTreeNode.PermissionsTreeNodeType.DirectoryLoading
                 Return "Loading..."
-            Case PermissionsTreeNode.PermissionsTreeNodeType.Allowed
+            Case PermissionsTreeNode.PermissionsTreeNodeType.Allow
                 Return "Allow"
-            Case PermissionsTreeNode.PermissionsTreeNodeType.Denied
+            Case PermissionsTreeNode.PermissionsTreeNodeType.Deny
                 Return "Deny"
-            ' MissingAllow and MissingDeny share the same "Error" tooltip, so the tooltip
-            ' alone cannot tell them apart.
-            Case PermissionsTreeNode.PermissionsTreeNodeType.MissingAllow
-                Return "Error"
-            Case PermissionsTreeNode.PermissionsTreeNodeType.MissingDeny
-                Return "Error"
-            Case PermissionsTreeNode.PermissionsTreeNodeType.NoPermissions
+            Case PermissionsTreeNode.PermissionsTreeNodeType.DirectoryNotInheriting
                 Return "Folder does not inherit permissions"
             Case PermissionsTreeNode.PermissionsTreeNodeType.Computer
                 Return "Computer"
             Case PermissionsTreeNode.PermissionsTreeNodeType.Group
                 Return "Group"
-            Case PermissionsTreeNode.PermissionsTreeNodeType.NotFound
+            Case PermissionsTreeNode.PermissionsTreeNodeType.Unknown
                 Return "Unknown"
             Case PermissionsTreeNode.PermissionsTreeNodeType.User
                 Return "User"

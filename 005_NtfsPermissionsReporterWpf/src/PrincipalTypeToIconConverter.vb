@@ -28,7 +28,7 @@ Public Class PrincipalTypeToIconConverter
                 Return New BitmapImage(New Uri("\..\Images\monitor_16.png", UriKind.Relative))
             Case SecurityPrincipalDetails.PrincipalType.Group
                 Return New BitmapImage(New Uri("\..\Images\group_16.png", UriKind.Relative))
-            Case SecurityPrincipalDetails.PrincipalType.NotFound
+            Case SecurityPrincipalDetails.PrincipalType.Unknown
                 Return New BitmapImage(New Uri("\..\Images\anonymous_help_16.png", UriKind.Relative))
             Case SecurityPrincipalDetails.PrincipalType.User
                 Return New BitmapImage(New Uri("\..\Images\user_16.png", UriKind.Relative))

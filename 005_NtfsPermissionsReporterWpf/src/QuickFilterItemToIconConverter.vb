@@ -25,31 +25,27 @@ Public Class QuickFilterItemToIconConverter
         ' converters. The value must be a boxed QuickFilterType, and a new BitmapImage is
         ' built on every call.
         Select Case DirectCast(value, QuickFilterItem.QuickFilterType)
-            Case QuickFilterItem.QuickFilterType.Inheritance
+            Case QuickFilterItem.QuickFilterType.ExcludeInheritedPermissions
                 Return New BitmapImage(New Uri("\..\Images\folder_unlock_32.png", UriKind.Relative))
-            Case QuickFilterItem.QuickFilterType.Owner
-                Return New BitmapImage(New Uri("\..\Images\home_close_32.png", UriKind.Relative))
-            Case QuickFilterItem.QuickFilterType.User
+            Case QuickFilterItem.QuickFilterType.ExcludeSpecifiedPrincipal
                 Return New BitmapImage(New Uri("\..\Images\user_close_32.png", UriKind.Relative))
-            Case QuickFilterItem.QuickFilterType.UserInherited
+            Case QuickFilterItem.QuickFilterType.DirectoriesWithoutSpecifiedPermission
                 Return New BitmapImage(New Uri("\..\Images\folder_cancel_32.png", UriKind.Relative))
-            Case QuickFilterItem.QuickFilterType.UserInGroup
-                Return New BitmapImage(New Uri("\..\Images\alliance_32.png", UriKind.Relative))
-            Case QuickFilterItem.QuickFilterType.UserAllow
+            Case QuickFilterItem.QuickFilterType.SpecifiedPrincipalExplicitAllowed
                 Return New BitmapImage(New Uri("\..\Images\user_ok_32.png", UriKind.Relative))
-            Case QuickFilterItem.QuickFilterType.UserDeny
+            Case QuickFilterItem.QuickFilterType.SpecifiedPrincipalExplicitDenied
                 Return New BitmapImage(New Uri("\..\Images\user_delete_32.png", UriKind.Relative))
-            Case QuickFilterItem.QuickFilterType.GroupAllow
+            Case QuickFilterItem.QuickFilterType.SpecifiedPrincipalIncludeGroupMembershipAllowed
                 Return New BitmapImage(New Uri("\..\Images\group_ok_32.png", UriKind.Relative))
-            Case QuickFilterItem.QuickFilterType.GroupDeny
+            Case QuickFilterItem.QuickFilterType.SpecifiedPrincipalIncludeGroupMembershipDenied
                 Return New BitmapImage(New Uri("\..\Images\group_delete_32.png", UriKind.Relative))
-            Case QuickFilterItem.QuickFilterType.Anonymous
+            Case QuickFilterItem.QuickFilterType.UnknownPrincipal
                 Return New BitmapImage(New Uri("\..\Images\anon_32.png", UriKind.Relative))
-            ' The two inheritance-control types use application_list icons rather than the
-            ' folder icon used by Inheritance.
-            Case QuickFilterItem.QuickFilterType.ControlInheritanceEnable
+            ' These two use application_list icons rather than the folder icon used by
+            ' ExcludeInheritedPermissions.
+            Case QuickFilterItem.QuickFilterType.ExcludeWhenPermissionsMatchParent
                 Return New BitmapImage(New Uri("\..\Images\application_list_unlock_32.png", UriKind.Relative))
-            Case QuickFilterItem.QuickFilterType.ControlInheritanceDisable
+            Case QuickFilterItem.QuickFilterType.DirectoryNotInheriting
                 Return New BitmapImage(New Uri("\..\Images\application_list_close_32.png", UriKind.Relative))
             Case Else
                 ' A quick filter type without a case shows no icon, so a new type needs a case

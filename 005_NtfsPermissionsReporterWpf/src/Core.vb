@@ -1,0 +1,151 @@
+Imports System.Collections.ObjectModel
+Imports System.IO
+Imports Prinovan.ActiveDirectory
+Imports Prinovan.NtfsPermissions
+
+''' <summary>
+''' The program's state and options, shared by its windows. The options are kept in the registry
+''' by SettingsEditor: LoadSettings reads them at start and SaveSettings writes them back. Core
+''' holds nothing of a WPF type, so that it also runs where WPF does not.
+''' </summary>
+Partial Public Module Core
+
+#Region " State "
+    ''' <summary>
+    ''' True while the program runs from the command line with no window.
+    ''' </summary>
+    Public Silent As Boolean
+    ''' <summary>
+    ''' The root folders of the open report, as the tree shows them.
+    ''' </summary>
+    Public ReportResults As New ObservableCollection(Of PermissionsTreeNode)
+    ''' <summary>
+    ''' The rows of the open report, as the table shows them.
+    ''' </summary>
+    Public ReportResultsTable As New SortableObservableCollection(Of PermissionsTreeNode)
+    Public ErrorList As New ObservableCollection(Of ErrorDetails)
+    Public SettingsForOpenReport As New ReportSettings
+    ''' <summary>
+    ''' The folders offered for a report; the checked ones are reported on.
+    ''' </summary>
+    Public TargetDirectoryList As New SortableObservableCollection(Of CheckableItem)
+    Public RememberedUsernames As New List(Of String)
+    Public VisibleColumns As New List(Of PermissionsColumnType)
+#End Region
+
+#Region " Options "
+    Public ThrottleCpuUsage As Boolean
+    Public AddDriveLettersOnLaunch As Boolean
+    Public ExpandGroupMembersByDefault As Boolean
+    Public CheckForUpdatesOnLaunch As Boolean
+    Public ShowErrorLogOnError As Boolean
+    Public CachePrincipalDetails As Boolean
+    Public NoPermissionColours As Boolean
+    Public DoNotCheckOpenWindowsOnClose As Boolean
+    Public LocalMachineSidLookups As Boolean
+    Public HideExcludedPermissionsFromTree As Boolean
+    Public CacheGroupMembership As Boolean
+    Public AutoExpandRootFolders As Boolean
+    Public EveryoneSidMatchesPrincipalFilter As Boolean
+#End Region
+
+    ''' <summary>
+    ''' Runs once, before Core is first used: the debug log gets its file, and the debug events of
+    ''' the Active Directory library are written to it.
+    ''' </summary>
+    Sub New()
+        Log.LogPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData),
+                                   "Prinovan", "NtfsReporter", "Logs", "Debug.log")
+        AddHandler LogWriter.DebugEventLogged, AddressOf Log.WriteDebugEntry
+    End Sub
+
+    ''' <summary>
+    ''' Reads the options, the visible columns, the target folders and the remembered user names
+    ''' from the registry. With AddDriveLettersOnLaunch, the local drives join the target folders.
+    ''' </summary>
+    Public Sub LoadSettings()
+        ThrottleCpuUsage = SettingsEditor.ThrottleCpu
+        AddDriveLettersOnLaunch = SettingsEditor.AddDriveLettersOnLaunch
+        ExpandGroupMembersByDefault = SettingsEditor.ExpandGroupMembersByDefault
+        CheckForUpdatesOnLaunch = SettingsEditor.CheckForUpdates
+        ShowErrorLogOnError = SettingsEditor.ShowErrorLogOnError
+        CachePrincipalDetails = SettingsEditor.CachePrincipalDetails
+        NoPermissionColours = SettingsEditor.NoPermissionColours
+        DoNotCheckOpenWindowsOnClose = SettingsEditor.DoNotCheckOpenWindowsOnClose
+        LocalMachineSidLookups = SettingsEditor.LocalMachineSidLookup
+        HideExcludedPermissionsFromTree = SettingsEditor.HideExcludedPermissionsFromTree
+        CacheGroupMembership = SettingsEditor.CacheGroupMembership
+        AutoExpandRootFolders = SettingsEditor.AutoExpandRootFolders
+        EveryoneSidMatchesPrincipalFilter = SettingsEditor.EveryoneSidMatchesPrincipalFilter
+
+        ' Earlier versions kept the columns by their header texts. With neither list, every column
+        ' is shown.
+        VisibleColumns = SettingsEditor.VisibleColumns
+        If VisibleColumns.Count = 0 Then
+            VisibleColumns = SettingsEditor.LegacyVisibleColumns.Where(Function(name) PermissionsColumn.LegacyColumnNameMap.ContainsKey(name)).
+                Select(Function(name) PermissionsColumn.LegacyColumnNameMap(name)).ToList
+        End If
+        If VisibleColumns.Count = 0 Then VisibleColumns = PermissionsColumn.AllColumns.Keys.ToList
+
+        RememberedUsernames = SettingsEditor.RememberedUsernames
+
+        TargetDirectoryList.Clear()
+        For Each dirPath In SettingsEditor.TargetDirectories
+            TargetDirectoryList.Add(New CheckableItem With {.DisplayText = dirPath})
+        Next
+        If AddDriveLettersOnLaunch Then
+            For Each drive In DriveInfo.GetDrives.Where(Function(d) d.DriveType = DriveType.Fixed)
+                Dim driveItem As New CheckableItem With {.DisplayText = drive.Name}
+                If Not TargetDirectoryList.Contains(driveItem) Then TargetDirectoryList.Add(driveItem)
+            Next
+        End If
+        TargetDirectoryList.Sort()
+    End Sub
+
+    ''' <summary>
+    ''' Writes the options, the visible columns, the target folders and the remembered user names
+    ''' to the registry.
+    ''' </summary>
+    Public Sub SaveSettings()
+        SettingsEditor.ThrottleCpu = ThrottleCpuUsage
+        SettingsEditor.AddDriveLettersOnLaunch = AddDriveLettersOnLaunch
+        SettingsEditor.ExpandGroupMembersByDefault = ExpandGroupMembersByDefault
+        SettingsEditor.CheckForUpdates = CheckForUpdatesOnLaunch
+        SettingsEditor.ShowErrorLogOnError = ShowErrorLogOnError
+        SettingsEditor.CachePrincipalDetails = CachePrincipalDetails
+        SettingsEditor.NoPermissionColours = NoPermissionColours
+        SettingsEditor.DoNotCheckOpenWindowsOnClose = DoNotCheckOpenWindowsOnClose
+        SettingsEditor.LocalMachineSidLookup = LocalMachineSidLookups
+        SettingsEditor.HideExcludedPermissionsFromTree = HideExcludedPermissionsFromTree
+        SettingsEditor.CacheGroupMembership = CacheGroupMembership
+        SettingsEditor.AutoExpandRootFolders = AutoExpandRootFolders
+        SettingsEditor.EveryoneSidMatchesPrincipalFilter = EveryoneSidMatchesPrincipalFilter
+        SettingsEditor.VisibleColumns = VisibleColumns
+        SettingsEditor.RememberedUsernames = RememberedUsernames
+        SettingsEditor.TargetDirectories = TargetDirectoryList.Select(Function(item) item.DisplayText).ToList
+    End Sub
+
+    ''' <summary>
+    ''' Opens the folder of the debug log in the file browser.
+    ''' </summary>
+    Public Sub OpenLogFileLocation()
+        Dim logFolder As String = Path.GetDirectoryName(Log.LogPath)
+        Directory.CreateDirectory(logFolder)
+        Process.Start(logFolder)
+    End Sub
+
+    ''' <summary>
+    ''' Asks where to save the report settings, then saves them there.
+    ''' </summary>
+    Public Sub SaveReportSettings(Settings As ReportSettings)
+        Throw New NotImplementedException() ' Placeholder: issue 8 (Run a report from the main window) writes it.
+    End Sub
+
+    ''' <summary>
+    ''' Sends the report e-mail with the SMTP settings.
+    ''' </summary>
+    Public Sub SendEmail()
+        Throw New NotImplementedException() ' Placeholder: issue 11 (Command-line run and e-mail) writes it.
+    End Sub
+
+End Module
