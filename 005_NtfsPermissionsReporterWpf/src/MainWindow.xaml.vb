@@ -1,9 +1,15 @@
+Imports Microsoft.Win32
 Imports System.ComponentModel
 Imports System.Windows
+Imports System.IO
 Imports System.Windows.Controls
 Imports System.Windows.Documents
+Imports System.Threading
+Imports System.Windows.Threading
 Imports Prinovan.NtfsPermissions
+Imports Prinovan.WindowsApi
 Imports Infragistics.Windows.Ribbon
+Imports NtfsStandardLibrary
 
 Partial Public Class MainWindow
     Inherits XamRibbonWindow
@@ -24,69 +30,11 @@ Partial Public Class MainWindow
     Private _IgnoreUpdateChkChange As Boolean = False
     Private _LastSplitterHeight As GridLength
 
-    Friend WithEvents DirectoriesGridRow As RowDefinition
-    Friend WithEvents RunningReportPanel As Grid
-    Friend WithEvents StatusLbl As TextBlock
-    Friend WithEvents ProgBar As ProgressBar
-    Friend WithEvents DirectoriesGrid As Grid
-    Friend WithEvents TargetDirectoriesListbox As ListBox
-    Friend WithEvents AddDirectoryButton As Button
-    Friend WithEvents RemoveDirectoryBtn As Button
-    Friend WithEvents ManageDirectoriesBtn As Button
-    Friend WithEvents DirectoriesPanelSplitter As GridSplitter
-    Friend WithEvents ViewReportSettingsLink As Hyperlink
-    Friend WithEvents ResultsViewTreeRadio As RadioButton
-    Friend WithEvents ResultsViewTableRadio As RadioButton
-    Friend WithEvents ManageColumnsLink As Hyperlink
-    Friend WithEvents ErrorLogGridRow As RowDefinition
-    Friend WithEvents ResultsTableGrid As Grid
-    Friend WithEvents ResultsListView As ListView
-    Friend WithEvents TableOpenInExplorerMenuItem As MenuItem
-    Friend WithEvents TableOpenExplorerPropertiesMenuItem As MenuItem
-    Friend WithEvents TableAddToDirListMenuItem As MenuItem
-    Friend WithEvents TableCopyPathMenuitem As MenuItem
-    Friend WithEvents TableCopyAccountNameMenuitem As MenuItem
-    Friend WithEvents TableCopyAccountSidMenuitem As MenuItem
-    Friend WithEvents TableSelectColumnsMenuitem As MenuItem
-    Friend WithEvents PathColumn As GridViewColumn
-    Friend WithEvents ResultsTreeGrid As Grid
-    Friend WithEvents ResultsTree As TreeView
-    Friend WithEvents ResultsTreeContextMenu As ContextMenu
-    Friend WithEvents OpenInExplorerMenuItem As MenuItem
-    Friend WithEvents OpenExplorerPropertiesMenuItem As MenuItem
-    Friend WithEvents AddToDirListMenuItem As MenuItem
-    Friend WithEvents CopyPathMenuItem As MenuItem
-    Friend WithEvents CopyAccountNameMenuItem As MenuItem
-    Friend WithEvents CopyAccountSidMenuItem As MenuItem
-    Friend WithEvents TreeExportNtprFromHereMenuItem As MenuItem
-    Friend WithEvents ExpandAllSubMenuItem As MenuItem
-    Friend WithEvents CollapseAllSubMenuItem As MenuItem
-    Friend WithEvents DetailsTabControl As TabControl
-    Friend WithEvents DirectoryTab As TabItem
-    Friend WithEvents SelectedPathBox As TextBox
-    Friend WithEvents OwnerLbl As TextBlock
-    Friend WithEvents SubDirectoriesListView As ListView
-    Friend WithEvents TreeNameCol As GridViewColumn
-    Friend WithEvents TreeTypeCol As GridViewColumn
-    Friend WithEvents PermissionsTab As TabItem
-    Friend WithEvents SelectedPermissionsPathBox As TextBox
-    Friend WithEvents SimplePermissionsRadio As RadioButton
-    Friend WithEvents AdvancedPermissionsRadio As RadioButton
-    Friend WithEvents SimplePermissionsListView As ListView
-    Friend WithEvents AdvancedPermissionsListView As ListView
-    Friend WithEvents ErrorLogSplitter As GridSplitter
-    Friend WithEvents ErrorExpander As Expander
-    Friend WithEvents ErrorLogHeaderLbl As TextBlock
-    Friend WithEvents SaveErrorLogBtn As Button
-    Friend WithEvents ErrorLogBox As ListView
-    Friend WithEvents ErrorLogCopyFullDetailsMenuItem As MenuItem
-    Friend WithEvents ErrorLogCopyDetailsMenuItem As MenuItem
-    Friend WithEvents ErrorLogCopyPathMenuItem As MenuItem
 #End Region
 
     ''' <summary>
-    ''' The named controls declared above stay Nothing until InitializeComponent returns, so nothing
-    ''' may touch them before this call.
+    ''' The named controls (fields that the XAML compiler generates) stay Nothing until
+    ''' InitializeComponent returns, so nothing may touch them before this call.
     ''' </summary>
     Public Sub New()
         InitializeComponent()
@@ -109,27 +57,768 @@ Partial Public Class MainWindow
                 ' that is left out has no entry, so indexing the map with it throws
                 ' KeyNotFoundException.
                 _UiColumnElements = New Dictionary(Of PermissionsColumnType, GridViewColumn) From {
-                    {PermissionsColumnType.Path, FindResource("PathCol")},
-                    {PermissionsColumnType.PathRelative, FindResource("RelativePathCol")},
-                    {PermissionsColumnType.AccountTypeName, FindResource("AccountTypeCol")},
-                    {PermissionsColumnType.AccountName, FindResource("AccountCol")},
-                    {PermissionsColumnType.AccountDisplayName, FindResource("DisplayNameCol")},
-                    {PermissionsColumnType.AccountDescription, FindResource("DescriptionCol")},
-                    {PermissionsColumnType.AccountGroupScope, FindResource("GroupScopeCol")},
-                    {PermissionsColumnType.AccountFromGroup, FindResource("FromGroupCol")},
-                    {PermissionsColumnType.AccountType, FindResource("TypeCol")},
-                    {PermissionsColumnType.OwnerName, FindResource("OwnerCol")},
-                    {PermissionsColumnType.PermissionSimple, FindResource("PermissionSimpleCol")},
-                    {PermissionsColumnType.PermissionApplyTo, FindResource("ApplyToCol")},
-                    {PermissionsColumnType.PermissionInherited, FindResource("InheritedCol")},
-                    {PermissionsColumnType.AccountSid, FindResource("SidCol")},
-                    {PermissionsColumnType.PermissionAdvanced, FindResource("PermissionAdvancedCol")}
+                    {PermissionsColumnType.FullPath, FindResource("PathCol")},
+                    {PermissionsColumnType.RelativePath, FindResource("RelativePathCol")},
+                    {PermissionsColumnType.PrincipalType, FindResource("AccountTypeCol")},
+                    {PermissionsColumnType.PrincipalName, FindResource("AccountCol")},
+                    {PermissionsColumnType.PrincipalDisplayName, FindResource("DisplayNameCol")},
+                    {PermissionsColumnType.PrincipalDescription, FindResource("DescriptionCol")},
+                    {PermissionsColumnType.PrincipalGroupScope, FindResource("GroupScopeCol")},
+                    {PermissionsColumnType.FromGroup, FindResource("FromGroupCol")},
+                    {PermissionsColumnType.AllowOrDeny, FindResource("TypeCol")},
+                    {PermissionsColumnType.Owner, FindResource("OwnerCol")},
+                    {PermissionsColumnType.SimplePermissions, FindResource("PermissionSimpleCol")},
+                    {PermissionsColumnType.ApplyTo, FindResource("ApplyToCol")},
+                    {PermissionsColumnType.IsInherited, FindResource("InheritedCol")},
+                    {PermissionsColumnType.PrincipalSid, FindResource("SidCol")},
+                    {PermissionsColumnType.AdvancedPermissions, FindResource("PermissionAdvancedCol")}
                 }
             End If
             Return _UiColumnElements
         End Get
     End Property
 #End Region
+#End Region
+
+
+
+#Region "Private fields"
+
+
+#End Region
+
+
+#Region "Ribbon - Report"
+
+    ''' <summary>
+    ''' Enables/disables options related to group members
+    ''' </summary>
+    Private Sub GetGroupMembersRibbonChk_Unchecked(sender As Object, e As RoutedEventArgs) Handles GetGroupMembersRibbonChk.Unchecked
+        ' Primary and nested group member options depend on group members, so both are cleared
+        ' with it. IsLoaded prevents this from overwriting their initial state while the window is
+        ' still being set up.
+        If Me.IsLoaded Then
+            GetPrimaryGroupMembersRibbonChk.IsChecked = False
+            GetNestedGroupMembersRibbonChk.IsChecked = False
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Loads saved settings from file
+    ''' </summary>
+    Private Sub LoadReportSettingsRibbonBtn_Click(sender As Object, e As RoutedEventArgs) Handles LoadReportSettingsRibbonBtn.Click
+        PromptLoadReportSettings()
+    End Sub
+
+    ''' <summary>
+    ''' Saves settings to file
+    ''' </summary>
+    Private Sub SaveReportSettingsRibbonBtn_Click(sender As Object, e As RoutedEventArgs) Handles SaveReportSettingsRibbonBtn.Click
+        PromptSaveReportSettings()
+    End Sub
+
+    ''' <summary>
+    ''' Cancels the running report
+    ''' </summary>
+    Private Sub CancelReportRibbonBtn_Click(sender As Object, e As RoutedEventArgs) Handles CancelReportRibbonBtn.Click
+        ' This only sets a shared flag that the running report checks, so the report stops at its
+        ' next check rather than at once. The button is disabled so cancel cannot be requested
+        ' twice, and the status text stays until the report ends.
+        PermissionsReporter.Cancelled = True
+        CancelReportRibbonBtn.IsEnabled = False
+        StatusLbl.Text = "Cancelling..."
+
+    End Sub
+
+    ''' <summary>
+    ''' Exports report to file
+    ''' </summary>
+    Private Sub ExportReportRibbonBtn_Click(sender As Object, e As RoutedEventArgs) Handles ExportReportRibbonBtn.Click
+        ExportReportToFile()
+    End Sub
+
+    ''' <summary>
+    ''' Exports the current permissions report to file
+    ''' </summary>
+    Private Sub ExportReportToFile()
+        If ReportIsRunning Then
+            MessageBox.Show("Please wait for the report to finish running",
+                            "Report Running", MessageBoxButton.OK, MessageBoxImage.Exclamation)
+            Exit Sub
+        End If
+
+        If ReportResultsTable.Count = 0 Then
+            MessageBox.Show("Please run a report that returns at least one result before attempting to use " &
+                            "this feature", "No Results Found",
+                            MessageBoxButton.OK, MessageBoxImage.Exclamation)
+            Exit Sub
+        End If
+
+        Try
+            Dim exportOptions As New ExportOptionsDialog
+            'Configure report options
+            exportOptions.ReportIncludesMembers = SettingsForOpenReport.ExpandGroups
+
+            'Abort if escape is pressed
+            If Not exportOptions.ShowDialog.GetValueOrDefault Then Exit Sub
+
+
+            Dim saveDialog As New SaveFileDialog
+            'Configure the save dialog
+            saveDialog.FileName = "NTFS Permissions Report"
+
+            ' Each format gets its own file filter. A format not listed here leaves the filter
+            ' empty.
+            If exportOptions.SelectedSettings.SelectedFormat = ExportSettings.ExportFormat.Csv Then
+                saveDialog.Filter = "CSV Files (*.csv)|*.csv"
+
+            ElseIf exportOptions.SelectedSettings.SelectedFormat = ExportSettings.ExportFormat.Html OrElse
+                exportOptions.SelectedSettings.SelectedFormat = ExportSettings.ExportFormat.HtmlTree Then
+                saveDialog.Filter = "HTML Files (*.html)|*.html"
+
+            ElseIf exportOptions.SelectedSettings.SelectedFormat = ExportSettings.ExportFormat.Excel2007 Then
+                saveDialog.Filter = "Excel Files (*.xlsx)|*.xlsx"
+
+            ElseIf exportOptions.SelectedSettings.SelectedFormat = ExportSettings.ExportFormat.Excel2003 Then
+                saveDialog.Filter = "Excel 97-2003 Files (*.xls)|*.xls"
+
+            ElseIf exportOptions.SelectedSettings.SelectedFormat = ExportSettings.ExportFormat.Ntpr Then
+                saveDialog.Filter = "NTFS Permissions Reports (*.ntpr)|*.ntpr"
+            End If
+
+            'Show the dialog
+            If saveDialog.ShowDialog = False Then Exit Sub
+
+            'Pass the file path and options to the export dialog
+            Dim exportProgressDialog As New LoadSaveProgressDialog With
+                {
+                    .FilePath = saveDialog.FileName,
+                    .ExportOptions = exportOptions.SelectedSettings,
+                    .ExcludeDisabledAccounts = SettingsForOpenReport.ExcludeDisabled,
+                    .ExcludeUnresolvable = SettingsForOpenReport.ExcludeUnresolvable
+                }
+            exportProgressDialog.ShowDialog()
+        Catch ex As Exception
+            ' ToString includes the stack trace, unlike the other error messages in this window.
+            MessageBox.Show("Error exporting results to file: " & ex.ToString,
+                            "Error Exporting Results", MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+
+    End Sub
+
+    ''' <summary>
+    ''' Loads a previously saved report
+    ''' </summary>
+    Private Sub LoadReportRibbonBtn_Click(sender As Object, e As RoutedEventArgs) Handles LoadReportRibbonBtn.Click
+        LoadReportFile()
+    End Sub
+
+    ''' <summary>
+    ''' Loads the report from disk
+    ''' </summary>
+    Private Sub LoadReportFile()
+        Try
+            ' Loading replaces the results in the window, so a running report must finish first.
+            If ReportIsRunning Then
+                MessageBox.Show("Please wait for the current report to finish",
+                                "Report Running", MessageBoxButton.OK, MessageBoxImage.Exclamation)
+                Exit Sub
+            Else
+                Dim openFileDialog As New OpenFileDialog With
+                    {
+                        .Filter = "NTFS Permissions Report Files (*.ntpr)|*.ntpr"
+                    }
+
+                If openFileDialog.ShowDialog = True Then
+                    'Load the open report on a seperate thread
+                    Dim loadReportProgress As New LoadSaveProgressDialog With
+                        {
+                            .IsLoad = True,
+                            .FilePath = openFileDialog.FileName
+                        }
+
+                    ' The window is only updated when the progress dialog reports success.
+                    ' ReportLoaded runs after the results are in place.
+                    If loadReportProgress.ShowDialog = True Then
+                        LoadReportToWindow(loadReportProgress.Report)
+                        ReportLoaded()
+                    End If
+
+                End If
+            End If
+        Catch ex As Exception
+            MessageBox.Show("The following error was encountered whilst attempting to load the report: " & ex.Message,
+                            "Error Loading Report", MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Launches the report comparison window
+    ''' </summary>
+    Private Sub CompareReportsRibbonBtn_Click(sender As Object, e As RoutedEventArgs) Handles CompareReportsRibbonBtn.Click
+        ' Comparison is refused in the free edition before any dialog opens.
+        If Activation.IsFreeEdition Then
+            MessageBox.Show("The report comparison feature is only available in the Standard Edition " &
+                            "of NTFS Permissions Reporter",
+                            "Standard Edition Feature", MessageBoxButton.OK, MessageBoxImage.Information)
+            Exit Sub
+        End If
+
+        Dim selectionDialog As New ComparisonSelectionDialog
+        ' The dialog may offer the main window's results as the later report only when there is at
+        ' least one result.
+        selectionDialog.ReportLoadedInMainWindow = ReportResultsTable.Count <> 0
+
+        If selectionDialog.ShowDialog = True Then
+            Dim initialReport As NtprFile = selectionDialog.InitialReport
+            Dim laterReport As NtprFile = Nothing
+
+            ' Wraps the results in memory as if they were a saved file. DateExported is the time
+            ' of the comparison, not when the report was run.
+            If selectionDialog.UseLoadedReport Then
+                'Use main window results
+                laterReport = New NtprFile With
+                {
+                    .DateExported = Now(),
+                    .Settings = SettingsForOpenReport,
+                    .Results = ReportResults
+                }
+            Else
+                laterReport = selectionDialog.LaterReport
+            End If
+
+            'Let the user choose the comparison options
+            Dim compareOptions As New CompareOptionsDialog With
+            {
+                .InitialReport = initialReport,
+                .LaterReport = laterReport
+            }
+
+            ' ShowDialog returns a nullable Boolean, and Nothing counts as False here.
+            If compareOptions.ShowDialog Then
+
+                Dim compareWindow As New ComparisonWindow With
+                    {
+                        .InitialReportRootNodes = compareOptions.InitialRoot,
+                        .LaterReportRootNodes = compareOptions.LaterRoot,
+                        .ChangesOnly = compareOptions.OnlyShowDifferences,
+                        .CompareByAccountName = compareOptions.CompareByAccountName,
+                        .IgnoreServerNamesInUncPaths = compareOptions.IgnoreServerNames,
+                        .InitialReportSettings = initialReport.Settings,
+                        .LaterReportSettings = laterReport.Settings
+                    }
+
+                'Release these memory resources
+                initialReport = Nothing
+                laterReport = Nothing
+                compareOptions.InitialReport = Nothing
+                compareOptions.LaterReport = Nothing
+
+                compareWindow.ShowDialog()
+            End If
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Toggles listbox item checkboxes on/off when the user double-clicks on the row
+    ''' </summary>
+    Private Sub TargetDirectoriesListbox_MouseDoubleClick(sender As Object, e As Input.MouseButtonEventArgs)
+        'Only fire if the user has double-clicked on a row (not a scrollbar)
+        If e.OriginalSource.GetType IsNot GetType(Microsoft.Windows.Themes.ScrollChrome) Then
+            'Just to be safe
+            If TargetDirectoriesListbox.SelectedItem IsNot Nothing Then
+                ' The cast throws if the list holds anything other than CheckableItem.
+                With CType(TargetDirectoriesListbox.SelectedItem, CheckableItem)
+                    .Checked = Not .Checked
+                End With
+            End If
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Configures the context menu when it is opened
+    ''' </summary>
+    Private Sub ResultsTreeContextMenu_Opened(sender As Object, e As RoutedEventArgs)
+        Try
+            ' With no selection, every menu entry is disabled. Only exact MenuItem entries are
+            ' touched, so separators and MenuItem subclasses are skipped.
+            If ResultsTree.SelectedItem Is Nothing Then
+                'Just disable everything on the menu
+                For Each menuEntry In ResultsTreeContextMenu.Items
+                    If menuEntry.GetType Is GetType(MenuItem) Then
+                        CType(menuEntry, MenuItem).IsEnabled = False
+                    End If
+                Next
+                Exit Sub
+            Else
+                'Enable all menu items
+                For Each menuEntry In ResultsTreeContextMenu.Items
+                    If menuEntry.GetType Is GetType(MenuItem) Then
+                        CType(menuEntry, MenuItem).IsEnabled = True
+                    End If
+                Next
+            End If
+
+            Dim selectedItem As PermissionsTreeNode = CType(ResultsTree.SelectedItem, PermissionsTreeNode)
+
+            ' Copying an account name or SID only makes sense on a node that holds permissions.
+            If selectedItem.IsPermissionsNode Then
+                CopyAccountNameMenuItem.IsEnabled = True
+                CopyAccountSidMenuItem.IsEnabled = True
+            Else
+                CopyAccountNameMenuItem.IsEnabled = False
+                CopyAccountSidMenuItem.IsEnabled = False
+            End If
+        Catch ex As Exception
+            ' Errors are only logged, so opening the menu never shows a message box.
+            Log.WriteDebugEntry("Error setting up context menu: " & ex.Message)
+        End Try
+    End Sub
+
+#End Region
+
+#Region "AppMenu"
+
+    ''' <summary>
+    ''' This has no Handles clause and is wired from the markup. It shares LoadReportFile with the
+    ''' ribbon button.
+    ''' </summary>
+    Private Sub LoadReportAppMenuBtn_Click(sender As Object, e As RoutedEventArgs)
+        LoadReportFile()
+    End Sub
+
+    ''' <summary>
+    ''' This has no Handles clause and is wired from the markup. It shares ExportReportToFile with
+    ''' the ribbon button.
+    ''' </summary>
+    Private Sub ExportReportAppMenuBtn_Click(sender As Object, e As RoutedEventArgs)
+        ExportReportToFile()
+    End Sub
+
+#End Region
+
+#Region "About Window and updates"
+
+    Private Sub AboutBtn_Click(sender As Object, e As RoutedEventArgs) Handles AboutBtn.Click
+        Dim window As New AboutWindow
+        ' Shown modeless, so the main window stays usable.
+        window.Show()
+    End Sub
+
+    Private Sub CheckForUpdatesBtn_Click(sender As Object, e As RoutedEventArgs) Handles CheckForUpdatesBtn.Click
+        CheckForUpdates(False)
+    End Sub
+
+    Private Sub ConfigProxyBtn_Click(sender As Object, e As RoutedEventArgs) Handles ConfigProxyBtn.Click
+        Try
+            Prinovan.Updater.UpdateManager.ShowProxySettingsDialog()
+        Catch ex As Exception
+            MessageBox.Show("Error showing proxy settings window: " & ex.Message,
+                         "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+    End Sub
+
+    Private Sub CheckForUpdatesOnLaunchChk_Checked(sender As Object, e As RoutedEventArgs) Handles CheckForUpdatesOnLaunchChk.Checked
+        ' IsLoaded skips the initial state applied while the window is built. The registry value
+        ' is written before the in-memory flag, so if the write throws, CheckForUpdatesOnLaunch
+        ' keeps its old value.
+        If Me.IsLoaded AndAlso _IgnoreUpdateChkChange = False Then
+            Try
+                SettingsEditor.CheckForUpdates = True
+                CheckForUpdatesOnLaunch = True
+            Catch ex As Exception
+                MessageBox.Show("Error setting CheckForUpdates registry value: " & ex.Message,
+                             "Error Setting Registry Value", MessageBoxButton.OK, MessageBoxImage.Error)
+            End Try
+        End If
+    End Sub
+
+    Private Sub RefreshUpdateCheckbox()
+        ' The flag must be raised before IsChecked is set. The Checked and Unchecked handlers run
+        ' during that assignment, and the flag stops them from writing a value that only came from
+        ' the setting.
+        _IgnoreUpdateChkChange = True
+        CheckForUpdatesOnLaunchChk.IsChecked = CheckForUpdatesOnLaunch
+        _IgnoreUpdateChkChange = False
+    End Sub
+
+    Private Sub CheckForUpdatesOnLaunchChk_Unchecked(sender As Object, e As RoutedEventArgs) Handles CheckForUpdatesOnLaunchChk.Unchecked
+        ' Same guards as the Checked handler. The registry value is written first, and the
+        ' in-memory flag changes only if that write succeeds.
+        If Me.IsLoaded AndAlso _IgnoreUpdateChkChange = False Then
+            Try
+                SettingsEditor.CheckForUpdates = False
+                CheckForUpdatesOnLaunch = False
+            Catch ex As Exception
+                MessageBox.Show("Error setting CheckForUpdates registry value: " & ex.Message,
+                             "Error Setting Registry Value", MessageBoxButton.OK, MessageBoxImage.Error)
+            End Try
+        End If
+
+    End Sub
+
+#End Region
+
+#Region "Command line"
+
+    Private Sub CreateCmdLineBtn_Click(sender As Object, e As RoutedEventArgs) Handles CreateCmdLineBtn.Click
+        Dim window As New EditCmdConfigWindow
+        window.Show()
+    End Sub
+
+    Private Sub EditCmdLineBtn_Click(sender As Object, e As RoutedEventArgs) Handles EditCmdLineBtn.Click
+        Try
+            Dim openFileDlg As New OpenFileDialog With
+            {
+                .Filter = "XML Files (*.xml)|*.xml"
+            }
+
+            If openFileDlg.ShowDialog Then
+                Dim configFile As NtfsStandardLibrary.CommandLineConfigFile
+                ' If the file cannot be read, the catch below reports it and no editor window
+                ' opens.
+                configFile = NtfsStandardLibrary.CommandLineConfigFile.LoadFromFile(openFileDlg.FileName)
+
+                Dim window As New EditCmdConfigWindow With
+                {
+                    .CurrentConfig = configFile
+                }
+                ' Modeless, so several config editors can be open at once.
+                window.Show()
+
+            End If
+        Catch ex As Exception
+            MessageBox.Show("Error loading config file: " & ex.Message, "Error Loading File", MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+    End Sub
+
+    Private Sub CmdLineHelpBtn_Click(sender As Object, e As RoutedEventArgs) Handles CmdLineHelpBtn.Click
+        Dim window As New CommandLineHelpWindow
+        window.Show()
+    End Sub
+
+    ''' <summary>
+    ''' Exports only the selected node and everything below it, always in the ntpr format, with that
+    ''' node as the root.
+    ''' </summary>
+    Private Sub TreeExportNtprFromHereMenuItem_Click(sender As Object, e As RoutedEventArgs)
+        Try
+            If ResultsTree.SelectedItem IsNot Nothing Then
+                If ReportIsRunning Then
+                    MessageBox.Show("Please wait for the report to finish running",
+                                "Report Running", MessageBoxButton.OK, MessageBoxImage.Exclamation)
+                    Exit Sub
+                End If
+
+                Dim saveDialog As New SaveFileDialog With
+                    {
+                        .FileName = "NTFS Permissions Report",
+                        .Filter = "NTFS Permissions Reports (*.ntpr)|*.ntpr"
+                    }
+
+                If saveDialog.ShowDialog = True Then
+                    Dim exporter As New LoadSaveProgressDialog With
+                    {
+                        .FilePath = saveDialog.FileName,
+                        .ExportOptions = New ExportSettings With {.SelectedFormat = ExportSettings.ExportFormat.Ntpr},
+                        .ExportManualRoot = CType(ResultsTree.SelectedItem, PermissionsTreeNode)
+                    }
+                    exporter.ShowDialog()
+                End If
+            End If
+        Catch ex As Exception
+            MessageBox.Show("Error configuring export: " & ex.Message, "Error Exporting", MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+    End Sub
+
+#End Region
+
+#Region "Activation"
+
+    Private Sub ActivateBtn_Click(sender As Object, e As RoutedEventArgs) Handles ActivateBtn.Click
+        ActivateProduct()
+    End Sub
+
+    Private Sub ActivateAppMenuBtn_Click(sender As Object, e As RoutedEventArgs)
+        ActivateProduct()
+    End Sub
+
+    Private Sub ActivateProduct()
+        Try
+            ' The product key is only requested while the free edition is active.
+            If Activation.IsFreeEdition = False Then
+                MessageBox.Show(Me, "You are already using the Standard Edition of NTFS Permissions Reporter and " &
+                                "do not need to enter a product key again. ",
+                                "Already Activated", MessageBoxButton.OK, MessageBoxImage.Information)
+            Else
+                Dim window As New ActivationWindow
+                ' True only after a successful activation. The edition checks in this window are
+                ' not refreshed, hence the restart message.
+                If window.ShowDialog = True Then
+                    MessageBox.Show(Me, "Activation successful. Thank you for purchasing the Standard Edition!" & vbNewLine &
+                                    vbNewLine & "Please restart the application for the changes to take effect",
+                                    "Activation Successful",
+                                    MessageBoxButton.OK, MessageBoxImage.Information)
+                End If
+            End If
+        Catch ex As Exception
+            MessageBox.Show(Me, "Error encountering during activation: " & ex.Message,
+                            "Error Activating", MessageBoxButton.OK, MessageBoxImage.Warning)
+        End Try
+    End Sub
+
+    Private Sub PurchaseBtn_Click(sender As Object, e As RoutedEventArgs)
+        Try
+            ' The URL is opened through the shell, which uses the default browser. If that fails,
+            ' the message shows the address so it can be opened by hand.
+            Process.Start("http://www.vendor.example/Software/NtfsReports/Purchase.html")
+        Catch ex As Exception
+            MessageBox.Show(Me, "Error launching browser: " & ex.Message & vbNewLine & vbNewLine &
+                            "Please manually browse to http://www.vendor.example/Software/NtfsReports/Purchase.html",
+                                  "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+    End Sub
+
+#End Region
+
+#Region "Window"
+
+    ''' <summary>
+    ''' Loads the settings when the window opens, shows the update option and, when it is asked for,
+    ''' checks for updates.
+    ''' </summary>
+    Private Sub MainWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        Try
+            Core.LoadSettings()
+        Catch ex As Exception
+            MessageBox.Show("Error loading settings: " & ex.Message, "Error Loading Settings", MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+        RefreshUpdateCheckbox()
+        If CheckForUpdatesOnLaunch Then CheckForUpdates(True)
+    End Sub
+
+    ''' <summary>
+    ''' Other windows of the program that are still open are listed first, unless
+    ''' DoNotCheckOpenWindowsOnClose is set: they close with it, or the program stays open. The
+    ''' settings are saved as the program closes.
+    ''' </summary>
+    Private Sub MainWindow_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
+        If Not DoNotCheckOpenWindowsOnClose Then
+            Dim openWindows As List(Of NativeWindow) = NativeWindow.GetProcessWindows(New Interop.WindowInteropHelper(Me).Handle)
+            If openWindows.Count > 0 Then
+                Dim dialog As New WindowsStillOpenDialog With {.Owner = Me, .WindowList = openWindows}
+                If Not dialog.ShowDialog Then
+                    e.Cancel = True
+                    Exit Sub
+                End If
+                DoNotCheckOpenWindowsOnClose = dialog.NoFuturePromptChk.IsChecked.GetValueOrDefault
+                For Each openWindow In openWindows
+                    openWindow.Close()
+                Next
+            End If
+        End If
+
+        Try
+            Core.SaveSettings()
+        Catch ex As Exception
+            MessageBox.Show("Error saving settings: " & ex.Message, "Error Saving Settings", MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+    End Sub
+
+    Private Sub OnMinimize(sender As Object, e As RoutedEventArgs)
+        WindowState = WindowState.Minimized
+    End Sub
+
+    Private Sub OnMaximize(sender As Object, e As RoutedEventArgs)
+        WindowState = If(WindowState = WindowState.Maximized, WindowState.Normal, WindowState.Maximized)
+    End Sub
+
+    Private Sub OnClose(sender As Object, e As RoutedEventArgs)
+        Close()
+    End Sub
+
+    ''' <summary>
+    ''' The application menu's Exit button.
+    ''' </summary>
+    Private Sub OnCloseClick(sender As Object, e As RoutedEventArgs)
+        Close()
+    End Sub
+
+    Private Sub AppMenuOptionsBtn_Click(sender As Object, e As RoutedEventArgs)
+        Dim window As New OptionsWindow With {.Owner = Me}
+        ' The options window can change the update option that the ribbon's check box shows.
+        If window.ShowDialog Then RefreshUpdateCheckbox()
+    End Sub
+
+    Private Sub FeedbackBtn_Click(sender As Object, e As RoutedEventArgs) Handles FeedbackBtn.Click
+        Try
+            ' Opens a new message in the default e-mail program.
+            Process.Start("mailto:support@vendor.example?subject=NTFS Permissions Reporter")
+        Catch ex As Exception
+            MessageBox.Show(Me, "Error launching e-mail program: " & ex.Message & vbNewLine & vbNewLine &
+                            "Please send your feedback to support@vendor.example",
+                            "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Checks for a newer version through the update service. A silent check, the one at launch,
+    ''' reports no errors.
+    ''' </summary>
+    Private Sub CheckForUpdates(Silent As Boolean)
+        Try
+            Prinovan.Updater.UpdateManager.CheckForUpdates(Silent)
+        Catch ex As Exception
+            If Not Silent Then
+                MessageBox.Show("Error checking for updates: " & ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+            End If
+        End Try
+    End Sub
+
+#End Region
+
+#Region "Error log"
+
+    ''' <summary>
+    ''' The splitter above the error log shows only while the log is open.
+    ''' </summary>
+    Private Sub ErrorExpander_Expanded(sender As Object, e As RoutedEventArgs) Handles ErrorExpander.Expanded
+        ErrorLogSplitter.Visibility = Visibility.Visible
+        RefreshErrorLogHeader()
+    End Sub
+
+    Private Sub ErrorExpander_Collapsed(sender As Object, e As RoutedEventArgs) Handles ErrorExpander.Collapsed
+        ErrorLogSplitter.Visibility = Visibility.Collapsed
+        RefreshErrorLogHeader()
+    End Sub
+
+    ''' <summary>
+    ''' The error log's header tells what a click on it does and how many errors the log holds.
+    ''' </summary>
+    Private Sub RefreshErrorLogHeader()
+        ErrorLogHeaderLbl.Text = If(ErrorExpander.IsExpanded, "Hide", "Show") & " Error Log (" & ErrorList.Count & ")"
+    End Sub
+
+#End Region
+
+#Region "Placeholders: issue 8 (Run a report from the main window)"
+    ' Placeholders: issue 8 (Run a report from the main window) fills each member of this region.
+
+    Private ReportIsRunning As Boolean
+
+    Private Sub PromptLoadReportSettings()
+    End Sub
+
+    Private Sub PromptSaveReportSettings()
+    End Sub
+
+    Private Sub OnRunReportClick(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub SetCredentials_Click(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub OnSetFilterClick(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub OnGetGroupMembersClick(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub OnGetNestedGroupMembersClick(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub OnGetPrimaryGroupMembersClick(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub OnGetOwnersClick(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub OnGetAccountDetailsClick(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub OnSetExcludedFoldersClick(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub OnSetExcludedAccountsClick(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub OnShowSettingsClick(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub ViewResultsAsTree(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub ViewResultsAsTable(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub OnShowSelectColumns(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub ContextMenu_OpenInExplorer(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub ContextMenu_OpenInExplorerProperties(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub ContextMenu_AddToDirList(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub ContextMenu_CopyPath(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub ContextMenu_CopyAccountName(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub ContextMenu_CopyAccountSid(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub ContextMenu_SelectDirectoriesColumns(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub ContextMenu_CopyErrorDetails(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub ContextMenu_CopyErrorPath(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub OpenInExplorerMenuItem_Click(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub OpenExplorerPropertiesMenuItem_Click(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub AddToDirListMenuItem_Click(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub CopyPathMenuItem_Click(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub CopyAccountNameMenuItem_Click(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub CopyAccountSidMenuItem_Click(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub ExpandAllSubMenuItem_Click(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub CollapseAllSubMenuItem_Click(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub Node_MouseRightButtonDown(sender As Object, e As Input.MouseButtonEventArgs)
+    End Sub
+
+#End Region
+
+#Region "Placeholders: issue 9 (Load and export reports)"
+    ' Placeholders: issue 9 (Load and export reports) fills each member of this region.
+
+    Private Sub LoadReportToWindow(Report As NtprFile)
+    End Sub
+
+    Private Sub ReportLoaded()
+    End Sub
+
 #End Region
 
 End Class
