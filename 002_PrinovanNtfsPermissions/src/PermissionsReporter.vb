@@ -432,13 +432,13 @@ Public Class PermissionsReporter
 
     ''' <summary>
     ''' Puts the options back to their defaults between report runs. It clears only the principal
-    ''' and group member caches; domain details, primary group members and each instance's built-in
-    ''' cache are kept.
+    ''' and group member caches; domain details and each instance's built-in cache are kept.
     ''' </summary>
     Public Shared Sub Reset()
         Settings = New ReportSettings
         PrincipalDetailsCache.Clear()
         GroupMemberCache.Clear()
+        PrimaryGroupMemberCache.Clear()
         AutoExpandGroups = False
         Cancelled = False
     End Sub
@@ -560,7 +560,7 @@ Public Class PermissionsReporter
                         FilterItemResult = True
                     End If
                 ElseIf Child.TargetProperty.Type = FilterTargetProperty.TargetPropertyType.DirectoryFullPermissionsList Then
-                    If (Child.Value.Options And FilterValue.ValueOption.ExpandGroupMembership) = FilterValue.ValueOption.ExpandGroupMembership Then
+                    If (Child.Value.Options And FilterValue.ValueOption.ExpandNestedGroupMembership) = FilterValue.ValueOption.ExpandNestedGroupMembership Then
                         FilterItemResult = True
                     End If
                 End If
@@ -1588,7 +1588,7 @@ Public Class PermissionsReporter
             ' when this machine cannot see them.
             DomainDetails = NativeNetwork.GetDomainControllerFromNetbiosDomainName(NetBiosDomainName, _ServerHostingShare)
             'This default flag contact type may change during the course of the processing of this report
-            DomainDetails.Flags = DomainContactType.NotTested
+            If DomainDetails IsNot Nothing Then DomainDetails.Flags = DomainContactType.NotTested
             'Domain information very rarely changes so a classwide cache is used
             'to save numerous calls to Win32 to get information for every object
             'in the scanned permissions tree

@@ -86,10 +86,6 @@ Public Class ReportComparer
 						' recursion below.
 						Dim InheritencePrevented As Boolean = False
 
-						If Not String.Equals(Initial.Owner, Later.Owner, StringComparison.CurrentCultureIgnoreCase) Then
-							OnChangeFound(ComparisonResultItem.ChangeType.OwnerChanged, Initial.FullPath, "Owner changed from " & Initial.Owner & " to " & Later.Owner)
-						End If
-
 						' Only switches between DirectoryComplete and DirectoryNotInheriting
 						' are reported. Any other node type raises nothing here.
 						If Initial.Type = PermissionsTreeNode.PermissionsTreeNodeType.DirectoryNotInheriting Then

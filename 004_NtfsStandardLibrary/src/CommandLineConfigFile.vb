@@ -83,6 +83,7 @@ Public Class CommandLineConfigFile
                 Throw New ApplicationException("This config file requires a later version of the application (required version: " & LoadedConfig.RequiredCmdVersion.ToString & ")")
             End If
 
+            If LoadedConfig.ExportOptions Is Nothing Then Return LoadedConfig ' a compare-only config
             ' Migrate legacy column names to PermissionsColumnType values
             If LoadedConfig.ExportOptions.SelectedColumnTypes.Count = 0 AndAlso
                LoadedConfig.ExportOptions.LegacySelectedColumns IsNot Nothing AndAlso
