@@ -36,7 +36,7 @@ Public Class SettingsTests
 
     Private Shared Sub AssertSameSettings(Loaded As ReportSettings)
         Dim Items = Loaded.Filter.Children(0).Children
-        Assert.Equal(PermissionsReporter.SimplePermission.Modify, CType(Items(0).Value.RawValue, PermissionsReporter.SimplePermission))
+        Assert.Equal(Of Object)(PermissionsReporter.SimplePermission.Modify, Items(0).Value.RawValue)
         Assert.Equal(FileSystemRights.Delete, CType(Items(1).Value.RawValue, AdvancedPermission).RawValue)
         Assert.Equal("Account name is CORP\jsmith (also check direct and nested group members)", Items(2).DisplayText)
         Assert.Equal(FilterItem.FilterCombinationOperator.OrOperator, Items(2).OperatorToPrevious)

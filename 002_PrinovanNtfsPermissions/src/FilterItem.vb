@@ -5,6 +5,7 @@ Imports System.Xml.Serialization
 
 <Serializable>
 <XmlInclude(GetType(AdvancedPermission))>
+<XmlInclude(GetType(PermissionsReporter.SimplePermission)), XmlInclude(GetType(PermissionsReporter.ApplyToOption)), XmlInclude(GetType(PermissionsReporter.GroupScopeOption))>
 Public Class FilterItem
     Implements INotifyPropertyChanged
 
