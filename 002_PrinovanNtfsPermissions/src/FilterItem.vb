@@ -5,6 +5,7 @@ Imports System.Xml.Serialization
 
 <Serializable>
 <XmlInclude(GetType(AdvancedPermission))>
+<XmlInclude(GetType(PermissionsReporter.SimplePermission)), XmlInclude(GetType(PermissionsReporter.ApplyToOption)), XmlInclude(GetType(PermissionsReporter.GroupScopeOption))>
 Public Class FilterItem
     Implements INotifyPropertyChanged
 
@@ -423,7 +424,7 @@ Public Class FilterItem
 
 
 #Region " Events "
-    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
+    <NonSerialized> Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 #End Region
 
 End Class
