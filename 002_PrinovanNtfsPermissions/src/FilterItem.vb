@@ -423,7 +423,10 @@ Public Class FilterItem
 
 
 #Region " Events "
-    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
+    ''' <summary>
+    ''' NonSerialized keeps its subscribers, such as a bound window, out of a saved .ntpr report.
+    ''' </summary>
+    <NonSerialized> Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 #End Region
 
 End Class
