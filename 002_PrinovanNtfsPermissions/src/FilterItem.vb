@@ -424,6 +424,9 @@ Public Class FilterItem
 
 
 #Region " Events "
+    ''' <summary>
+    ''' NonSerialized keeps its subscribers, such as a bound window, out of a saved .ntpr report.
+    ''' </summary>
     <NonSerialized> Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 #End Region
 
