@@ -1,5 +1,8 @@
 Imports System.Collections.ObjectModel
 Imports System.IO
+Imports System.Net
+Imports System.Net.Mail
+Imports NtfsStandardLibrary
 Imports Prinovan.ActiveDirectory
 Imports Prinovan.NtfsPermissions
 
@@ -31,6 +34,19 @@ Partial Public Module Core
     Public TargetDirectoryList As New SortableObservableCollection(Of CheckableItem)
     Public RememberedUsernames As New List(Of String)
     Public VisibleColumns As New List(Of PermissionsColumnType)
+#End Region
+
+#Region " E-mail "
+    ''' <summary>
+    ''' The e-mail that SendEmail sends: the SMTP server, port, encryption, log-on and sender, the
+    ''' recipients (separated by ";") in Recipient and the subject in Subject.
+    ''' </summary>
+    Public EmailToSend As SmtpSettings
+    Public EmailBody As String
+    ''' <summary>
+    ''' The file sent with the e-mail; with none, the e-mail goes without an attachment.
+    ''' </summary>
+    Public EmailAttachmentPath As String
 #End Region
 
 #Region " Options "
@@ -142,10 +158,24 @@ Partial Public Module Core
     End Sub
 
     ''' <summary>
-    ''' Sends the report e-mail with the SMTP settings.
+    ''' Sends EmailToSend through its SMTP server, with EmailBody as its text and the file at
+    ''' EmailAttachmentPath attached. It logs on to the server only when a user name is given.
+    ''' Throws when the server cannot be reached or refuses the e-mail.
     ''' </summary>
     Public Sub SendEmail()
-        Throw New NotImplementedException() ' Placeholder: issue 11 (Command-line run and e-mail) writes it.
+        Using Client As New SmtpClient(EmailToSend.Server, EmailToSend.Port),
+              Message As New MailMessage With {.From = New MailAddress(EmailToSend.Sender), .Subject = EmailToSend.Subject, .Body = EmailBody}
+            Client.EnableSsl = EmailToSend.UseSsl
+            If Not String.IsNullOrEmpty(EmailToSend.Username) Then
+                Client.UseDefaultCredentials = False
+                Client.Credentials = New NetworkCredential(EmailToSend.Username, EmailToSend.Password)
+            End If
+            For Each Recipient In EmailToSend.Recipient.Split(";"c).Where(Function(address) Not String.IsNullOrWhiteSpace(address))
+                Message.To.Add(Recipient.Trim)
+            Next
+            If Not String.IsNullOrEmpty(EmailAttachmentPath) Then Message.Attachments.Add(New Attachment(EmailAttachmentPath))
+            Client.Send(Message)
+        End Using
     End Sub
 
 End Module

@@ -57,19 +57,18 @@ Public Class EditSmtpSettingsDialog
         MessageBox.Show("Please enter a valid email address for the test email to be sent to", "No Recipient Email Address Specified", MessageBoxButton.OK, MessageBoxImage.Warning)
         Return
       End If
-      ' Reads the boxes rather than Settings, so unsaved edits can be tried.
-      Using client As New System.Net.Mail.SmtpClient(SmtpServerBox.Text, SmtpPortBox.Text)
-        client.EnableSsl = SmtpUseEncryptionChk.IsChecked.Value
-        ' Credentials are sent only when a username is given. Otherwise the client's own default
-        ' credential behaviour applies.
-        If String.IsNullOrEmpty(SmtpUsernameBox.Text) = False Then
-          client.UseDefaultCredentials = False
-          client.Credentials = New System.Net.NetworkCredential(SmtpUsernameBox.Text, SmtpPasswordBox.Password)
-        End If
-        client.Send(SmtpFromAddressBox.Text, TestRecipientBox.Text, "NTFS Permissions Reporter Test Email", "This is a test email from NTFS Permissions Reporter that has been sent by " & Environment.UserName)
-        ' Send returning means the server accepted the message, not that it was delivered.
-        MessageBox.Show("Test email submitted successfully", "Email Sent", MessageBoxButton.OK, MessageBoxImage.Information)
-      End Using
+      ' Reads the boxes rather than Settings, so unsaved edits can be tried. The test email goes
+      ' through Core.SendEmail, as a report's email does; SendingEmailWindow sends it and shows
+      ' whether the server accepted it (accepted, not delivered).
+      ' Credentials are sent only when a username is given. Otherwise the client's own default
+      ' credential behaviour applies.
+      Core.EmailToSend = New SmtpSettings With {.Server = SmtpServerBox.Text, .Port = SmtpPortBox.Text, .UseSsl = SmtpUseEncryptionChk.IsChecked.Value,
+        .Username = SmtpUsernameBox.Text, .EncryptedPassword = Crypto.EncryptString(SmtpPasswordBox.Password),
+        .Sender = SmtpFromAddressBox.Text, .Recipient = TestRecipientBox.Text, .Subject = "NTFS Permissions Reporter Test Email"}
+      Core.EmailBody = "This is a test email from NTFS Permissions Reporter that has been sent by " & Environment.UserName
+      Core.EmailAttachmentPath = Nothing
+      Dim SendingWindow As New SendingEmailWindow With {.Owner = Me}
+      SendingWindow.ShowDialog()
     Catch ex As Exception
       ' Wrapped exceptions often carry the more specific network or authentication cause.
       If ex.InnerException Is Nothing = True Then
