@@ -4,7 +4,7 @@ Imports Xunit
 
 Public Class ReportComparerTests
 
-    Private Shared Function Folder(FullPath As String, Type As PermissionsTreeNodeType, Owner As String, ParamArray Children As PermissionsTreeNode()) As PermissionsTreeNode
+    Friend Shared Function Folder(FullPath As String, Type As PermissionsTreeNodeType, Owner As String, ParamArray Children As PermissionsTreeNode()) As PermissionsTreeNode
         Dim Node As New PermissionsTreeNode(Path.GetFileName(FullPath), FullPath, Type, False) With {.Owner = Owner}
         For Each Child In Children
             Node.Children.Add(Child)
@@ -12,7 +12,7 @@ Public Class ReportComparerTests
         Return Node
     End Function
 
-    Private Shared Function Ace(FolderPath As String, Name As String, Sid As String, Rights As FileSystemRights) As PermissionsTreeNode
+    Friend Shared Function Ace(FolderPath As String, Name As String, Sid As String, Rights As FileSystemRights) As PermissionsTreeNode
         Dim Node As New PermissionsTreeNode(Name, FolderPath, PermissionsTreeNodeType.User, True) With {
             .Permissions = Rights, .AllowOrDeny = True, .ApplyTo = PermissionsReporter.ApplyToOption.ThisFolderSubFoldersAndFiles}
         Node.Principal.PrincipalName = Name
