@@ -102,6 +102,44 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub LoadedReportOpensWithTheTableItsWalkGave()
+        ' The walk's entries stand in for the ACLs: the filter takes the allowed ones. "a" keeps its
+        ' error node, nothing in "b" matches, and "gone" vanishes before its subfolders are listed.
+        Dim WalkRoot = Path.Combine(_Folder, "walk")
+        For Each Name In {"a", "b", "gone"}
+            Directory.CreateDirectory(Path.Combine(WalkRoot, Name))
+        Next
+        Dim Entry = Function(Account As String, Allow As Boolean) New PermissionsTreeNode(Account, String.Empty, PermissionsTreeNode.PermissionsTreeNodeType.User, True) With {
+            .AllowOrDeny = Allow, .Permissions = FileSystemRights.Modify, .Principal = New SecurityPrincipalDetails With {.PrincipalName = Account, .Sid = "S-1-5-21-1-1-1-" & Account.Length}}
+        Dim Run As New WalkRun(WalkRoot, WalkRun.NewSettings(New FilterItem With {
+                                   .TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.AllowOrDeny),
+                                   .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.IsOperator),
+                                   .Value = New FilterValue With {.RawValue = True, .Options = FilterValue.ValueOption.IsAllowOrDeny}}),
+                               Function(Folder, Nodes)
+                                   Select Case Folder.DisplayText
+                                       Case "a" : Return Nodes
+                                       Case "b" : Return {Entry("CORP\mallory", False)}
+                                       Case "gone" : Directory.Delete(Folder.FullPath)
+                                   End Select
+                                   Dim Sales = Entry("CORP\Sales", True)
+                                   Sales.Children.Add(New PermissionsTreeNode("[Direct Member] CORP\bob", String.Empty, PermissionsTreeNode.PermissionsTreeNodeType.User, True) With {.Parent = Sales})
+                                   Return {Entry("CORP\alice", True), Entry("CORP\mallory", False), Sales}
+                               End Function)
+        Dim FilePath = Path.Combine(_Folder, "walk.ntpr")
+        Core.ExportToNtpr(FilePath, Run.Roots)
+        Core.ErrorList.Add(New ErrorDetails("12:00", "From the last run", ErrorDetails.ErrorSeverity.Warning, WalkRoot))
+
+        Dim Report = Core.LoadReportFromFile(FilePath)
+        Core.OpenReport(Report)
+
+        Assert.Same(Report.Results.Single, Core.ReportResults.Single)
+        Assert.Same(Report.Settings, Core.SettingsForOpenReport)
+        Assert.Empty(Core.ErrorList)
+        Assert.Equal(7, Run.Table.Count)
+        Assert.Equal(Run.Table.Select(Function(n) n.DisplayText), Core.ReportResultsTable.Select(Function(n) n.DisplayText))
+    End Sub
+
+    <Fact>
     Public Sub CsvHasChosenColumnsAndHeadersUnlessResultsOnly()
         Dim FilePath = Path.Combine(_Folder, "report.csv")
         Core.ExportToCsv(FilePath, _Table, _Columns, False)

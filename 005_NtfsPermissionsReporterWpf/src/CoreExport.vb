@@ -57,6 +57,47 @@ Partial Public Module Core
     End Function
 
     ''' <summary>
+    ''' Makes a loaded report the open one: its root folders, the table's rows rebuilt from its
+    ''' tree, and its settings; the error list of the last run is cleared. Runs where the
+    ''' collections live (the window's thread).
+    ''' </summary>
+    Public Sub OpenReport(Report As NtprFile)
+        ReportResults.Clear()
+        ReportResultsTable.Clear()
+        ErrorList.Clear()
+        For Each Root In Report.Results
+            Root.IsExpanded = AutoExpandRootFolders
+            ReportResults.Add(Root)
+            AddTableRows(Root)
+        Next
+        SettingsForOpenReport = Report.Settings
+    End Sub
+
+    ''' <summary>
+    ''' Adds the rows that the walk gave the table for Folder and the folders below it, in the same
+    ''' order: each permission that matched the filter, with its group members, and the error of a
+    ''' folder whose permissions could not be read, before the rows of its subfolders. Excluded
+    ''' accounts and folders that did not match are not in a saved tree.
+    ''' </summary>
+    Private Sub AddTableRows(Folder As PermissionsTreeNode)
+        For Each Child In Folder.Children
+            If Child.IsPermissionsNode OrElse Child.Type = PermissionsTreeNode.PermissionsTreeNodeType.ErrorInformation Then
+                ' The error of a folder whose subfolders could not be listed, its last node, is
+                ' only shown in the tree.
+                If Child.FilterStatus = FilterItem.FilterMatchStatus.MatchesFilter AndAlso
+                   Not (Folder.Type = PermissionsTreeNode.PermissionsTreeNodeType.DirectoryError AndAlso Not Child.IsPermissionsNode AndAlso Child Is Folder.Children.Last) Then
+                    ReportResultsTable.Add(Child)
+                    For Each Member In Child.Children
+                        ReportResultsTable.Add(Member)
+                    Next
+                End If
+            Else
+                AddTableRows(Child)
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
     ''' A BinaryFormatter that writes the ObservableCollections of a report (tree nodes and filter
     ''' items) through ObservableCollectionSerializationSurrogate.
     ''' </summary>

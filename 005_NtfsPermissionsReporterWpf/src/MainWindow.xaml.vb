@@ -510,6 +510,13 @@ Partial Public Class MainWindow
                     Exit Sub
                 End If
 
+                ' The same limit as the export options: the free edition exports HTML only.
+                If Activation.IsFreeEdition Then
+                    MessageBox.Show("The free edition of NTFS Permissions Reporter only allows exporting reports in HTML format",
+                                    "Standard Edition Feature", MessageBoxButton.OK, MessageBoxImage.Information)
+                    Exit Sub
+                End If
+
                 Dim saveDialog As New SaveFileDialog With
                     {
                         .FileName = "NTFS Permissions Report",
@@ -810,13 +817,21 @@ Partial Public Class MainWindow
 
 #End Region
 
-#Region "Placeholders: issue 9 (Load and export reports)"
-    ' Placeholders: issue 9 (Load and export reports) fills each member of this region.
+#Region "Loaded reports"
 
+    ''' <summary>
+    ''' Shows a loaded report in place of the open one: the tree and the table show its results
+    ''' (Core's collections), and its settings become those of the open report.
+    ''' </summary>
     Private Sub LoadReportToWindow(Report As NtprFile)
+        Core.OpenReport(Report)
     End Sub
 
+    ''' <summary>
+    ''' The error log, cleared with the last run's results, shows its count again.
+    ''' </summary>
     Private Sub ReportLoaded()
+        RefreshErrorLogHeader()
     End Sub
 
 #End Region
