@@ -28,7 +28,7 @@ Public Class CompareTypeToIconConverter
         ' Each listed change type has its own 16-pixel icon, and a new BitmapImage is built on
         ' every call.
         Select Case DirectCast(value, ComparisonResultItem.ChangeType)
-            Case ComparisonResultItem.ChangeType.DeletedDirectory
+            Case ComparisonResultItem.ChangeType.DeletedDirectory, ComparisonResultItem.ChangeType.RootDirectoryMissing
                 Return New BitmapImage(New Uri("\..\Images\folder_close_16.png", UriKind.Relative))
             Case ComparisonResultItem.ChangeType.DeletedPermission
                 Return New BitmapImage(New Uri("\..\Images\application_list_close_16.png", UriKind.Relative))
