@@ -135,10 +135,80 @@ Partial Public Module Core
     End Sub
 
     ''' <summary>
+    ''' Runs a report on the calling thread (the window calls it from a worker thread): clears
+    ''' ReportResults, ReportResultsTable and ErrorList, resets the engine, hands it the settings,
+    ''' the options and the five callbacks, walks each path, and sets SettingsForOpenReport. Invoke
+    ''' runs each callback's work where the collections live (the window passes
+    ''' Sub(a) Dispatcher.Invoke(a); a silent run or a test passes Sub(a) a()).
+    ''' </summary>
+    ''' <param name="TargetPaths">The folders to report on; each becomes a root of the tree</param>
+    ''' <param name="Settings">The report's settings; its Filter holds the root group at Children(0)</param>
+    Public Sub RunReport(TargetPaths As IEnumerable(Of String), Settings As ReportSettings, Invoke As Action(Of Action))
+        Invoke(Sub()
+                   ReportResults.Clear()
+                   ReportResultsTable.Clear()
+                   ErrorList.Clear()
+               End Sub)
+
+        ' Reset empties the engine's settings and clears Cancelled, so both are set after it.
+        PermissionsReporter.Reset()
+        Settings.TargetDirectoriesSummary = String.Join(", ", TargetPaths)
+        PermissionsReporter.Settings = Settings
+        PermissionsReporter.AutoExpandGroups = ExpandGroupMembersByDefault
+        PermissionsReporter.UseLocalMachineForSidLookups = LocalMachineSidLookups
+        PermissionsReporter.ThrottleCpuUsage = ThrottleCpuUsage
+        PermissionsReporter.CachePrincipalDetails = CachePrincipalDetails
+        PermissionsReporter.CacheGroupMembership = CacheGroupMembership
+        PermissionsReporter.EveryoneSidMatchesPrincipalFilter = EveryoneSidMatchesPrincipalFilter
+        PermissionsReporter.HideSiblingMatches = HideExcludedPermissionsFromTree
+
+        ' The engine reads a folder's Children and each node's Parent as soon as a callback
+        ' returns, so each one does its work before it returns.
+        PermissionsReporter.AddNodeCallback = Sub(Parent, Node) Invoke(Sub()
+                                                                           Node.Parent = Parent
+                                                                           Parent.Children.Add(Node)
+                                                                       End Sub)
+        PermissionsReporter.AddNodesCallback = Sub(Parent, Nodes) Invoke(Sub()
+                                                                             For Each Node In Nodes
+                                                                                 Node.Parent = Parent
+                                                                                 Parent.Children.Add(Node)
+                                                                             Next
+                                                                         End Sub)
+        PermissionsReporter.AddNodeToTableCallback = Sub(Node) Invoke(Sub() ReportResultsTable.Add(Node))
+        ' Nodes compare equal by value, so the exact instance is looked for. A folder with no
+        ' parent is a root of the tree.
+        PermissionsReporter.RemoveNodeCallback = Sub(Parent, Node) Invoke(Sub()
+                                                                              Dim Siblings = If(Parent Is Nothing, ReportResults, Parent.Children)
+                                                                              For Index = 0 To Siblings.Count - 1
+                                                                                  If Siblings(Index) Is Node Then
+                                                                                      Siblings.RemoveAt(Index)
+                                                                                      Exit For
+                                                                                  End If
+                                                                              Next
+                                                                          End Sub)
+        PermissionsReporter.ErrorCallback = Sub(Details) Invoke(Sub() ErrorList.Add(Details))
+
+        For Each TargetPath In TargetPaths
+            Dim Root As New PermissionsTreeNode(TargetPath, TargetPath, PermissionsTreeNode.PermissionsTreeNodeType.DirectoryLoading, False) With {
+                .IsLoading = True, .IsExpanded = AutoExpandRootFolders, .FilterStatus = FilterItem.FilterMatchStatus.CheckingFilter}
+            Invoke(Sub() ReportResults.Add(Root))
+            Call New PermissionsReporter().RecursiveGetPermissions(Root, 1, TargetPath, True)
+        Next
+
+        SettingsForOpenReport = Settings
+    End Sub
+
+    ''' <summary>
     ''' Asks where to save the report settings, then saves them there.
     ''' </summary>
     Public Sub SaveReportSettings(Settings As ReportSettings)
-        Throw New NotImplementedException() ' Placeholder: issue 8 (Run a report from the main window) writes it.
+        Using Dialog As New System.Windows.Forms.SaveFileDialog With {.Filter = "XML Files (*.xml)|*.xml", .FileName = "NTFS Permissions Reporter Settings"}
+            If Dialog.ShowDialog = System.Windows.Forms.DialogResult.OK Then
+                Settings.SavedDate = Now
+                Settings.Author = Environment.UserName
+                Settings.SaveToFile(Dialog.FileName)
+            End If
+        End Using
     End Sub
 
     ''' <summary>

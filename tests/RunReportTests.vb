@@ -1,0 +1,62 @@
+Imports NtfsPermissionsReporterWpf
+Imports Prinovan.NtfsPermissions
+Imports Xunit
+
+''' <summary>
+''' Runs a report through Core.RunReport as the main window does, with the callbacks' work run in
+''' place (Sub(a) a()) instead of through the dispatcher. Mono cannot read an ACL, so every folder
+''' is an unreadable ACL for the error log.
+''' </summary>
+<Collection("Engine")>
+Public Class RunReportTests
+    Implements IDisposable
+
+    Private ReadOnly RootPath As String = Path.Combine(Path.GetTempPath(), "run-" & Guid.NewGuid.ToString("N"))
+
+    Public Sub New()
+        Directory.CreateDirectory(Path.Combine(RootPath, "a", "a1"))
+        Directory.CreateDirectory(Path.Combine(RootPath, "b"))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(RootPath, True)
+    End Sub
+
+    Private Sub Run(Settings As ReportSettings)
+        Core.RunReport({RootPath}, Settings, Sub(a) a())
+    End Sub
+
+    Private Shared Function SubFolderNames(Node As PermissionsTreeNode) As String()
+        Return Node.Children.Where(Function(c) c.FullPath <> "").Select(Function(c) c.DisplayText).OrderBy(Function(t) t).ToArray
+    End Function
+
+    <Fact>
+    Public Sub ReportFindsTheFoldersAndLogsTheUnreadableAcls()
+        Dim Settings = WalkRun.NewSettings()
+        Run(Settings)
+
+        Dim Root = Assert.Single(Core.ReportResults)
+        Assert.Equal(RootPath, Root.FullPath)
+        Assert.Equal({"a", "b"}, SubFolderNames(Root))
+        Assert.Equal({"a1"}, SubFolderNames(Root.Children.Single(Function(c) c.DisplayText = "a")))
+        Assert.Equal({RootPath, Path.Combine(RootPath, "a"), Path.Combine(RootPath, "a", "a1"), Path.Combine(RootPath, "b")},
+                     Core.ErrorList.Where(Function(e) e.Message.StartsWith("Error enumerating permissions")).Select(Function(e) e.Path).OrderBy(Function(p) p))
+        Assert.Equal(4, Core.ReportResultsTable.Count)
+        Assert.Same(Settings, Core.SettingsForOpenReport)
+        Assert.Equal(RootPath, Settings.TargetDirectoriesSummary)
+    End Sub
+
+    <Fact>
+    Public Sub ARunAfterACancelledOneStartsClear()
+        Run(WalkRun.NewSettings())
+        Dim ErrorCount = Core.ErrorList.Count
+        PermissionsReporter.Cancelled = True
+        Run(WalkRun.NewSettings())
+
+        Dim Root = Assert.Single(Core.ReportResults)
+        Assert.Equal({"a", "b"}, SubFolderNames(Root))
+        Assert.Equal(ErrorCount, Core.ErrorList.Count)
+        Assert.Equal(4, Core.ReportResultsTable.Count)
+    End Sub
+
+End Class
