@@ -38,8 +38,10 @@ Public Class AddExcludedAccountDialog
 
     If dialog.ShowDialog = True Then
       ' SelectSingleAccount makes Item(0) the only selection; the result is built in the
-      ' DOMAIN\Name form the OK prompt asks for.
-      Me.ValueBox.Text = dialog.SelectedAccounts.Item(0).NetbiosDomainName & "\" & dialog.SelectedAccounts.Item(0).PrincipalName
+      ' DOMAIN\Name form the OK prompt asks for, or the bare name of a well-known account.
+      With dialog.SelectedAccounts.Item(0)
+        Me.ValueBox.Text = If(String.IsNullOrEmpty(.NetbiosDomainName), "", .NetbiosDomainName & "\") & .PrincipalName
+      End With
     End If
 
   End Sub

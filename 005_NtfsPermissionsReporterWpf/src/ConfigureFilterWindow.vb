@@ -215,11 +215,10 @@ Public Class ConfigureFilterWindow
         Dim SelectedQuickFilterType As QuickFilterItem.QuickFilterType = DirectCast(QuickFilterListBox.SelectedItem, QuickFilterItem).Type
         Select Case SelectedQuickFilterType
             Case QuickFilterItem.QuickFilterType.UnknownPrincipal
-                ' Matches identities whose SID string starts with S-1-5-21, the prefix of domain
-                ' and local account SIDs.
-                AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.PrincipalSid),
-                                                      .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.BeginsWith),
-                                                      .Value = New FilterValue With {.RawValue = "S-1-5-21"}})
+                ' Matches entries whose SID could not be turned into an account name.
+                AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.NameCannotBeResolved),
+                                                      .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.IsOperator),
+                                                      .Value = New FilterValue With {.RawValue = True}})
 
             Case QuickFilterItem.QuickFilterType.SpecifiedPrincipalExplicitAllowed
                 'GET ACCOUNT NAME
@@ -230,12 +229,13 @@ Public Class ConfigureFilterWindow
                                          .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.IsOperator),
                                          .Value = DirectCast(PrincipalWindow.Tag, FilterValue)})
 
-                    ' Added as a second condition joined to the account condition with AND, so
-                    ' both must match.
+                    ' Added as further conditions joined to the account condition with AND, so
+                    ' all must match: an explicit (not inherited) entry that allows.
                     AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.Inherited),
                                                       .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.IsOperator),
                                                       .Value = New FilterValue With {.RawValue = False},
                                                       .OperatorToPrevious = FilterItem.FilterCombinationOperator.AndOperator})
+                    AddNewItemToTree(AllowOrDenyItem(True))
                 End If
 
             Case QuickFilterItem.QuickFilterType.SpecifiedDomain
@@ -271,8 +271,9 @@ Public Class ConfigureFilterWindow
 
                     AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.Inherited),
                                                       .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.IsOperator),
-                                                      .Value = New FilterValue With {.RawValue = True},
+                                                      .Value = New FilterValue With {.RawValue = False},
                                                       .OperatorToPrevious = FilterItem.FilterCombinationOperator.AndOperator})
+                    AddNewItemToTree(AllowOrDenyItem(False))
                 End If
 
             Case QuickFilterItem.QuickFilterType.SpecifiedPrincipalIncludeGroupMembershipAllowed
@@ -322,9 +323,19 @@ Public Class ConfigureFilterWindow
 
                 If PrincipalWindow.ShowDialog Then
                     AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.DirectoryFullPermissionsList),
-                                                      .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.DoesNotBeginWith),
+                                                      .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.DoesNotContain),
                                                       .Value = DirectCast(PrincipalWindow.Tag, FilterValue)})
                 End If
+
+            Case QuickFilterItem.QuickFilterType.ExcludeWhenPermissionsMatchParent
+                AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.PermissionsMatchParent),
+                                                      .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.IsOperator),
+                                                      .Value = New FilterValue With {.RawValue = False}})
+
+            Case QuickFilterItem.QuickFilterType.ExcludeInheritedPermissions
+                AddNewItemToTree(New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.Inherited),
+                                                      .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.IsOperator),
+                                                      .Value = New FilterValue With {.RawValue = False}})
             ' Quick filter types not listed here add nothing.
             Case Else
 
@@ -332,6 +343,16 @@ Public Class ConfigureFilterWindow
 
 
     End Sub
+
+    ''' <summary>
+    ''' A condition joined with AND that the entry allows (True) or denies (False).
+    ''' </summary>
+    Private Shared Function AllowOrDenyItem(Allow As Boolean) As FilterItem
+        Return New FilterItem With {.TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.AllowOrDeny),
+                                    .PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.IsOperator),
+                                    .Value = New FilterValue With {.RawValue = Allow, .Options = FilterValue.ValueOption.IsAllowOrDeny},
+                                    .OperatorToPrevious = FilterItem.FilterCombinationOperator.AndOperator}
+    End Function
 
     Private Sub AddQuickFilterBtn_Click(sender As Object, e As RoutedEventArgs) Handles AddQuickFilterBtn.Click
 

@@ -50,8 +50,10 @@ Public Class EnterPrincipalDialog
         ValueBox.Text = dlg.SelectedAccounts.Item(0).Sid.Value
       Else
         ' The DOMAIN\name form passes the backslash check on OK, so picking an account skips the
-        ' domain warning.
-        ValueBox.Text = dlg.SelectedAccounts.Item(0).NetbiosDomainName & "\" & dlg.SelectedAccounts.Item(0).PrincipalName
+        ' domain warning. A well-known account (Everyone) has no domain and keeps its bare name.
+        With dlg.SelectedAccounts.Item(0)
+          ValueBox.Text = If(String.IsNullOrEmpty(.NetbiosDomainName), "", .NetbiosDomainName & "\") & .PrincipalName
+        End With
       End If
     End If
   End Sub

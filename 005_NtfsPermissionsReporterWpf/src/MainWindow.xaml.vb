@@ -38,6 +38,14 @@ Partial Public Class MainWindow
     ''' </summary>
     Public Sub New()
         InitializeComponent()
+        ' The window shows Core's lists; the engine's callbacks and the dialogs change them.
+        TargetDirectoriesListbox.ItemsSource = TargetDirectoryList
+        ResultsTree.ItemsSource = ReportResults
+        ResultsListView.ItemsSource = ReportResultsTable
+        ErrorLogBox.ItemsSource = ErrorList
+        AddHandler ErrorList.CollectionChanged, AddressOf ErrorList_CollectionChanged
+        SimplePermissionsRadio.IsChecked = True
+        SetReportRunning(False)
     End Sub
 
 #Region " Properties "
@@ -646,8 +654,12 @@ Partial Public Class MainWindow
 
     Private Sub AppMenuOptionsBtn_Click(sender As Object, e As RoutedEventArgs)
         Dim window As New OptionsWindow With {.Owner = Me}
-        ' The options window can change the update option that the ribbon's check box shows.
-        If window.ShowDialog Then RefreshUpdateCheckbox()
+        ' The options window can change the update option that the ribbon's check box shows, and
+        ' the table's columns.
+        If window.ShowDialog Then
+            RefreshUpdateCheckbox()
+            RefreshColumns()
+        End If
     End Sub
 
     Private Sub FeedbackBtn_Click(sender As Object, e As RoutedEventArgs) Handles FeedbackBtn.Click
@@ -701,111 +713,507 @@ Partial Public Class MainWindow
 
 #End Region
 
-#Region "Placeholders: issue 8 (Run a report from the main window)"
-    ' Placeholders: issue 8 (Run a report from the main window) fills each member of this region.
+#Region "Report settings, run and results"
 
+    ''' <summary>
+    ''' The settings of the next report, as the ribbon edits them. A run takes a copy, so editing
+    ''' them while a report runs leaves that report as it was.
+    ''' </summary>
+    Private _CurrentReportSettings As New ReportSettings With {.Filter = NewEmptyFilter()}
     Private ReportIsRunning As Boolean
 
+    ''' <summary>
+    ''' The root item of a filter holding the one empty group that every condition goes into.
+    ''' </summary>
+    Private Shared Function NewEmptyFilter() As FilterItem
+        Dim filter As New FilterItem With {.IsRoot = True}
+        filter.Children.Add(New FilterItem With {.OverrideDisplayText = "Current Filter", .IsExpanded = True, .IsSelected = True, .IsGroup = True, .IsRoot = True})
+        Return filter
+    End Function
+
+    ''' <summary>
+    ''' Loads report settings saved as XML; the ribbon's check boxes then show them.
+    ''' </summary>
     Private Sub PromptLoadReportSettings()
+        Try
+            Dim dialog As New OpenFileDialog With {.Filter = "XML Files (*.xml)|*.xml"}
+            If dialog.ShowDialog Then
+                Dim loaded As ReportSettings = ReportSettings.LoadFromFile(dialog.FileName)
+                If loaded.Filter Is Nothing OrElse loaded.Filter.Children.Count = 0 Then loaded.Filter = NewEmptyFilter()
+                loaded.Filter.FixParents()
+                ' The check boxes' handlers write to the settings being replaced, so the loaded
+                ' ones take their place only after the boxes show them.
+                GetGroupMembersRibbonChk.IsChecked = loaded.ExpandGroups
+                GetNestedGroupMembersRibbonChk.IsChecked = loaded.GetNestedGroupMembers
+                GetPrimaryGroupMembersRibbonChk.IsChecked = loaded.GetPrimaryGroupMembers
+                GetOwnersRibbonChk.IsChecked = loaded.GetOwner
+                GetAccountDetailsRibbonChk.IsChecked = loaded.GetAccountDetails
+                _CurrentReportSettings = loaded
+            End If
+        Catch ex As Exception
+            MessageBox.Show("Error loading report settings: " & ex.Message, "Error Loading Settings", MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
     End Sub
 
     Private Sub PromptSaveReportSettings()
+        Try
+            Core.SaveReportSettings(_CurrentReportSettings)
+        Catch ex As Exception
+            MessageBox.Show("Error saving report settings: " & ex.Message, "Error Saving Settings", MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
     End Sub
 
+    ''' <summary>
+    ''' Runs the report on the checked target folders on a worker thread; the engine's callbacks
+    ''' reach the tree, the table and the error log through the dispatcher.
+    ''' </summary>
     Private Sub OnRunReportClick(sender As Object, e As RoutedEventArgs)
+        If ReportIsRunning Then Exit Sub
+        Dim targetPaths = TargetDirectoryList.Where(Function(item) item.Checked).Select(Function(item) item.DisplayText).ToList
+        If targetPaths.Count = 0 Then
+            MessageBox.Show("Please add at least one directory and check the checkbox next to it before running a report",
+                            "No Directories Selected", MessageBoxButton.OK, MessageBoxImage.Exclamation)
+            Exit Sub
+        End If
+
+        Dim settings As ReportSettings = _CurrentReportSettings.GetDeepCopy
+        SetReportRunning(True)
+        Dim worker As New Thread(Sub()
+                                     Try
+                                         Core.RunReport(targetPaths, settings, Sub(a) Dispatcher.Invoke(a))
+                                     Catch ex As Exception
+                                         Dispatcher.Invoke(Sub() MessageBox.Show("Error running report: " & ex.Message, "Error Running Report", MessageBoxButton.OK, MessageBoxImage.Error))
+                                     End Try
+                                     Dispatcher.Invoke(Sub() SetReportRunning(False))
+                                 End Sub) With {.IsBackground = True}
+        worker.Start()
+    End Sub
+
+    ''' <summary>
+    ''' While a report runs, the running panel takes the place of the target folders, and only
+    ''' Cancel Report is offered of the two report buttons.
+    ''' </summary>
+    Private Sub SetReportRunning(Running As Boolean)
+        ReportIsRunning = Running
+        RunningReportPanel.Visibility = If(Running, Visibility.Visible, Visibility.Collapsed)
+        DirectoriesGrid.Visibility = If(Running, Visibility.Collapsed, Visibility.Visible)
+        StartReportRibbonBtn.IsEnabled = Not Running
+        CancelReportRibbonBtn.IsEnabled = Running
+        StatusLbl.Text = "Running Report..."
     End Sub
 
     Private Sub SetCredentials_Click(sender As Object, e As RoutedEventArgs)
+        Dim dialog As New EnterCredentialsDialog With {
+            .Username = _CurrentReportSettings.AltCredentialsUsername,
+            .Password = _CurrentReportSettings.AltCredentialsPassword
+        }
+        If dialog.ShowDialog Then
+            ' Nothing means the current logon's credentials. A name used is offered again next time.
+            _CurrentReportSettings.AltCredentialsUsername = dialog.Username
+            _CurrentReportSettings.AltCredentialsPassword = dialog.Password
+            If dialog.Username IsNot Nothing AndAlso Not RememberedUsernames.Contains(dialog.Username, StringComparer.OrdinalIgnoreCase) Then
+                RememberedUsernames.Add(dialog.Username)
+            End If
+        End If
     End Sub
 
     Private Sub OnSetFilterClick(sender As Object, e As RoutedEventArgs)
+        Try
+            Dim filterDialog As New ConfigureFilterWindow With {
+                .MainTitle = "Configure Filter",
+                .SubTitle = "This filter will determine which directories and permissions entries will be shown in the report",
+                .Filter = _CurrentReportSettings.Filter.GetDeepCopy
+            }
+            ' The dialog edits a copy, so Cancel leaves the filter as it was.
+            If filterDialog.ShowDialog Then
+                _CurrentReportSettings.Filter = filterDialog.Filter
+            End If
+        Catch ex As Exception
+            MessageBox.Show("Error configuring filter: " & ex.Message, "Error Configuring Filter", MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
     End Sub
 
     Private Sub OnGetGroupMembersClick(sender As Object, e As RoutedEventArgs)
+        _CurrentReportSettings.ExpandGroups = GetGroupMembersRibbonChk.IsChecked.GetValueOrDefault
     End Sub
 
     Private Sub OnGetNestedGroupMembersClick(sender As Object, e As RoutedEventArgs)
+        _CurrentReportSettings.GetNestedGroupMembers = GetNestedGroupMembersRibbonChk.IsChecked.GetValueOrDefault
     End Sub
 
     Private Sub OnGetPrimaryGroupMembersClick(sender As Object, e As RoutedEventArgs)
+        _CurrentReportSettings.GetPrimaryGroupMembers = GetPrimaryGroupMembersRibbonChk.IsChecked.GetValueOrDefault
     End Sub
 
     Private Sub OnGetOwnersClick(sender As Object, e As RoutedEventArgs)
+        _CurrentReportSettings.GetOwner = GetOwnersRibbonChk.IsChecked.GetValueOrDefault
     End Sub
 
     Private Sub OnGetAccountDetailsClick(sender As Object, e As RoutedEventArgs)
+        _CurrentReportSettings.GetAccountDetails = GetAccountDetailsRibbonChk.IsChecked.GetValueOrDefault
     End Sub
 
     Private Sub OnSetExcludedFoldersClick(sender As Object, e As RoutedEventArgs)
+        Dim excludedDirsDialog As New EditExcludedDirectoriesDialog With {
+            .LimitLevels = _CurrentReportSettings.LimitLevels,
+            .ExcludeSystem = _CurrentReportSettings.ExcludeSystemDirectories,
+            .ExcludeReparse = _CurrentReportSettings.ExcludeReparsePoints
+        }
+        For Each excludedDir In _CurrentReportSettings.ExcludedDirectories
+            excludedDirsDialog.ExcludedDirectories.Add(excludedDir)
+        Next
+        If excludedDirsDialog.ShowDialog Then
+            _CurrentReportSettings.ExcludedDirectories = excludedDirsDialog.ExcludedDirectories.ToList
+            _CurrentReportSettings.LimitLevels = excludedDirsDialog.LimitLevels
+            _CurrentReportSettings.ExcludeSystemDirectories = excludedDirsDialog.ExcludeSystem
+            _CurrentReportSettings.ExcludeReparsePoints = excludedDirsDialog.ExcludeReparse
+        End If
     End Sub
 
     Private Sub OnSetExcludedAccountsClick(sender As Object, e As RoutedEventArgs)
+        ' The account picker searches with the report's credentials.
+        Dim accountsDialog As New EditExcludedAccountsDialog With {
+            .ExcludedAccounts = _CurrentReportSettings.ExcludedAccounts,
+            .ExcludeDisabled = _CurrentReportSettings.ExcludeDisabled,
+            .ExcludeUnresolvableSids = _CurrentReportSettings.ExcludeUnresolvable,
+            .Username = _CurrentReportSettings.AltCredentialsUsername,
+            .Password = _CurrentReportSettings.AltCredentialsPassword
+        }
+        If accountsDialog.ShowDialog Then
+            _CurrentReportSettings.ExcludedAccounts = accountsDialog.ExcludedAccounts
+            _CurrentReportSettings.ExcludeDisabled = accountsDialog.ExcludeDisabled
+            _CurrentReportSettings.ExcludeUnresolvable = accountsDialog.ExcludeUnresolvableSids
+        End If
     End Sub
 
     Private Sub OnShowSettingsClick(sender As Object, e As RoutedEventArgs)
+        Dim window As New ReportSettingsSummaryWindow With {.Owner = Me, .Settings = _CurrentReportSettings}
+        window.ShowDialog()
     End Sub
 
     Private Sub ViewResultsAsTree(sender As Object, e As RoutedEventArgs)
+        ' The radio is checked from the markup before the grids exist; the tree shows by default.
+        If Not IsLoaded Then Exit Sub
+        ResultsTreeGrid.Visibility = Visibility.Visible
+        ResultsTableGrid.Visibility = Visibility.Collapsed
     End Sub
 
     Private Sub ViewResultsAsTable(sender As Object, e As RoutedEventArgs)
+        RefreshColumns()
+        ResultsTableGrid.Visibility = Visibility.Visible
+        ResultsTreeGrid.Visibility = Visibility.Collapsed
     End Sub
 
+    ''' <summary>
+    ''' The table shows the columns of Core.VisibleColumns; the path column keeps its icon.
+    ''' </summary>
+    Private Sub RefreshColumns()
+        Dim columns = DirectCast(ResultsListView.View, GridView).Columns
+        columns.Clear()
+        For Each columnType In VisibleColumns
+            columns.Add(If(columnType = PermissionsColumnType.FullPath, PathColumn, UiColumnElements(columnType)))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' A header click sorts the table by that column, ascending first and the other way on the
+    ''' next click of the same header. The path column has no binding of its own and sorts by path.
+    ''' </summary>
+    Private Sub ResultsListViewHeader_Click(sender As Object, e As RoutedEventArgs)
+        Dim header = TryCast(e.OriginalSource, GridViewColumnHeader)
+        If header Is Nothing OrElse header.Column Is Nothing Then Exit Sub
+        Dim direction = If(header Is _LastColumnClicked AndAlso _LastDirection = ListSortDirection.Ascending, ListSortDirection.Descending, ListSortDirection.Ascending)
+        Dim binding = TryCast(header.Column.DisplayMemberBinding, Data.Binding)
+        ResultsListView.Items.SortDescriptions.Clear()
+        ResultsListView.Items.SortDescriptions.Add(New SortDescription(If(binding Is Nothing, "FullPath", binding.Path.Path), direction))
+        _LastColumnClicked = header
+        _LastDirection = direction
+    End Sub
+
+    ''' <summary>
+    ''' The options window holds the list of visible columns.
+    ''' </summary>
     Private Sub OnShowSelectColumns(sender As Object, e As RoutedEventArgs)
+        AppMenuOptionsBtn_Click(sender, e)
     End Sub
 
     Private Sub ContextMenu_OpenInExplorer(sender As Object, e As RoutedEventArgs)
+        OpenInExplorer(ResultsListView.SelectedItem)
     End Sub
 
     Private Sub ContextMenu_OpenInExplorerProperties(sender As Object, e As RoutedEventArgs)
+        OpenExplorerProperties(ResultsListView.SelectedItem)
     End Sub
 
     Private Sub ContextMenu_AddToDirList(sender As Object, e As RoutedEventArgs)
+        AddToDirList(ResultsListView.SelectedItem)
     End Sub
 
     Private Sub ContextMenu_CopyPath(sender As Object, e As RoutedEventArgs)
+        CopyText(ResultsListView.SelectedItem, Function(node) node.FullPath)
     End Sub
 
     Private Sub ContextMenu_CopyAccountName(sender As Object, e As RoutedEventArgs)
+        CopyText(ResultsListView.SelectedItem, Function(node) node.Principal.PrincipalName)
     End Sub
 
     Private Sub ContextMenu_CopyAccountSid(sender As Object, e As RoutedEventArgs)
+        CopyText(ResultsListView.SelectedItem, Function(node) node.Principal.Sid)
     End Sub
 
     Private Sub ContextMenu_SelectDirectoriesColumns(sender As Object, e As RoutedEventArgs)
+        AppMenuOptionsBtn_Click(sender, e)
     End Sub
 
+    ''' <summary>
+    ''' Copy Full Details copies the time, severity, path and message; Copy Error Details the message.
+    ''' </summary>
     Private Sub ContextMenu_CopyErrorDetails(sender As Object, e As RoutedEventArgs)
+        Dim details = TryCast(ErrorLogBox.SelectedItem, ErrorDetails)
+        If details Is Nothing Then Exit Sub
+        Clipboard.SetText(If(sender Is ErrorLogCopyFullDetailsMenuItem, ErrorLogLine(details), details.Message))
     End Sub
 
     Private Sub ContextMenu_CopyErrorPath(sender As Object, e As RoutedEventArgs)
+        Dim details = TryCast(ErrorLogBox.SelectedItem, ErrorDetails)
+        If details IsNot Nothing Then Clipboard.SetText(details.Path)
+    End Sub
+
+    Private Shared Function ErrorLogLine(Details As ErrorDetails) As String
+        Return String.Join(vbTab, Details.Time, Details.Severity.ToString, Details.Path, Details.Message)
+    End Function
+
+    ''' <summary>
+    ''' Saves the error log as tab-separated text, one error a line.
+    ''' </summary>
+    Private Sub SaveErrorLogBtn_Click(sender As Object, e As RoutedEventArgs) Handles SaveErrorLogBtn.Click
+        Try
+            Dim saveDialog As New SaveFileDialog With {.Filter = "Text Files (*.txt)|*.txt", .FileName = "NTFS Permissions Reporter Errors"}
+            If saveDialog.ShowDialog Then
+                File.WriteAllLines(saveDialog.FileName, ErrorList.Select(AddressOf ErrorLogLine))
+            End If
+        Catch ex As Exception
+            MessageBox.Show("Error saving error log: " & ex.Message, "Error Saving File", MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Keeps the error log's header count, and opens the log on the first error when
+    ''' ShowErrorLogOnError is set.
+    ''' </summary>
+    Private Sub ErrorList_CollectionChanged(sender As Object, e As Specialized.NotifyCollectionChangedEventArgs)
+        RefreshErrorLogHeader()
+        If ShowErrorLogOnError AndAlso ErrorList.Count > 0 Then ErrorExpander.IsExpanded = True
     End Sub
 
     Private Sub OpenInExplorerMenuItem_Click(sender As Object, e As RoutedEventArgs)
+        OpenInExplorer(ResultsTree.SelectedItem)
     End Sub
 
     Private Sub OpenExplorerPropertiesMenuItem_Click(sender As Object, e As RoutedEventArgs)
+        OpenExplorerProperties(ResultsTree.SelectedItem)
     End Sub
 
     Private Sub AddToDirListMenuItem_Click(sender As Object, e As RoutedEventArgs)
+        AddToDirList(ResultsTree.SelectedItem)
     End Sub
 
     Private Sub CopyPathMenuItem_Click(sender As Object, e As RoutedEventArgs)
+        CopyText(ResultsTree.SelectedItem, Function(node) node.FullPath)
     End Sub
 
     Private Sub CopyAccountNameMenuItem_Click(sender As Object, e As RoutedEventArgs)
+        CopyText(ResultsTree.SelectedItem, Function(node) node.Principal.PrincipalName)
     End Sub
 
     Private Sub CopyAccountSidMenuItem_Click(sender As Object, e As RoutedEventArgs)
+        CopyText(ResultsTree.SelectedItem, Function(node) node.Principal.Sid)
     End Sub
 
     Private Sub ExpandAllSubMenuItem_Click(sender As Object, e As RoutedEventArgs)
+        SetExpanded(TryCast(ResultsTree.SelectedItem, PermissionsTreeNode), True)
     End Sub
 
     Private Sub CollapseAllSubMenuItem_Click(sender As Object, e As RoutedEventArgs)
+        SetExpanded(TryCast(ResultsTree.SelectedItem, PermissionsTreeNode), False)
     End Sub
 
+    ''' <summary>
+    ''' Expands or collapses the node and every node below it.
+    ''' </summary>
+    Private Sub SetExpanded(Node As PermissionsTreeNode, Expanded As Boolean)
+        If Node Is Nothing Then Exit Sub
+        Node.IsExpanded = Expanded
+        For Each child In Node.Children
+            SetExpanded(child, Expanded)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' A right click selects the node under the mouse, so that the tree's menu acts on it. Handled
+    ''' stops the nodes above it from taking the selection.
+    ''' </summary>
     Private Sub Node_MouseRightButtonDown(sender As Object, e As Input.MouseButtonEventArgs)
+        DirectCast(sender, TreeViewItem).IsSelected = True
+        e.Handled = True
+    End Sub
+
+    ''' <summary>
+    ''' The menus of the tree and the table act on the path of the highlighted row; a permission
+    ''' entry's path is its folder's, and an information row has none.
+    ''' </summary>
+    Private Shared Function SelectedPath(SelectedItem As Object) As String
+        Dim node = TryCast(SelectedItem, PermissionsTreeNode)
+        Return If(node Is Nothing, String.Empty, node.FullPath)
+    End Function
+
+    Private Sub OpenInExplorer(SelectedItem As Object)
+        If SelectedPath(SelectedItem) = String.Empty Then Exit Sub
+        Try
+            Process.Start("explorer.exe", """" & SelectedPath(SelectedItem) & """")
+        Catch ex As Exception
+            MessageBox.Show("Error opening the file browser: " & ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+    End Sub
+
+    Private Sub OpenExplorerProperties(SelectedItem As Object)
+        If SelectedPath(SelectedItem) = String.Empty Then Exit Sub
+        Try
+            NativeFileSystem.ShowExplorerProperties(SelectedPath(SelectedItem))
+        Catch ex As Exception
+            MessageBox.Show("Error showing the folder's properties: " & ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+    End Sub
+
+    Private Sub AddToDirList(SelectedItem As Object)
+        If SelectedPath(SelectedItem) <> String.Empty Then AddTargetDirectory(SelectedPath(SelectedItem))
+    End Sub
+
+    ''' <summary>
+    ''' Copies a text of the highlighted row; an information row has no path and no account.
+    ''' </summary>
+    Private Sub CopyText(SelectedItem As Object, Text As Func(Of PermissionsTreeNode, String))
+        Dim node = TryCast(SelectedItem, PermissionsTreeNode)
+        If node Is Nothing OrElse node.Type = PermissionsTreeNode.PermissionsTreeNodeType.ErrorInformation Then Exit Sub
+        Try
+            Clipboard.SetText(Text(node))
+        Catch ex As Exception
+            MessageBox.Show("Error copying to the clipboard: " & ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+    End Sub
+
+    Private Sub AddDirectoryButton_Click(sender As Object, e As RoutedEventArgs) Handles AddDirectoryButton.Click
+        Dim addDialog As New AddFolderDialog
+        If addDialog.ShowDialog Then
+            For Each selection In addDialog.SelectedPaths
+                AddTargetDirectory(selection)
+            Next
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Adds a folder to the target folders, checked so that the next report includes it. A folder
+    ''' already listed is reported and skipped.
+    ''' </summary>
+    Private Sub AddTargetDirectory(DirectoryPath As String)
+        Dim newFolder As New CheckableItem With {.Checked = True, .DisplayText = DirectoryPath}
+        If TargetDirectoryList.Contains(newFolder) Then
+            MessageBox.Show("The specified directory (" & DirectoryPath & ") has already been added to the list of target directories. To use it in the current report, check the checkbox next to that directory", "Directory Already Added", MessageBoxButton.OK, MessageBoxImage.Exclamation)
+        Else
+            TargetDirectoryList.Add(newFolder)
+            TargetDirectoryList.Sort()
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Removes the highlighted folders (not the checked ones).
+    ''' </summary>
+    Private Sub RemoveDirectoryBtn_Click(sender As Object, e As RoutedEventArgs) Handles RemoveDirectoryBtn.Click
+        If TargetDirectoriesListbox.SelectedItems.Count = 0 Then
+            MessageBox.Show("Please select the directory you would like to remove by clicking on the directory path to highlight it", "No Directory Selected", MessageBoxButton.OK, MessageBoxImage.Exclamation)
+            Exit Sub
+        End If
+        For Each selected In TargetDirectoriesListbox.SelectedItems.Cast(Of CheckableItem).ToList
+            TargetDirectoryList.Remove(selected)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The dialog edits copies of the target folders, which replace them on OK.
+    ''' </summary>
+    Private Sub ManageDirectoriesBtn_Click(sender As Object, e As RoutedEventArgs) Handles ManageDirectoriesBtn.Click
+        Dim dialog As New ManageDirectoriesDialog With {.Owner = Me}
+        For Each item In TargetDirectoryList
+            dialog.Directories.Add(New CheckableItem With {.DisplayText = item.DisplayText, .Checked = item.Checked})
+        Next
+        If dialog.ShowDialog Then
+            TargetDirectoryList.Clear()
+            For Each item In dialog.Directories
+                TargetDirectoryList.Add(item)
+            Next
+            TargetDirectoryList.Sort()
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' The details tabs show the highlighted node's folder.
+    ''' </summary>
+    Private Sub ResultsTree_SelectedItemChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Object)) Handles ResultsTree.SelectedItemChanged
+        Dim folder = SelectedFolder()
+        If folder Is Nothing Then Exit Sub
+        SelectedPathBox.Text = folder.FullPath
+        SelectedPermissionsPathBox.Text = folder.FullPath
+        OwnerLbl.Text = folder.Owner
+        SubDirectoriesListView.ItemsSource = SubFolders(folder).Select(Function(child) {child.DisplayText, child.TypeDisplayName}).ToList
+
+        ' Each entry's ticked permissions, one a row, through the converters that turn an entry
+        ' into its list of permissions.
+        Dim entries = folder.Children.Where(Function(child) child.IsPermissionsNode).ToList
+        SimplePermissionsListView.ItemsSource = (From entry In entries
+                                                 From item In CType(New PermissionsToSimplePermissionsListConverter().Convert(entry, Nothing, Nothing, Nothing), List(Of PermissionsEditorItem))
+                                                 Where item.Allow OrElse item.Deny
+                                                 Select {entry.DisplayText, If(item.Allow, "Allow ", "Deny ") & item.DisplayName}).ToList
+        AdvancedPermissionsListView.ItemsSource = (From entry In entries
+                                                   From item In CType(New PermissionsToAdvancedPermissionsListConverter().Convert(entry, Nothing, Nothing, Nothing), List(Of PermissionsEditorItem))
+                                                   Where item.Allow OrElse item.Deny
+                                                   Select {entry.DisplayText, If(item.Allow, "Allow", "Deny"), item.DisplayName}).ToList
+    End Sub
+
+    ''' <summary>
+    ''' The folder of the highlighted node: a permission entry or an information row belongs to the
+    ''' folder above it.
+    ''' </summary>
+    Private Function SelectedFolder() As PermissionsTreeNode
+        Dim folder = TryCast(ResultsTree.SelectedItem, PermissionsTreeNode)
+        Do While folder IsNot Nothing AndAlso folder.Parent IsNot Nothing AndAlso
+            (folder.IsPermissionsNode OrElse folder.Type = PermissionsTreeNode.PermissionsTreeNodeType.ErrorInformation)
+            folder = folder.Parent
+        Loop
+        Return folder
+    End Function
+
+    Private Shared Function SubFolders(Folder As PermissionsTreeNode) As List(Of PermissionsTreeNode)
+        Return Folder.Children.Where(Function(child) Not child.IsPermissionsNode AndAlso child.Type <> PermissionsTreeNode.PermissionsTreeNodeType.ErrorInformation).ToList
+    End Function
+
+    ''' <summary>
+    ''' A double-click on a sub-folder highlights it in the tree.
+    ''' </summary>
+    Private Sub SubDirectoriesListView_MouseDoubleClick(sender As Object, e As Input.MouseButtonEventArgs) Handles SubDirectoriesListView.MouseDoubleClick
+        Dim folder = SelectedFolder()
+        If folder Is Nothing OrElse SubDirectoriesListView.SelectedIndex < 0 Then Exit Sub
+        folder.IsExpanded = True
+        SubFolders(folder)(SubDirectoriesListView.SelectedIndex).IsSelected = True
+    End Sub
+
+    Private Sub SimplePermissionsRadio_Checked(sender As Object, e As RoutedEventArgs) Handles SimplePermissionsRadio.Checked
+        SimplePermissionsListView.Visibility = Visibility.Visible
+        AdvancedPermissionsListView.Visibility = Visibility.Collapsed
+    End Sub
+
+    Private Sub AdvancedPermissionsRadio_Checked(sender As Object, e As RoutedEventArgs) Handles AdvancedPermissionsRadio.Checked
+        AdvancedPermissionsListView.Visibility = Visibility.Visible
+        SimplePermissionsListView.Visibility = Visibility.Collapsed
     End Sub
 
 #End Region

@@ -56,9 +56,9 @@ Public Class ManageDirectoriesDialog
             For Each selection In addDialog.SelectedPaths
                 ' New folders start checked so they are used in the current report.
                 Dim newFolder As New CheckableItem With {.Checked = True, .DisplayText = selection}
-                ' A path already in Core.TargetDirectoryList is reported and skipped; the
-                ' remaining selected paths are still processed.
-                If Core.TargetDirectoryList.Contains(newFolder) Then
+                ' A path already in this dialog's list is reported and skipped; the remaining
+                ' selected paths are still processed.
+                If Directories.Contains(newFolder) Then
                     MessageBox.Show("The specified directory (" & selection & ") has already been added to the list of target directories. To use it in the current report, check the checkbox next to that directory", "Directory Already Added", MessageBoxButton.OK, MessageBoxImage.Exclamation)
                 Else
                     Directories.Add(newFolder)
