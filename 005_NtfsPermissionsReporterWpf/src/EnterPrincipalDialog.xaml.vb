@@ -50,7 +50,7 @@ Public Class EnterPrincipalDialog
         ValueBox.Text = dlg.SelectedAccounts.Item(0).Sid.Value
       Else
         ' The DOMAIN\name form passes the backslash check on OK, so picking an account skips the
-        ' domain warning. A well-known account (Everyone) has no domain and keeps its bare name.
+        ' domain warning. A well-known account (Everyone) has no domain: its bare name gets the warning.
         With dlg.SelectedAccounts.Item(0)
           ValueBox.Text = If(String.IsNullOrEmpty(.NetbiosDomainName), "", .NetbiosDomainName & "\") & .PrincipalName
         End With
