@@ -26,6 +26,23 @@ Public Class CommandLineTests
         Directory.Delete(_Folder, True)
     End Sub
 
+    ''' <summary>
+    ''' The config file is written as EditCmdConfigWindow writes one, with the directories and the
+    ''' export file left to the command line. The free edition refuses the run before any report.
+    ''' </summary>
+    <Fact>
+    Public Sub TheFreeEditionRefusesASilentRun()
+        Dim ConfigPath = Path.Combine(_Folder, "Job.xml")
+        Dim ExportPath = Path.Combine(_Folder, "Report.csv")
+        Dim Config As New CommandLineConfigFile With {.RequiredCmdVersionString = "2.3.1.0", .RunReport = True, .RunReportSettings = New ReportSettings,
+            .ExportOptions = New ExportSettings With {.SelectedFormat = ExportSettings.ExportFormat.Csv}}
+        Config.SaveToFile(ConfigPath)
+
+        Assert.Equal(Core.CommandLineExitCode.FreeEdition, Core.RunCommandLine({ConfigPath, ExportPath, "/paths", _Folder}))
+        Assert.True(Core.Silent)
+        Assert.False(File.Exists(ExportPath))
+    End Sub
+
     <Fact>
     Public Sub EmailReachesTheSmtpServerWithItsRecipientsSubjectAndAttachment()
         Dim AttachmentPath = Path.Combine(_Folder, "Report.csv")

@@ -6,6 +6,18 @@ Class Application
     ' application-level events, such as Startup, Exit, and DispatcherUnhandledException
     ' can be handled in this file.
 
+    ''' <summary>
+    ''' With arguments, the program runs a command line config file silently: StartupUri is
+    ''' cleared so that MainWindow does not open, and the run's exit code ends the program. With
+    ''' none, StartupUri opens MainWindow.
+    ''' </summary>
+    Private Sub Application_Startup(sender As Object, e As StartupEventArgs) Handles Me.Startup
+        If e.Args.Length > 0 Then
+            StartupUri = Nothing
+            Shutdown(Core.RunCommandLine(e.Args))
+        End If
+    End Sub
+
     Private Sub Application_DispatcherUnhandledException(sender As Object, e As System.Windows.Threading.DispatcherUnhandledExceptionEventArgs) Handles Me.DispatcherUnhandledException
         ' The error is logged before the branch, so silent runs, which show nothing, still record
         ' it.
