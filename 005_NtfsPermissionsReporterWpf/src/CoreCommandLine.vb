@@ -76,7 +76,8 @@ Partial Public Module Core
                 ExportFilePath = If(String.IsNullOrEmpty(Config.ExportFilePath), ExportFileArgument, Config.ExportFilePath)
                 If TargetPaths.Count = 0 OrElse String.IsNullOrEmpty(ExportFilePath) Then Return CommandLineExitCode.InvalidArguments
                 RunReport(TargetPaths, Config.RunReportSettings, Sub(Work) Work())
-                ExportReport(ExportFilePath, Config.ExportOptions)
+                ExportReport(ExportFilePath, Config.ExportOptions, ReportResultsTable, ReportResults, If(Config.ExportOptions.SeparateErrors, ErrorList, Nothing),
+                             SettingsForOpenReport.ExcludeDisabled, SettingsForOpenReport.ExcludeUnresolvable)
             Else
                 ' Both reports are compared whole, by SID and with server names kept (the config
                 ' file holds no other choice); group members only when both reports hold them.
@@ -103,26 +104,5 @@ Partial Public Module Core
         End If
         Return CommandLineExitCode.Success
     End Function
-
-    ''' <summary>
-    ''' Exports the open report to FilePath, in the format and with the options that Options
-    ''' holds, as the window's export does.
-    ''' </summary>
-    Private Sub ExportReport(FilePath As String, Options As ExportSettings)
-        Select Case Options.SelectedFormat
-            Case ExportSettings.ExportFormat.Csv
-                ExportToCsv(FilePath, ReportResultsTable, Options.SelectedColumnTypes, Options.ResultsOnly)
-            Case ExportSettings.ExportFormat.Html
-                ExportToHtml(FilePath, ReportResultsTable, Options.SelectedColumnTypes, Options.ResultsOnly)
-            Case ExportSettings.ExportFormat.Excel2007, ExportSettings.ExportFormat.Excel2003
-                ExportToExcel(FilePath, ReportResultsTable, Options.SelectedColumnTypes, Options.ShowPathsOnce, Options.SeparateMembers,
-                              Options.SelectedFormat = ExportSettings.ExportFormat.Excel2007, Options.ExcelWrap, Options.ResultsOnly,
-                              If(Options.SeparateErrors, ErrorList, Nothing), SettingsForOpenReport.ExcludeDisabled, SettingsForOpenReport.ExcludeUnresolvable)
-            Case ExportSettings.ExportFormat.Ntpr
-                ExportToNtpr(FilePath, ReportResults)
-            Case ExportSettings.ExportFormat.HtmlTree
-                ExportToHtmlTree(FilePath, ReportResults, SettingsForOpenReport.ExpandGroups, Options.HtmlTreeSimpleOnly, Options.HtmlTreeExpandable, Options.ResultsOnly)
-        End Select
-    End Sub
 
 End Module

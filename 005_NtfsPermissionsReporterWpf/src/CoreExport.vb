@@ -15,6 +15,39 @@ Imports Prinovan.NtfsPermissions
 Partial Public Module Core
 
     ''' <summary>
+    ''' Exports a report in the format and with the options that ExportOptions holds: the flat
+    ''' formats write the table's rows, the tree formats the roots. The window's export (through
+    ''' LoadSaveProgressDialog) and the command line run both export through here.
+    ''' </summary>
+    Public Sub ExportReport(FilePath As String, ExportOptions As ExportSettings, _reportResultsTable As IEnumerable(Of PermissionsTreeNode),
+                            _reportResults As IEnumerable(Of PermissionsTreeNode), _errorList As IEnumerable(Of ErrorDetails),
+                            ExcludeDisabledAccounts As Boolean, ExcludeUnresolvable As Boolean)
+        Select Case ExportOptions.SelectedFormat
+            Case ExportSettings.ExportFormat.Csv
+                Core.ExportToCsv(FilePath, _reportResultsTable, ExportOptions.SelectedColumnTypes, ExportOptions.ResultsOnly)
+
+            Case ExportSettings.ExportFormat.Excel2007, ExportSettings.ExportFormat.Excel2003
+                Core.ExportToExcel(FilePath, _reportResultsTable,
+                                    ExportOptions.SelectedColumnTypes,
+                                    ExportOptions.ShowPathsOnce, ExportOptions.SeparateMembers,
+                                    ExportOptions.SelectedFormat = ExportSettings.ExportFormat.Excel2007,
+                                    ExportOptions.ExcelWrap, ExportOptions.ResultsOnly, _errorList,
+                                    ExcludeDisabledAccounts, ExcludeUnresolvable)
+
+            Case ExportSettings.ExportFormat.Html
+                Core.ExportToHtml(FilePath, _reportResultsTable, ExportOptions.SelectedColumnTypes, ExportOptions.ResultsOnly)
+
+            Case ExportSettings.ExportFormat.Ntpr
+                Core.ExportToNtpr(FilePath, _reportResults)
+
+            Case ExportSettings.ExportFormat.HtmlTree
+                Core.ExportToHtmlTree(FilePath, _reportResults, Core.SettingsForOpenReport.ExpandGroups,
+                                      ExportOptions.HtmlTreeSimpleOnly, ExportOptions.HtmlTreeExpandable, ExportOptions.ResultsOnly)
+
+        End Select
+    End Sub
+
+    ''' <summary>
     ''' Written into every .ntpr file as NtprFile.CompatVersion.
     ''' </summary>
     Private Const NtprCompatVersion As Integer = 1

@@ -65,29 +65,7 @@ Public Class LoadSaveProgressDialog
 
             End Select
 
-            Select Case ExportOptions.SelectedFormat
-                Case ExportSettings.ExportFormat.Csv
-                    Core.ExportToCsv(FilePath, _reportResultsTable, ExportOptions.SelectedColumnTypes, ExportOptions.ResultsOnly)
-
-                Case ExportSettings.ExportFormat.Excel2007, ExportSettings.ExportFormat.Excel2003
-                    Core.ExportToExcel(FilePath, _reportResultsTable,
-                                        ExportOptions.SelectedColumnTypes,
-                                        ExportOptions.ShowPathsOnce, ExportOptions.SeparateMembers,
-                                        ExportOptions.SelectedFormat = ExportSettings.ExportFormat.Excel2007,
-                                        ExportOptions.ExcelWrap, ExportOptions.ResultsOnly, _errorList,
-                                        ExcludeDisabledAccounts, ExcludeUnresolvable)
-
-                Case ExportSettings.ExportFormat.Html
-                    Core.ExportToHtml(FilePath, _reportResultsTable, ExportOptions.SelectedColumnTypes, ExportOptions.ResultsOnly)
-
-                Case ExportSettings.ExportFormat.Ntpr
-                    Core.ExportToNtpr(FilePath, _reportResults)
-
-                Case ExportSettings.ExportFormat.HtmlTree
-                    Core.ExportToHtmlTree(FilePath, _reportResults, Core.SettingsForOpenReport.ExpandGroups,
-                                          ExportOptions.HtmlTreeSimpleOnly, ExportOptions.HtmlTreeExpandable, ExportOptions.ResultsOnly)
-
-            End Select
+            Core.ExportReport(FilePath, ExportOptions, _reportResultsTable, _reportResults, _errorList, ExcludeDisabledAccounts, ExcludeUnresolvable)
         Catch ex As OutOfMemoryException
             ' Caught on its own so a very large report gets practical advice instead of the bare
             ' exception text.
