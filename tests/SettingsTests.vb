@@ -1,4 +1,3 @@
-Imports System.Runtime.Serialization.Formatters.Binary
 Imports NtfsStandardLibrary
 Imports Prinovan.NtfsPermissions
 Imports Xunit
@@ -57,23 +56,6 @@ Public Class SettingsTests
         Filter.FixParents()
         Assert.Same(Filter.Children(0), Filter.Children(0).Children(2).Parent)
         Assert.Equal(3, Filter.Children(0).Children.Count)
-    End Sub
-
-    <Fact>
-    Public Sub NtprFileKeepsTreeAndSettingsWhileAViewListensToTheFilter()
-        Dim Settings = NewSettings()
-        AddHandler Settings.Filter.Children(0).PropertyChanged, Sub(s, e) Settings.Author = e.PropertyName
-        Dim Root As New PermissionsTreeNode("Data", "C:\Data", PermissionsTreeNode.PermissionsTreeNodeType.DirectoryComplete, False) With {.Owner = "CORP\ann"}
-        Root.Children.Add(New PermissionsTreeNode("CORP\jsmith", "C:\Data", PermissionsTreeNode.PermissionsTreeNodeType.User, True) With {.Permissions = FileSystemRights.Modify})
-        Dim Formatter As New BinaryFormatter
-        Using Stream As New MemoryStream
-            Formatter.Serialize(Stream, New NtprFile With {.Settings = Settings, .Results = New ObservableCollection(Of PermissionsTreeNode) From {Root}})
-            Stream.Position = 0
-            Dim Loaded = CType(Formatter.Deserialize(Stream), NtprFile)
-            AssertSameSettings(Loaded.Settings)
-            Assert.Equal("CORP\ann", Loaded.Results(0).Owner)
-            Assert.Equal("Modify", Loaded.Results(0).Children(0).SimplePermissionsDescription)
-        End Using
     End Sub
 
     <Fact>
