@@ -656,7 +656,9 @@ Partial Public Class MainWindow
     ''' The application menu's Exit button.
     ''' </summary>
     Private Sub OnCloseClick(sender As Object, e As RoutedEventArgs)
-        Close()
+        ' Closing waits until the click has closed the menu, whose drop-down would otherwise be
+        ' listed as a window still open.
+        Dispatcher.BeginInvoke(New Action(AddressOf Close))
     End Sub
 
     Private Sub AppMenuOptionsBtn_Click(sender As Object, e As RoutedEventArgs)
@@ -978,12 +980,12 @@ Partial Public Class MainWindow
     Private Sub ContextMenu_CopyErrorDetails(sender As Object, e As RoutedEventArgs)
         Dim details = TryCast(ErrorLogBox.SelectedItem, ErrorDetails)
         If details Is Nothing Then Exit Sub
-        Clipboard.SetText(If(sender Is ErrorLogCopyFullDetailsMenuItem, ErrorLogLine(details), details.Message))
+        SetClipboardText(If(sender Is ErrorLogCopyFullDetailsMenuItem, ErrorLogLine(details), details.Message))
     End Sub
 
     Private Sub ContextMenu_CopyErrorPath(sender As Object, e As RoutedEventArgs)
         Dim details = TryCast(ErrorLogBox.SelectedItem, ErrorDetails)
-        If details IsNot Nothing Then Clipboard.SetText(details.Path)
+        If details IsNot Nothing Then SetClipboardText(details.Path)
     End Sub
 
     Private Shared Function ErrorLogLine(Details As ErrorDetails) As String
@@ -1102,8 +1104,12 @@ Partial Public Class MainWindow
     Private Sub CopyText(SelectedItem As Object, Text As Func(Of PermissionsTreeNode, String))
         Dim node = TryCast(SelectedItem, PermissionsTreeNode)
         If node Is Nothing OrElse node.Type = PermissionsTreeNode.PermissionsTreeNodeType.ErrorInformation Then Exit Sub
+        SetClipboardText(Text(node))
+    End Sub
+
+    Private Shared Sub SetClipboardText(Text As String)
         Try
-            Clipboard.SetText(Text(node))
+            Clipboard.SetText(Text)
         Catch ex As Exception
             MessageBox.Show("Error copying to the clipboard: " & ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
@@ -1171,7 +1177,8 @@ Partial Public Class MainWindow
         SelectedPathBox.Text = folder.FullPath
         SelectedPermissionsPathBox.Text = folder.FullPath
         OwnerLbl.Text = folder.Owner
-        SubDirectoriesListView.ItemsSource = SubFolders(folder).Select(Function(child) {child.DisplayText, child.TypeDisplayName}).ToList
+        _ShownSubFolders = SubFolders(folder)
+        SubDirectoriesListView.ItemsSource = _ShownSubFolders.Select(Function(child) {child.DisplayText, child.TypeDisplayName}).ToList
 
         ' Each entry's ticked permissions, one a row, through the converters that turn an entry
         ' into its list of permissions.
@@ -1199,6 +1206,12 @@ Partial Public Class MainWindow
         Return folder
     End Function
 
+    ''' <summary>
+    ''' The sub-folders that the Directory tab lists, in its order; a running report may have
+    ''' removed some of them from the tree since.
+    ''' </summary>
+    Private _ShownSubFolders As New List(Of PermissionsTreeNode)
+
     Private Shared Function SubFolders(Folder As PermissionsTreeNode) As List(Of PermissionsTreeNode)
         Return Folder.Children.Where(Function(child) Not child.IsPermissionsNode AndAlso child.Type <> PermissionsTreeNode.PermissionsTreeNodeType.ErrorInformation).ToList
     End Function
@@ -1210,7 +1223,7 @@ Partial Public Class MainWindow
         Dim folder = SelectedFolder()
         If folder Is Nothing OrElse SubDirectoriesListView.SelectedIndex < 0 Then Exit Sub
         folder.IsExpanded = True
-        SubFolders(folder)(SubDirectoriesListView.SelectedIndex).IsSelected = True
+        _ShownSubFolders(SubDirectoriesListView.SelectedIndex).IsSelected = True
     End Sub
 
     Private Sub SimplePermissionsRadio_Checked(sender As Object, e As RoutedEventArgs) Handles SimplePermissionsRadio.Checked
