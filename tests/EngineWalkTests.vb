@@ -77,25 +77,6 @@ Public Class EngineWalkTests
     End Sub
 
     <Fact>
-    Public Sub WalkVisitsSubFoldersAndGivesAnUnreadableAclItsErrorNode()
-        Dim Run As New WalkRun(RootPath, WalkRun.NewSettings())
-
-        Assert.Equal({"a", "b"}, WalkRun.SubFolders(Run.Root))
-        Dim A = WalkRun.Child(Run.Root, "a")
-        Assert.Equal({"a1"}, WalkRun.SubFolders(A))
-        Assert.Same(Run.Root, A.Parent)
-        Assert.False(A.IsLoading)
-        For Each Folder In {Run.Root, A, WalkRun.Child(A, "a1"), WalkRun.Child(Run.Root, "b")}
-            Dim ErrorNode = Folder.Children.Single(Function(c) c.Type = PermissionsTreeNode.PermissionsTreeNodeType.ErrorInformation)
-            Assert.StartsWith("Error enumerating permissions: ", ErrorNode.DisplayText)
-            Assert.Contains(ErrorNode, Run.Table)
-            Dim Details = Run.Errors.Single(Function(e) e.Path = Folder.FullPath AndAlso e.Message.StartsWith("Error enumerating permissions"))
-            Assert.Equal(ErrorDetails.ErrorSeverity.MinorError, Details.Severity)
-        Next
-        Assert.Single(Run.Roots)
-    End Sub
-
-    <Fact>
     Public Sub WalkHonoursTheLevelLimitAndExcludedFolders()
         Dim Limited = WalkRun.NewSettings()
         Limited.LimitLevels = 1

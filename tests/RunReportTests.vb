@@ -38,9 +38,19 @@ Public Class RunReportTests
         Dim Root = Assert.Single(Core.ReportResults)
         Assert.Equal(RootPath, Root.FullPath)
         Assert.Equal({"a", "b"}, SubFolderNames(Root))
-        Assert.Equal({"a1"}, SubFolderNames(Root.Children.Single(Function(c) c.DisplayText = "a")))
+        Dim A = WalkRun.Child(Root, "a")
+        Assert.Equal({"a1"}, SubFolderNames(A))
+        Assert.Same(Root, A.Parent)
+        Assert.False(A.IsLoading)
+        Dim AclErrors = Core.ErrorList.Where(Function(e) e.Message.StartsWith("Error enumerating permissions")).ToList
         Assert.Equal({RootPath, Path.Combine(RootPath, "a"), Path.Combine(RootPath, "a", "a1"), Path.Combine(RootPath, "b")},
-                     Core.ErrorList.Where(Function(e) e.Message.StartsWith("Error enumerating permissions")).Select(Function(e) e.Path).OrderBy(Function(p) p))
+                     AclErrors.Select(Function(e) e.Path).OrderBy(Function(p) p))
+        Assert.All(AclErrors, Sub(e) Assert.Equal(ErrorDetails.ErrorSeverity.MinorError, e.Severity))
+        ' Each folder's error node is in the tree and is the table's row for it.
+        For Each Folder In {Root, A, WalkRun.Child(A, "a1"), WalkRun.Child(Root, "b")}
+            Dim ErrorNode = Folder.Children.Single(Function(c) c.Type = PermissionsTreeNode.PermissionsTreeNodeType.ErrorInformation)
+            Assert.Contains(ErrorNode, Core.ReportResultsTable)
+        Next
         Assert.Equal(4, Core.ReportResultsTable.Count)
         Assert.Same(Settings, Core.SettingsForOpenReport)
         Assert.Equal(RootPath, Settings.TargetDirectoriesSummary)

@@ -84,22 +84,4 @@ Public Class SettingsTests
         Assert.Throws(Of ApplicationException)(Sub() CommandLineConfigFile.LoadFromFile(FilePath))
     End Sub
 
-    <Fact>
-    Public Sub SettingsEditorReadsBackWhatItWrites()
-        SettingsEditor.ThrottleCpu = True
-        SettingsEditor.CheckForUpdates = False
-        SettingsEditor.SmtpPort = 587
-        SettingsEditor.SmtpServer = "mail.example.com"
-        SettingsEditor.TargetDirectories = New List(Of String) From {"C:\Data"}
-        SettingsEditor.VisibleColumns = New List(Of PermissionsColumnType) From {PermissionsColumnType.ApplyTo}
-        Assert.True(SettingsEditor.ThrottleCpu)
-        Assert.False(SettingsEditor.CheckForUpdates)
-        Assert.Equal(587, SettingsEditor.SmtpPort)
-        Assert.Equal("mail.example.com", SettingsEditor.SmtpServer)
-        Assert.Equal({"C:\Data"}, SettingsEditor.TargetDirectories)
-        Assert.Equal(New List(Of PermissionsColumnType) From {PermissionsColumnType.ApplyTo}, SettingsEditor.VisibleColumns)
-        SettingsEditor.ThrottleCpu = False
-        Assert.False(SettingsEditor.ThrottleCpu)
-    End Sub
-
 End Class

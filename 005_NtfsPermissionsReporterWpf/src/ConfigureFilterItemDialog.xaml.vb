@@ -150,7 +150,7 @@ Partial Public Class ConfigureFilterItemDialog
             DirectCast(selectedDialog, EnterSimplePermissionsDialog).PromptLbl.Text = promptString
 
         ElseIf selectedProperty.Type = FilterTargetProperty.TargetPropertyType.PrincipalName Then
-            'Principal based property, either a specific ace or the owner
+            'Principal based property, the account of an ace
             selectedDialog = New EnterPrincipalDialog
             DirectCast(selectedDialog, EnterPrincipalDialog).PromptLbl.Text = promptString
 
@@ -171,7 +171,7 @@ Partial Public Class ConfigureFilterItemDialog
             'Show the boolean dialog
             selectedDialog = New EnterBooleanDialog
             DirectCast(selectedDialog, EnterBooleanDialog).PromptLbl.Text = promptString
-            'Add specific wording for explicit ace
+            'Add specific wording for allow or deny
             If selectedProperty.Type = FilterTargetProperty.TargetPropertyType.AllowOrDeny Then
                 DirectCast(selectedDialog, EnterBooleanDialog).TrueRadioLbl.Text = "Allow"
                 DirectCast(selectedDialog, EnterBooleanDialog).FalseRadioLbl.Text = "Deny"
