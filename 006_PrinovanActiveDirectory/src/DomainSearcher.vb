@@ -167,6 +167,11 @@ Public Class DomainSearcher
 
                         For Each Result As SearchResult In AllResults
 
+                            ' The domain's own foreign security principals (accounts of other
+                            ' domains, named by SID) answer the well-known filter too; the
+                            ' well-known principals are searched for below.
+                            If Result.Properties("objectClass").Contains("foreignSecurityPrincipal") Then Continue For
+
                             Dim Principal As New PrincipalInfo
 
                             Principal.DnsDomainName = DomainToSearch
