@@ -61,11 +61,11 @@ Friend Class WalkRun
     End Function
 End Class
 
-<Collection("Engine")>
-Public Class EngineWalkTests
+''' <summary>A folder tree a\a1 and b for a test to walk; deleted after it.</summary>
+Public MustInherit Class FolderTreeTests
     Implements IDisposable
 
-    Private ReadOnly RootPath As String = Path.Combine(Path.GetTempPath(), "walk-" & Guid.NewGuid.ToString("N"))
+    Protected ReadOnly RootPath As String = Path.Combine(Path.GetTempPath(), "walk-" & Guid.NewGuid.ToString("N"))
 
     Public Sub New()
         Directory.CreateDirectory(Path.Combine(RootPath, "a", "a1"))
@@ -75,6 +75,11 @@ Public Class EngineWalkTests
     Public Sub Dispose() Implements IDisposable.Dispose
         Directory.Delete(RootPath, True)
     End Sub
+End Class
+
+<Collection("Engine")>
+Public Class EngineWalkTests
+    Inherits FolderTreeTests
 
     <Fact>
     Public Sub WalkHonoursTheLevelLimitAndExcludedFolders()

@@ -9,18 +9,7 @@ Imports Xunit
 ''' </summary>
 <Collection("Engine")>
 Public Class RunReportTests
-    Implements IDisposable
-
-    Private ReadOnly RootPath As String = Path.Combine(Path.GetTempPath(), "run-" & Guid.NewGuid.ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(Path.Combine(RootPath, "a", "a1"))
-        Directory.CreateDirectory(Path.Combine(RootPath, "b"))
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(RootPath, True)
-    End Sub
+    Inherits FolderTreeTests
 
     Private Sub Run(Settings As ReportSettings)
         Core.RunReport({RootPath}, Settings, Sub(a) a())
