@@ -19,9 +19,16 @@ Public Class RunReportTests
         Return Node.Children.Where(Function(c) c.FullPath <> "").Select(Function(c) c.DisplayText).OrderBy(Function(t) t).ToArray
     End Function
 
-    <Fact>
-    Public Sub ReportFindsTheFoldersAndLogsTheUnreadableAcls()
+    ''' <summary>
+    ''' An unreadable folder keeps its error node when unresolvable accounts are excluded, and is
+    ''' not counted as a folder that does not inherit.
+    ''' </summary>
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub ReportFindsTheFoldersAndLogsTheUnreadableAcls(ExcludeUnresolvable As Boolean)
         Dim Settings = WalkRun.NewSettings()
+        Settings.ExcludeUnresolvable = ExcludeUnresolvable
         Run(Settings)
 
         Dim Root = Assert.Single(Core.ReportResults)
@@ -39,6 +46,8 @@ Public Class RunReportTests
         For Each Folder In {Root, A, WalkRun.Child(A, "a1"), WalkRun.Child(Root, "b")}
             Dim ErrorNode = Folder.Children.Single(Function(c) c.Type = PermissionsTreeNode.PermissionsTreeNodeType.ErrorInformation)
             Assert.Contains(ErrorNode, Core.ReportResultsTable)
+            Assert.Equal(PermissionsTreeNode.PermissionsTreeNodeType.DirectoryComplete, Folder.Type)
+            Assert.Equal(0, Folder.NumberOfChildrenNotInheriting)
         Next
         Assert.Equal(4, Core.ReportResultsTable.Count)
         Assert.Same(Settings, Core.SettingsForOpenReport)

@@ -1975,6 +1975,8 @@ Public Class PermissionsReporter
                 ' node, which always matches the filter.
                 PermissionNodes = GetPermissionsNodes(RootNode, RootPath)
             Catch ex As Exception
+                ' Counted as inheriting, as the summary above says of an error.
+                RootNode.IsInherited = True
                 PermissionNodes = New ObjectModel.ObservableCollection(Of PermissionsTreeNode)
                 PermissionNodes.Add(New PermissionsTreeNode("Error enumerating permissions: " & ex.Message.Trim, String.Empty, PermissionsTreeNode.PermissionsTreeNodeType.ErrorInformation, False))
                 ErrorCallback.Invoke(New ErrorDetails(Now.ToString, "Error enumerating permissions: " & ex.Message.Trim, ErrorDetails.ErrorSeverity.MinorError, RootNode.FullPath))
@@ -2312,7 +2314,7 @@ SkipIterationForLevelLimit:
     Private Function IsExcludedAccount(Node As PermissionsTreeNode) As Boolean
 
         'If this node is not a permissions node
-        If Node.Principal Is Nothing Then Return False
+        If Not Node.IsPermissionsNode Then Return False
 
         'If the user wishes to exclude disabled accounts then exclude disabled
         'user and computer accounts
