@@ -23,6 +23,8 @@ Public Class FilterStatusToBrushConverter
     Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
         ' Brushes members are shared frozen instances, so no new brush is created per call.
         ' The value must be a boxed FilterMatchStatus.
+        ' With the option "Do not colour permissions" on, every status shows in the black of a match.
+        If Core.NoPermissionColours Then Return Brushes.Black
         Select Case DirectCast(value, FilterItem.FilterMatchStatus)
             Case FilterItem.FilterMatchStatus.CheckingFilter
                 Return Brushes.Blue

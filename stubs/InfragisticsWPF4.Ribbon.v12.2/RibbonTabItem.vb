@@ -6,7 +6,8 @@ Imports System.Windows.Controls.Primitives
 Imports System.Windows.Markup
 
 ''' <summary>
-''' A ribbon tab; its groups (the XAML content) stand side by side.
+''' A ribbon tab; its groups (the XAML content) stand side by side, scrolled sideways when they are
+''' wider than the window.
 ''' </summary>
 <ContentProperty("RibbonGroups")>
 Public Class RibbonTabItem
@@ -15,7 +16,7 @@ Public Class RibbonTabItem
     Private ReadOnly _GroupsPanel As New StackPanel With {.Orientation = Orientation.Horizontal}
 
     Public Sub New()
-        Content = _GroupsPanel
+        Content = New ScrollViewer With {.Content = _GroupsPanel, .HorizontalScrollBarVisibility = ScrollBarVisibility.Auto, .VerticalScrollBarVisibility = ScrollBarVisibility.Disabled}
     End Sub
 
     Public Property KeyTip As String
