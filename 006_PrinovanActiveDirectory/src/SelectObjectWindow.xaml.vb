@@ -93,21 +93,21 @@ Friend Class SelectObjectWindow
                         Principal = Results.Item(0)
                     End If
 
+                    Dim DisplayName As String = String.Empty
+
+                    ' Example: NetBIOS domain "CORP" and display name "Jane Doe" give
+                    ' "CORP\Jane Doe". With no display name, PrincipalName is used.
+                    If Not String.IsNullOrEmpty(Principal.NetbiosDomainName) Then
+                        DisplayName = Principal.NetbiosDomainName & "\"
+                    End If
+
+                    If Not String.IsNullOrEmpty(Principal.DisplayName) Then
+                        DisplayName &= Principal.DisplayName
+                    Else
+                        DisplayName &= Principal.PrincipalName
+                    End If
+
                     If Me.SelectSingleAccount Then
-
-                        Dim DisplayName As String = String.Empty
-
-                        ' Example: NetBIOS domain "CORP" and display name "Jane Doe" give
-                        ' "CORP\Jane Doe". With no display name, PrincipalName is used.
-                        If Not String.IsNullOrEmpty(Principal.NetbiosDomainName) Then
-                            DisplayName = Principal.NetbiosDomainName & "\"
-                        End If
-
-                        If Not String.IsNullOrEmpty(Principal.DisplayName) Then
-                            DisplayName &= Principal.DisplayName
-                        Else
-                            DisplayName &= Principal.PrincipalName
-                        End If
 
                         ' Setting Text raises TextChanged, which clears the underline and
                         ' _NameChecked, so the checked state and underline must be applied after
@@ -123,6 +123,14 @@ Friend Class SelectObjectWindow
                                                                           0,
                                                                           TextDecorationUnit.FontRecommended,
                                                                           TextDecorationUnit.FontRecommended))
+
+                    Else
+                        ' In multi-account mode each checked principal joins the list once.
+                        If Not Me._CurrentlySelectedAccounts.Any(Function(Account) String.Equals(Account.DistinguishedName, Principal.DistinguishedName, StringComparison.OrdinalIgnoreCase)) Then
+                            Me._CurrentlySelectedAccounts.Add(Principal)
+                            Me.SelectedAccountsBox.Items.Add(DisplayName)
+                        End If
+                        Me.OKBtn.IsEnabled = True
 
                     End If
 
