@@ -4,14 +4,21 @@ Imports Xunit
 
 Public Class SortableObservableCollectionTests
 
+    ''' <summary>
+    ''' 002's collection and 003's, the one that the WPF lists bind to.
+    ''' </summary>
     <Fact>
     Public Sub SortTellsBoundViewsOfTheNewOrder()
         Dim Items As New SortableObservableCollection(Of String) From {"b", "c", "a"}
+        Dim WpfItems As New Prinovan.WpfCommon.SortableObservableCollection(Of String) From {"b", "c", "a"}
         Dim Actions As New List(Of NotifyCollectionChangedAction)
         AddHandler Items.CollectionChanged, Sub(s, e) Actions.Add(e.Action)
+        AddHandler WpfItems.CollectionChanged, Sub(s, e) Actions.Add(e.Action)
         Items.Sort()
+        WpfItems.Sort()
         Assert.Equal({"a", "b", "c"}, Items)
-        Assert.Equal(NotifyCollectionChangedAction.Reset, Assert.Single(Actions))
+        Assert.Equal({"a", "b", "c"}, WpfItems)
+        Assert.Equal(Enumerable.Repeat(NotifyCollectionChangedAction.Reset, 2), Actions)
     End Sub
 
 End Class

@@ -20,9 +20,9 @@ Public Class SortableObservableCollection(Of t)
         ' The cast depends on the parameterless constructor, which backs Items with a List(Of
         ' t).
         Dim SortableList As List(Of t) = DirectCast(Me.Items, List(Of t))
-        ' This sorts the inner list directly and raises no change events, so bound views keep
-        ' showing the old order.
+        ' The inner list is sorted directly, so a Reset tells bound views of the new order.
         SortableList.Sort()
+        OnCollectionChanged(New Specialized.NotifyCollectionChangedEventArgs(Specialized.NotifyCollectionChangedAction.Reset))
     End Sub
 
 End Class
