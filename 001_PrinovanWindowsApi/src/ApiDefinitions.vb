@@ -69,6 +69,10 @@ Public Module ApiDefinitions
     Public Function ExtractIconEx(ByVal lpszFile As String, ByVal nIconIndex As Integer, ByRef phiconLarge As IntPtr, ByRef phiconSmall As IntPtr, ByVal nIcons As UInt32) As UInt32
     End Function
 
+    <DllImport("user32.dll")>
+    Public Function DestroyIcon(ByVal hIcon As IntPtr) As Boolean
+    End Function
+
 #End Region
 
 #Region "Shares"

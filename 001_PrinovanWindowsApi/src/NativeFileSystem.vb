@@ -192,7 +192,9 @@ Public Class NativeFileSystem
         ' SHQueryRecycleBin reads the structure.
         Dim SHQryRBInfo As New SHQUERYRBINFO
         SHQryRBInfo.cbSize = Runtime.InteropServices.Marshal.SizeOf(SHQryRBInfo)
-        SHQueryRecycleBin(DriveLetter & ":\", SHQryRBInfo)
+        ' A failed query, such as for a drive that does not exist, throws rather than reading as
+        ' an empty bin.
+        Marshal.ThrowExceptionForHR(SHQueryRecycleBin(DriveLetter & ":\", SHQryRBInfo))
         Return SHQryRBInfo
     End Function
 

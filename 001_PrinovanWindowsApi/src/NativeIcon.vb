@@ -32,16 +32,16 @@ Public Class NativeIcon
         Dim hSmall As New IntPtr
         Dim hLarge As New IntPtr
 
-        ' One call extracts both the large and the small icon at Index, but only one of them
-        ' is returned.
+        ' One call extracts both the large and the small icon at Index. The one not returned is
+        ' destroyed.
         ApiDefinitions.ExtractIconEx(FilePath, Index, hLarge, hSmall, 1)
 
         If GetSmallIcon Then
-            ' Icon.FromHandle wraps the handle without owning it, so disposing the Icon does
-            ' not destroy the underlying icon.
-            Return Icon.FromHandle(hSmall)
+            DestroyIcon(hLarge)
+            Return ToOwnedIcon(hSmall)
         Else
-            Return Icon.FromHandle(hLarge)
+            DestroyIcon(hSmall)
+            Return ToOwnedIcon(hLarge)
         End If
     End Function
 
@@ -71,9 +71,11 @@ Public Class NativeIcon
 
         If GetSmallIcon Then
             ' The caller owns the returned handle. The other size extracted alongside it is
-            ' not returned.
+            ' destroyed.
+            DestroyIcon(hLarge)
             Return hSmall
         Else
+            DestroyIcon(hSmall)
             Return hLarge
         End If
     End Function
@@ -104,13 +106,25 @@ Public Class NativeIcon
             ApiDefinitions.ExtractIconEx(FilePath, i, hLarge, hSmall, 1)
 
             If GetSmallIcons = True Then
-                Icons.Add(Icon.FromHandle(hSmall))
+                DestroyIcon(hLarge)
+                Icons.Add(ToOwnedIcon(hSmall))
             Else
-                Icons.Add(Icon.FromHandle(hLarge))
+                DestroyIcon(hSmall)
+                Icons.Add(ToOwnedIcon(hLarge))
             End If
         Next
 
         Return Icons
+    End Function
+
+    ''' <summary>
+    ''' Icon.FromHandle wraps a handle without owning it, so the icon is copied into one that owns
+    ''' its own handle, which disposing frees, and the extracted handle is destroyed.
+    ''' </summary>
+    Private Shared Function ToOwnedIcon(ByVal IconHandle As IntPtr) As Icon
+        Dim OwnedIcon As Icon = CType(Icon.FromHandle(IconHandle).Clone(), Icon)
+        DestroyIcon(IconHandle)
+        Return OwnedIcon
     End Function
 
 End Class

@@ -291,7 +291,7 @@ Public Class NativeService
             ' The buffer begins with ReturnedNumberOfServices fixed-size entries. The name
             ' strings they point to lie further on in the same buffer, which is why the stride
             ' below is the entry size and not the buffer size.
-            ApiDefinitions.EnumServicesStatusEx( _
+            If Not ApiDefinitions.EnumServicesStatusEx( _
                 ScmHandle, _
                 ApiDefinitions.SC_ENUM_TYPE.SC_ENUM_PROCESS_INFO, _
                 &H30, _
@@ -301,7 +301,7 @@ Public Class NativeService
                 MoreDataRequired, _
                 ReturnedNumberOfServices, _
                 Nothing, _
-                Nothing)
+                Nothing) Then Throw New Win32Exception
 
 
             'Set the value of the next entry to the address of the start of the array
@@ -526,7 +526,9 @@ Public Class NativeService
                 ' queued services from being queued twice, and it ends recursion on cycles.
                 CurrentList.Enqueue(ServiceName)
 
-                For Each DependantService As ServiceController In WindowsService.DependentServices
+                ' DependentServices lists indirect dependents too, in stopping order, so it is
+                ' walked in reverse to queue each dependency before its dependents.
+                For Each DependantService As ServiceController In WindowsService.DependentServices.Reverse()
                     'NB: This is recursive, and calls GetDependentServices again to find any services that are dependent upon
                     'the current service and add them into the Queue before this line is executed again
                     GetDependentServices(DependantService.ServiceName, MachineName, CurrentList)
@@ -564,7 +566,9 @@ Public Class NativeService
              ServiceStatusBufferPtr,
              ProcessBufferSize, _
              BytesNeeded) Then
-            Throw New ApplicationException("Unable to query status of service. The last error reported was: " & New Win32Exception().Message)
+            Dim QueryError As String = New Win32Exception().Message
+            Marshal.FreeHGlobal(ServiceStatusBufferPtr)
+            Throw New ApplicationException("Unable to query status of service. The last error reported was: " & QueryError)
         End If
 
         ' The structure has to be copied out before the buffer is freed below.

@@ -151,6 +151,8 @@ Public Class Icons
     Public Shared Function GetIcon(IconType As ActiveDirectoryIconType) As ImageSource
         Dim IconHandle As IntPtr = NativeIcon.GetIconHandleAtIndex(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.System), "dsuiext.dll"), IconType, True)
         Dim img As BitmapSource = System.Windows.Interop.Imaging.CreateBitmapSourceFromHIcon(IconHandle, Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions)
+        ' The bitmap holds its own copy, so the extracted handle is destroyed.
+        Prinovan.WindowsApi.ApiDefinitions.DestroyIcon(IconHandle)
         ' Returned as a BitmapSource, which the shared properties store as ImageSource.
         Return img
     End Function
