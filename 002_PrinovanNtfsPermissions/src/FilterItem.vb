@@ -214,7 +214,7 @@ Public Class FilterItem
     Public Shared Function LoadFromFile(FilePath As String) As FilterItem
         ' FileMode.Open throws if the file does not exist. The serializer throws if the XML
         ' does not match FilterItem.
-        Using ReadStream As New FileStream(FilePath, FileMode.Open)
+        Using ReadStream As New FileStream(FilePath, FileMode.Open, FileAccess.Read)
             Dim Reader As New XmlSerializer(GetType(FilterItem))
             Return CType(Reader.Deserialize(ReadStream), FilterItem)
         End Using

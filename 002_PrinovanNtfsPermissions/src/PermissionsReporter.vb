@@ -1361,7 +1361,7 @@ Public Class PermissionsReporter
                             Searcher.PageSize = 1000
 
                             'Return the attributes that will give us the information we need
-                            Searcher.PropertiesToLoad.AddRange(New String() {"cn", "sAMAccountType", "objectSid"})
+                            Searcher.PropertiesToLoad.AddRange(New String() {"cn", "sAMAccountType", "objectSid", "objectClass"})
                             'If we are getting account details then get disabled state and other attributes
                             If Settings.GetAccountDetails = True Then
 

@@ -508,7 +508,7 @@ Imports System.Xml.Serialization
     ''' For example, "C:\a" sorts before "c:\B", and nodes that share a path sort by DisplayText.
     ''' </summary>
     Public Overloads Function CompareTo(other As PermissionsTreeNode) As Integer Implements IComparable(Of PermissionsTreeNode).CompareTo
-        If Me.FullPath = other.FullPath Then
+        If String.Compare(Me.FullPath, other.FullPath, True) = 0 Then
             Return String.Compare(Me.DisplayText, other.DisplayText, True)
         Else
             Return String.Compare(Me.FullPath, other.FullPath, True)

@@ -79,7 +79,7 @@ Public Class ReportComparer
 			For Each Initial In InitialReportRootList
 				Dim Found As Boolean = False
 				For Each Later In LaterReportRootList
-					If String.Equals(IIf(IgnoreServerNameInUncPath, StripServerNameFromUncPath(Initial.FullPath), Initial.FullPath), IIf(IgnoreServerNameInUncPath, StripServerNameFromUncPath(Later.FullPath), Later.FullPath), StringComparison.CurrentCultureIgnoreCase) Then
+					If String.Equals(If(IgnoreServerNameInUncPath, StripServerNameFromUncPath(Initial.FullPath), Initial.FullPath), If(IgnoreServerNameInUncPath, StripServerNameFromUncPath(Later.FullPath), Later.FullPath), StringComparison.CurrentCultureIgnoreCase) Then
 						Found = True
 						' Set when the inheritance state differs between the reports. It only
 						' suppresses the DirectoryNoChange item and does not stop the

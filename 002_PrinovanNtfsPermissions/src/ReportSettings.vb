@@ -70,7 +70,7 @@ Imports System.Xml.Serialization
 		Dim Result As ReportSettings
 		' Throws if the file is missing, and XmlSerializer throws InvalidOperationException on
 		' malformed XML.
-		Using Stream As New FileStream(FilePath, FileMode.Open)
+		Using Stream As New FileStream(FilePath, FileMode.Open, FileAccess.Read)
 			Dim Serializer As New XmlSerializer(GetType(ReportSettings))
 			Result = DirectCast(Serializer.Deserialize(Stream), ReportSettings)
 		End Using
@@ -100,6 +100,7 @@ Imports System.Xml.Serialization
 		Result.LimitLevels = Me.LimitLevels
 		Result.GetOwner = Me.GetOwner
 		Result.ExcludeSystemDirectories = Me.ExcludeSystemDirectories
+		Result.RequiredVersionString = Me.RequiredVersionString
 		For Each ExcludedDirectory In Me.ExcludedDirectories
 			Result.ExcludedDirectories.Add(New ExcludedDirectory() With {.Path = ExcludedDirectory.Path, .Type = ExcludedDirectory.Type})
 		Next

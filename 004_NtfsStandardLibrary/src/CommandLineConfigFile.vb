@@ -69,7 +69,7 @@ Public Class CommandLineConfigFile
 
     Public Shared Function LoadFromFile(FilePath As String) As CommandLineConfigFile
 
-        Using ConfigFileStream As New FileStream(FilePath, FileMode.Open)
+        Using ConfigFileStream As New FileStream(FilePath, FileMode.Open, FileAccess.Read)
             Dim Serialiser As New XmlSerializer(GetType(CommandLineConfigFile))
             Dim LoadedConfig As CommandLineConfigFile = CType(Serialiser.Deserialize(ConfigFileStream), CommandLineConfigFile)
 
