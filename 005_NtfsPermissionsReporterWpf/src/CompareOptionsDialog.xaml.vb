@@ -184,11 +184,11 @@ Partial Public Class CompareOptionsDialog
     Private Sub CompareAllChk_Checked(sender As Object, e As RoutedEventArgs) _
                     Handles CompareAllChk.Checked
 
-        ' The warning only shows once the window has loaded. Both Results collections are counted
-        ' here without a null check.
+        ' The warning only shows once the window has loaded. A report with no Results counts as
+        ' having no root directories.
         If IsLoaded Then
 
-            If InitialReport.Results.Count <> LaterReport.Results.Count Then
+            If If(InitialReport.Results?.Count, 0) <> If(LaterReport.Results?.Count, 0) Then
 
                 MessageBox.Show("There are a different number of root " &
                                             "directories included in the two " &

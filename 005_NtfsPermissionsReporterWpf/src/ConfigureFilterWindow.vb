@@ -176,9 +176,9 @@ Public Class ConfigureFilterWindow
 
         'ADD NEW PERMISSION FILTER ITEM AND FIX INDEXES, THEN SELECT NEW ITEM (IF GROUP)
         NewItem.Parent = CurrentGroup
-        ' A selected group receives the item at its end. A selected condition gets the new item
-        ' inserted directly after it in its own parent.
-        If DirectCast(FilterTree.SelectedItem, FilterItem).IsGroup Then
+        ' A selected group or root receives the item at its end. A selected condition gets the new
+        ' item inserted directly after it in its own parent.
+        If DirectCast(FilterTree.SelectedItem, FilterItem).IsGroup OrElse DirectCast(FilterTree.SelectedItem, FilterItem).IsRoot Then
             'ADD NEW ITEM TO CURRENT GROUP
             CurrentGroup.Children.Add(NewItem)
             CurrentGroup.IsExpanded = True
@@ -638,7 +638,7 @@ Public Class ConfigureFilterWindow
             Dim FilterFromFile As FilterItem = FilterItem.LoadFromFile(OpenFileDialog.FileName)
             ' Files that declare a newer RequiredVersion than the running application are
             ' rejected, and the current tree is left as it was.
-            If FilterFromFile.RequiredVersion > My.Application.Info.Version Then
+            If FilterFromFile IsNot Nothing AndAlso FilterFromFile.RequiredVersion > My.Application.Info.Version Then
                 MessageBox.Show("This filter is not compatible with your version of NTFS Permissions Reporter. Please update to the latest version or contact support@vendor.example if you continue to have this problem", "New Version Required", MessageBoxButton.OK, MessageBoxImage.Exclamation)
                 Exit Sub
             End If

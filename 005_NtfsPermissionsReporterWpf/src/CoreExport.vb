@@ -41,7 +41,7 @@ Partial Public Module Core
                 Core.ExportToNtpr(FilePath, _reportResults)
 
             Case ExportSettings.ExportFormat.HtmlTree
-                Core.ExportToHtmlTree(FilePath, _reportResults, Core.SettingsForOpenReport.ExpandGroups,
+                Core.ExportToHtmlTree(FilePath, _reportResults, Core.SettingsForOpenReport.ExpandGroups AndAlso ExportOptions.SeparateMembers,
                                       ExportOptions.HtmlTreeSimpleOnly, ExportOptions.HtmlTreeExpandable, ExportOptions.ResultsOnly)
 
         End Select

@@ -78,10 +78,11 @@ Public Class EditCmdConfigWindow
             _CurrentSmtpSettings.Sender = SettingsEditor.SmtpFromAddress
             _CurrentSmtpSettings.UseSsl = SettingsEditor.SmtpUseSsl
             _CurrentSmtpSettings.Username = SettingsEditor.SmtpUser
-            ' A plain-text password is encrypted into the settings and then cleared from
-            ' SettingsEditor.SmtpPass.
+            ' A plain-text password is encrypted into the settings, stored as SmtpPassEnc when none
+            ' is stored yet, and then cleared from SettingsEditor.SmtpPass.
             If Not String.IsNullOrEmpty(SettingsEditor.SmtpPass) Then
                 _CurrentSmtpSettings.EncryptedPassword = Crypto.EncryptString(SettingsEditor.SmtpPass)
+                If String.IsNullOrEmpty(SettingsEditor.SmtpPassEnc) Then SettingsEditor.SmtpPassEnc = _CurrentSmtpSettings.EncryptedPassword
                 SettingsEditor.SmtpPass = String.Empty
             End If
             ' A stored encrypted password takes priority over one just encrypted from the

@@ -196,6 +196,8 @@ Public Class ExportOptionsDialog
                 DescriptionLbl.Text = "A native Excel XLS (97-2003) file with results shown in table format"
             Case ExportSettings.ExportFormat.HtmlTree
                 ResultsOnlyChk.Visibility = Visibility.Visible
+                SeparateMembersLbl.Text = "Show group members below each group's permission"
+                SeparateMembersChk.Visibility = Visibility.Visible
                 HtmlTreeSimpleChk.Visibility = Visibility.Visible
                 HtmlTreeExpandableChk.Visibility = Visibility.Visible
                 ColumnsListbox.IsEnabled = False
