@@ -17,6 +17,29 @@ Public Class ActiveDirectoryTests
         Assert.Equal("corp.tld", Paths.GetCnFromDistinguishedName("DC=corp,DC=tld"))
     End Sub
 
+    ''' <summary>
+    ''' The mailbox store column reads a DN node by node, up to its last one.
+    ''' </summary>
+    <Fact>
+    Public Sub DistinguishedNamesAreReadNodeByNode()
+        Dim Dn As String = "CN=Store,CN=Group\, One,O=Org"
+        Dim Index As Integer = 0
+        Assert.Equal("CN=Store", Paths.GetNodeAtIndexFromDn(Index, Dn, Index))
+        Assert.Equal("CN=Group\, One", Paths.GetNodeAtIndexFromDn(Index, Dn, Index))
+        Assert.Equal("O=Org", Paths.GetNodeAtIndexFromDn(Index, Dn, Index))
+        Assert.Equal(Dn.Length, Index)
+    End Sub
+
+    ''' <summary>
+    ''' whenCreated holds generalized time, so both bounds of the window are written in it.
+    ''' </summary>
+    <Fact>
+    Public Sub DateWindowsOnGeneralizedTimeAttributesUseGeneralizedTime()
+        Dim Midnight = Function(Day As Date) Day.ToString("yyyyMMdd", Globalization.CultureInfo.InvariantCulture) & "000000.0Z"
+        Assert.Equal("(&(whenCreated<=" & Midnight(Today) & ")(whenCreated>=" & Midnight(Today.AddDays(-7)) & "))",
+                     AdAttribute.FromType(AdAttribute.AttributeType.CreationDate).GetLdapQueryString(7, AdAttributeOperator.PropertyOperatorType.WithinTheLast, Nothing))
+    End Sub
+
     <Fact>
     Public Sub LdapFiltersFollowTheObjectType()
         Assert.Equal("(objectClass=foreignSecurityPrincipal)", Paths.GetLdapFilterFromObjectType(AdObjectType.WellKnown))

@@ -383,9 +383,9 @@ Public Class AdAttribute
                                 Dim HexValue As New StringBuilder
 
                                 For ByteCount As Integer = 0 To RawData.Length - 1
-                                    ' Hex adds no leading zero, so each byte yields one or two
-                                    ' digits: bytes &H0A and &HFF give "AFF".
-                                    HexValue.Append(Hex(RawData(ByteCount)))
+                                    ' Each byte yields two digits: bytes &H0A and &HFF give
+                                    ' "0AFF".
+                                    HexValue.Append(Hex(RawData(ByteCount)).PadLeft(2, "0"c))
                                 Next
 
                                 ReturnList.Add(HexValue.ToString)
@@ -397,7 +397,7 @@ Public Class AdAttribute
                             Dim HexValue As New StringBuilder
 
                             For ByteCount As Integer = 0 To RawData.Length - 1
-                                HexValue.Append(Hex(RawData(ByteCount)))
+                                HexValue.Append(Hex(RawData(ByteCount)).PadLeft(2, "0"c))
                             Next
 
                             Return HexValue.ToString
@@ -1437,7 +1437,7 @@ Public Class AdAttribute
                         ' Other date attributes are compared as generalized time text:
                         ' yyyyMMdd followed by 000000.0Z, which is midnight at the start of
                         ' that day.
-                        Return "(&(" & Me.LdapName & ">=" & Today.ToFileTimeUtc & ")(" & Me.LdapName & "<=" & DateValue.Year & DateValue.Month.ToString.PadLeft(2, CChar("0")) & DateValue.Day.ToString.PadLeft(2, CChar("0")) & "000000.0Z))"
+                        Return "(&(" & Me.LdapName & ">=" & Today.Year & Today.Month.ToString.PadLeft(2, CChar("0")) & Today.Day.ToString.PadLeft(2, CChar("0")) & "000000.0Z)(" & Me.LdapName & "<=" & DateValue.Year & DateValue.Month.ToString.PadLeft(2, CChar("0")) & DateValue.Day.ToString.PadLeft(2, CChar("0")) & "000000.0Z))"
                 End Select
 
             Case AdAttributeOperator.PropertyOperatorType.Is
@@ -1582,7 +1582,7 @@ Public Class AdAttribute
                         Return "(&(!pwdLastSet=0)(pwdLastSet>=" & Today.Subtract(TimeSpan.FromDays(CInt(Value))).ToFileTimeUtc & "))"
                     Case Else
                         Dim DateValue As Date = Today.Subtract(TimeSpan.FromDays(CInt(Value)))
-                        Return "(&(" & Me.LdapName & "<=" & Today.ToFileTimeUtc & ")(" & Me.LdapName & ">=" & DateValue.Year & DateValue.Month.ToString.PadLeft(2, CChar("0")) & DateValue.Day.ToString.PadLeft(2, CChar("0")) & "000000.0Z))"
+                        Return "(&(" & Me.LdapName & "<=" & Today.Year & Today.Month.ToString.PadLeft(2, CChar("0")) & Today.Day.ToString.PadLeft(2, CChar("0")) & "000000.0Z)(" & Me.LdapName & ">=" & DateValue.Year & DateValue.Month.ToString.PadLeft(2, CChar("0")) & DateValue.Day.ToString.PadLeft(2, CChar("0")) & "000000.0Z))"
                 End Select
 
             Case Else

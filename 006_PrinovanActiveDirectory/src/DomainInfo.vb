@@ -179,7 +179,9 @@ Public Class DomainInfo
     ''' </summary>
     ''' <param name="DomainName">The domain for which a domain controller is required</param>
     Public Shared Function GetSingleDomainController(ByVal DomainName As String) As String
-        Return Domain.GetDomain(GetDomainContext(DomainName, Nothing, Nothing)).FindDomainController.Name
+        Using DomainObject = Domain.GetDomain(GetDomainContext(DomainName, Nothing, Nothing)), Controller = DomainObject.FindDomainController
+            Return Controller.Name
+        End Using
     End Function
 
     ''' <summary>
@@ -189,7 +191,9 @@ Public Class DomainInfo
     ''' <param name="ConnectionUsername">The credentials to use to obtain the context</param>
     ''' <param name="ConnectionPassword">The credentials to use to obtain the context</param>
     Public Shared Function GetSingleDomainController(ByVal DomainName As String, ByVal ConnectionUsername As String, ByVal ConnectionPassword As String) As String
-        Return Domain.GetDomain(GetDomainContext(DomainName, ConnectionUsername, ConnectionPassword)).FindDomainController.Name
+        Using DomainObject = Domain.GetDomain(GetDomainContext(DomainName, ConnectionUsername, ConnectionPassword)), Controller = DomainObject.FindDomainController
+            Return Controller.Name
+        End Using
     End Function
 
     ''' <summary>
@@ -198,7 +202,9 @@ Public Class DomainInfo
     Public Shared Function GetAllDomainControllers(ByVal DomainName As String, ByVal Username As String, ByVal Password As String) As List(Of String)
         ' The DirectoryContext is always a Domain context, so DomainName must name a domain, not a
         ' server or forest.
-        Dim Controllers As DomainControllerCollection = Domain.GetDomain(GetDomainContext(DomainName, Username, Password)).DomainControllers
+        Dim DomainObject = Domain.GetDomain(GetDomainContext(DomainName, Username, Password))
+        Dim Controllers As DomainControllerCollection = DomainObject.DomainControllers
+        DomainObject.Dispose()
         Dim ControllersList As New List(Of String)
 
         ' An empty collection is not an error and gives an empty list. Only Nothing throws.

@@ -358,7 +358,8 @@ Public Class DomainSearcher
 
     Public Shared Function GetGroupPrimaryMembers(ByVal DomainToSearch As String, ByVal GroupSid As String, ByVal ReturnAsSids As Boolean) As List(Of String)
 
-        Using DomainEntry As DirectoryEntry = DirectoryServices.ActiveDirectory.Domain.GetDomain(New DirectoryServices.ActiveDirectory.DirectoryContext(DirectoryServices.ActiveDirectory.DirectoryContextType.Domain, DomainToSearch)).GetDirectoryEntry()
+        Using DomainObject = DirectoryServices.ActiveDirectory.Domain.GetDomain(New DirectoryServices.ActiveDirectory.DirectoryContext(DirectoryServices.ActiveDirectory.DirectoryContextType.Domain, DomainToSearch)),
+              DomainEntry As DirectoryEntry = DomainObject.GetDirectoryEntry()
             Return GetGroupPrimaryMembers(DomainEntry, GroupSid, ReturnAsSids)
         End Using
 
@@ -369,7 +370,8 @@ Public Class DomainSearcher
     ''' </summary>
     Public Shared Function IsGroupUsedAsPrimaryGroup(ByVal DomainToSearch As String, ByVal GroupSid As String) As Boolean
 
-        Using DomainEntry As DirectoryEntry = DirectoryServices.ActiveDirectory.Domain.GetDomain(New DirectoryServices.ActiveDirectory.DirectoryContext(DirectoryServices.ActiveDirectory.DirectoryContextType.Domain, DomainToSearch)).GetDirectoryEntry()
+        Using DomainObject = DirectoryServices.ActiveDirectory.Domain.GetDomain(New DirectoryServices.ActiveDirectory.DirectoryContext(DirectoryServices.ActiveDirectory.DirectoryContextType.Domain, DomainToSearch)),
+              DomainEntry As DirectoryEntry = DomainObject.GetDirectoryEntry()
             Return IsGroupUsedAsPrimaryGroup(DomainEntry, GroupSid)
         End Using
 

@@ -124,7 +124,8 @@ Public Class Paths
         If (DistinguishedName.StartsWith("DC=", StringComparison.OrdinalIgnoreCase) AndAlso Not DistinguishedName.Contains(",CN=")) AndAlso Not DistinguishedName.Contains(",OU=") Then Return DistinguishedName.Remove(0, 3).Replace(",DC=", ".")
         ' Assumes a three-character type prefix such as CN= or OU=.
         Dim LocalLDAP As String = DistinguishedName.Remove(0, 3)
-        Dim SearchIndex As Integer = 0
+        ' With no unescaped comma the whole value is kept.
+        Dim SearchIndex As Integer = LocalLDAP.Length
         For index As Integer = 1 To LocalLDAP.Length - 1
             If LocalLDAP(index) = ","c Then
                 ' An escaped comma belongs to the value, not the RDN boundary.
@@ -142,7 +143,7 @@ Public Class Paths
             Return String.Empty
         End If
         Dim LocalDN As String = DistinguishedName.Replace("LDAP://", String.Empty)
-        Dim SearchIndex As Integer = 0
+        Dim SearchIndex As Integer = LocalDN.Length
         For index As Integer = 1 To LocalDN.Length - 1
             If LocalDN(index) = ","c Then
                 If LocalDN(index - 1) = "\"c Then Continue For
@@ -173,15 +174,17 @@ Public Class Paths
             Return String.Empty
         End If
         Dim CommaIndex As Integer = DistinguishedName.IndexOf(","c, StartIndex)
-        ' When no unescaped comma follows StartIndex, the whole DN is returned and OutLastIndex is
-        ' left unchanged.
+        ' When no unescaped comma follows StartIndex, the last node is returned and OutLastIndex
+        ' is set to the DN's length.
         If CommaIndex = -1 Then
-            Return DistinguishedName
+            OutLastIndex = DistinguishedName.Length
+            Return DistinguishedName.Substring(StartIndex)
         End If
         Do While DistinguishedName(CommaIndex - 1) = "\"c
             CommaIndex = DistinguishedName.IndexOf(","c, CommaIndex + 1)
             If CommaIndex = -1 Then
-                Return DistinguishedName
+                OutLastIndex = DistinguishedName.Length
+                Return DistinguishedName.Substring(StartIndex)
             End If
         Loop
         OutLastIndex = CommaIndex + 1
@@ -200,7 +203,8 @@ Public Class Paths
         If String.IsNullOrWhiteSpace(FullDistinguishedName) Then
             Return String.Empty
         End If
-        Dim FirstCommaIndex As Integer = 0
+        ' With no unescaped comma the parent is empty.
+        Dim FirstCommaIndex As Integer = FullDistinguishedName.Length - 1
         Dim ContainerDnsIndex As Integer = 0
         For index = 1 To FullDistinguishedName.Length - 1
             If FullDistinguishedName(index) = ","c Then
