@@ -101,9 +101,9 @@ Public Class NativeTaskScheduler
             For Each Taskname As String In Tasknames
 
                 ' A task that cannot be activated or read is left out, and enumeration
-                ' continues with the next one.
+                ' continues with the next one. Each activated task is released in the Finally.
+                Dim ActiveITask As ComDefinitions.V1TaskScheduler.ITask = Nothing
                 Try
-                    Dim ActiveITask As ComDefinitions.V1TaskScheduler.ITask = Nothing
                     ' The IID comes from the Guid attribute on the ITask definition.
                     Dim IID_ITask As Guid = Marshal.GenerateGuidForType(GetType(ComDefinitions.V1TaskScheduler.ITask))
                     TaskScheduler.Activate(Taskname, IID_ITask, ActiveITask)
@@ -134,6 +134,8 @@ Public Class NativeTaskScheduler
 
                 Catch ex As Exception
 
+                Finally
+                    If ActiveITask IsNot Nothing Then Marshal.ReleaseComObject(ActiveITask)
                 End Try
             Next
 
@@ -166,10 +168,11 @@ Public Class NativeTaskScheduler
         Dim Scheduler As New ComDefinitions.V1TaskScheduler.CTaskScheduler()
         Dim TaskScheduler As ComDefinitions.V1TaskScheduler.ITaskScheduler = DirectCast(Scheduler, ComDefinitions.V1TaskScheduler.ITaskScheduler)
 
+        Dim SeriveTask As ComDefinitions.V1TaskScheduler.ITask = Nothing
+
         Try
 
             TaskScheduler.SetTargetComputer("\\" & Computer)
-            Dim SeriveTask As ComDefinitions.V1TaskScheduler.ITask = Nothing
             Dim IID_ITask As Guid = Marshal.GenerateGuidForType(GetType(ComDefinitions.V1TaskScheduler.ITask))
             TaskScheduler.Activate(TaskName, IID_ITask, SeriveTask)
 
@@ -200,7 +203,8 @@ Public Class NativeTaskScheduler
 
         Finally
 
-            'make sure the COM object is aways cleaned up
+            'make sure the COM objects are aways cleaned up
+            If SeriveTask IsNot Nothing Then Marshal.ReleaseComObject(SeriveTask)
             Marshal.ReleaseComObject(TaskScheduler)
             TaskScheduler = Nothing
         End Try
