@@ -1437,7 +1437,7 @@ Public Class AdAttribute
                         ' Other date attributes are compared as generalized time text:
                         ' yyyyMMdd followed by 000000.0Z, which is midnight at the start of
                         ' that day.
-                        Return "(&(" & Me.LdapName & ">=" & Today.Year & Today.Month.ToString.PadLeft(2, CChar("0")) & Today.Day.ToString.PadLeft(2, CChar("0")) & "000000.0Z)(" & Me.LdapName & "<=" & DateValue.Year & DateValue.Month.ToString.PadLeft(2, CChar("0")) & DateValue.Day.ToString.PadLeft(2, CChar("0")) & "000000.0Z))"
+                        Return "(&(" & Me.LdapName & ">=" & Paths.GetLdapDateString(Today) & ")(" & Me.LdapName & "<=" & DateValue.Year & DateValue.Month.ToString.PadLeft(2, CChar("0")) & DateValue.Day.ToString.PadLeft(2, CChar("0")) & "000000.0Z))"
                 End Select
 
             Case AdAttributeOperator.PropertyOperatorType.Is
@@ -1582,7 +1582,7 @@ Public Class AdAttribute
                         Return "(&(!pwdLastSet=0)(pwdLastSet>=" & Today.Subtract(TimeSpan.FromDays(CInt(Value))).ToFileTimeUtc & "))"
                     Case Else
                         Dim DateValue As Date = Today.Subtract(TimeSpan.FromDays(CInt(Value)))
-                        Return "(&(" & Me.LdapName & "<=" & Today.Year & Today.Month.ToString.PadLeft(2, CChar("0")) & Today.Day.ToString.PadLeft(2, CChar("0")) & "000000.0Z)(" & Me.LdapName & ">=" & DateValue.Year & DateValue.Month.ToString.PadLeft(2, CChar("0")) & DateValue.Day.ToString.PadLeft(2, CChar("0")) & "000000.0Z))"
+                        Return "(&(" & Me.LdapName & "<=" & Paths.GetLdapDateString(Today) & ")(" & Me.LdapName & ">=" & DateValue.Year & DateValue.Month.ToString.PadLeft(2, CChar("0")) & DateValue.Day.ToString.PadLeft(2, CChar("0")) & "000000.0Z))"
                 End Select
 
             Case Else

@@ -179,9 +179,7 @@ Public Class DomainInfo
     ''' </summary>
     ''' <param name="DomainName">The domain for which a domain controller is required</param>
     Public Shared Function GetSingleDomainController(ByVal DomainName As String) As String
-        Using DomainObject = Domain.GetDomain(GetDomainContext(DomainName, Nothing, Nothing)), Controller = DomainObject.FindDomainController
-            Return Controller.Name
-        End Using
+        Return GetSingleDomainController(DomainName, Nothing, Nothing)
     End Function
 
     ''' <summary>
