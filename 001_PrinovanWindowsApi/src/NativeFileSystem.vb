@@ -99,7 +99,7 @@ Public Class NativeFileSystem
             res = NetShareEnum(Server, dwLevel, shBuf, -1, dwEntriesRead, dwTotalEntries, New IntPtr(0))
 
             ' Any non-zero status ends the call without returning a list.
-            If res <> 0 Then
+            If res <> NET_API_STATUS.NERR_SUCCESS Then
                 Throw New ApplicationException("NetShareEnum failed with error code " & res)
             End If
 
@@ -206,7 +206,7 @@ Public Class NativeFileSystem
     ''' </summary>
     Public Shared Sub RemoveNetworkDrive(ByVal DriveLetter As Char, ByVal Force As Boolean)
         ' Attempt to disconnect from the remote share
-        Dim WNetRes As UInt32 = WNetCancelConnection(DriveLetter & ":", 1, Force)
+        Dim WNetRes As UInt32 = WNetCancelConnection(DriveLetter & ":", CONNECT_UPDATE_PROFILE, Force)
         If WNetRes <> WinError.NO_ERROR Then
             ' Failed to disconnect from the drive
             Throw New Win32Exception(CInt(WNetRes))
@@ -219,7 +219,7 @@ Public Class NativeFileSystem
     ''' </summary>
     Public Shared Sub ForgetCredentialsForUncPath(ByVal UncPath As String)
         ' Attempt to disconnect from the remote share
-        Dim WNetRes As UInt32 = WNetCancelConnection(UncPath, 1, True)
+        Dim WNetRes As UInt32 = WNetCancelConnection(UncPath, CONNECT_UPDATE_PROFILE, True)
         If WNetRes <> WinError.NO_ERROR Then
             ' Failed to disconnect from the drive
             Throw New Win32Exception(CInt(WNetRes))
