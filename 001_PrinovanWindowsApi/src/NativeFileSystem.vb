@@ -47,8 +47,8 @@ Public Class NativeFileSystem
     Public Shared Sub AssignDriveLetterToPath(ByVal DriveLetter As Char, ByVal Path As String)
         ' A flag value of zero asks DefineDosDevice to add a new definition for the device
         ' name built below, e.g. "K:".
-        Dim DinterfaceDrive As UInt32 = 0
-        If DefineDosDevice(DinterfaceDrive, DriveLetter & ":", Path) = False Then
+        Dim DefineFlags As UInt32 = 0
+        If DefineDosDevice(DefineFlags, DriveLetter & ":", Path) = False Then
             Throw New Win32Exception
         End If
     End Sub
@@ -337,7 +337,7 @@ Public Class NativeFileSystem
 
     Public Shared Sub ShareExistingFolder(ByVal LocalPath As String, ByVal ShareName As String, ByVal ShareComment As String, ByVal SharePermissions As List(Of SharePermissionEntry), ByVal ComputerName As String)
         Dim dwRes As UInt32
-        Dim pEveryoneSID As IntPtr
+        Dim pSecurityDescriptor As IntPtr
         Dim NewAcl As IntPtr
         Dim Name As String, ExplicitAccessError As UInt32
 
@@ -427,11 +427,11 @@ Public Class NativeFileSystem
         End If
 
         ' Copy the security descriptor to unmanaged memory
-        pEveryoneSID = Marshal.AllocCoTaskMem(Marshal.SizeOf(sd))
+        pSecurityDescriptor = Marshal.AllocCoTaskMem(Marshal.SizeOf(sd))
         Try
             ' fDeleteOld is False because the block was just allocated and holds nothing to
             ' release.
-            Marshal.StructureToPtr(sd, pEveryoneSID, False)
+            Marshal.StructureToPtr(sd, pSecurityDescriptor, False)
 
             ' Setup the share information structure        
             Dim udtShareinfo As New SHARE_INFO_502
@@ -446,7 +446,7 @@ Public Class NativeFileSystem
             udtShareinfo.shi502_reserved = 0
             ' This pointer must stay valid until NetShareAdd returns, which is why the block
             ' is freed only in the Finally after the call.
-            udtShareinfo.shi502_security_descriptor = pEveryoneSID
+            udtShareinfo.shi502_security_descriptor = pSecurityDescriptor
 
             Dim parm_err As New Integer
             ' Level 502 is the share level that carries a security descriptor, so
@@ -458,7 +458,7 @@ Public Class NativeFileSystem
                 Throw New ApplicationException("Unable to share folder " & LocalPath & ". The following error was reported: " & Ret.ToString)
             End If
         Finally
-            Marshal.FreeCoTaskMem(pEveryoneSID)
+            Marshal.FreeCoTaskMem(pSecurityDescriptor)
         End Try
     End Sub
 
