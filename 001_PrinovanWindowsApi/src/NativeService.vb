@@ -743,11 +743,11 @@ Public Class NativeService
     Public Shared Function GetServiceControlManagerHandle(MachineName As String, Access As UInteger) As IntPtr
         ' Passing Nothing for the database opens the default active one. The function throws
         ' instead of returning Zero, so callers never get a Zero handle from it.
-        Dim ServiceHandle As IntPtr = ApiDefinitions.OpenSCManager(MachineName, Nothing, Access)
-        If (ServiceHandle = IntPtr.Zero) Then
+        Dim ScmHandle As IntPtr = ApiDefinitions.OpenSCManager(MachineName, Nothing, Access)
+        If (ScmHandle = IntPtr.Zero) Then
             Throw New ApplicationException("Unable to connect to service manager on " & MachineName & ". The last error that was reported was: " & New Win32Exception().Message)
         End If
-        Return ServiceHandle
+        Return ScmHandle
     End Function
 
 End Class

@@ -57,10 +57,10 @@ Public Class NativeTaskScheduler
         Try
 
             'First retrieve the list of scheduled tasks
-            Dim TheEnumer As ComDefinitions.V1TaskScheduler.IEnumWorkItems = Nothing
+            Dim TaskEnumerator As ComDefinitions.V1TaskScheduler.IEnumWorkItems = Nothing
             ' Computer is a bare name, so "SERVER1" becomes "\\SERVER1".
             TaskScheduler.SetTargetComputer("\\" & Computer)
-            TaskScheduler.[Enum](TheEnumer)
+            TaskScheduler.[Enum](TaskEnumerator)
 
             Dim lpwszNames As IntPtr
             Dim ReturnedTasksCount As UInteger = 0
@@ -74,7 +74,7 @@ Public Class NativeTaskScheduler
             ' Each call requests up to 10 names. A non-negative code includes S_FALSE, which
             ' comes with a final short batch, so that batch is still read. The loop ends on a
             ' failure code or an empty batch.
-            ReturnCode = TheEnumer.Next(10, lpwszNames, ReturnedTasksCount)
+            ReturnCode = TaskEnumerator.Next(10, lpwszNames, ReturnedTasksCount)
             While ((ReturnCode >= 0) AndAlso (ReturnedTasksCount > 0))
 
                 ' A batch is read from its last slot down, so names within a batch are stored
@@ -91,7 +91,7 @@ Public Class NativeTaskScheduler
                 'Free the returned array of names
                 Marshal.FreeCoTaskMem(lpwszNames)
 
-                ReturnCode = TheEnumer.Next(10, lpwszNames, ReturnedTasksCount)
+                ReturnCode = TaskEnumerator.Next(10, lpwszNames, ReturnedTasksCount)
 
             End While
 
@@ -168,43 +168,43 @@ Public Class NativeTaskScheduler
         Dim Scheduler As New ComDefinitions.V1TaskScheduler.CTaskScheduler()
         Dim TaskScheduler As ComDefinitions.V1TaskScheduler.ITaskScheduler = DirectCast(Scheduler, ComDefinitions.V1TaskScheduler.ITaskScheduler)
 
-        Dim SeriveTask As ComDefinitions.V1TaskScheduler.ITask = Nothing
+        Dim ActiveITask As ComDefinitions.V1TaskScheduler.ITask = Nothing
 
         Try
 
             TaskScheduler.SetTargetComputer("\\" & Computer)
             Dim IID_ITask As Guid = Marshal.GenerateGuidForType(GetType(ComDefinitions.V1TaskScheduler.ITask))
-            TaskScheduler.Activate(TaskName, IID_ITask, SeriveTask)
+            TaskScheduler.Activate(TaskName, IID_ITask, ActiveITask)
 
             ' Clearing RunOnlyIfLoggedOn lets the task run with the stored password whether or
             ' not the user is logged on.
-            Dim TaskFlagsAroundPasswordSaving As UInteger = 0
-            SeriveTask.GetFlags(TaskFlagsAroundPasswordSaving)
+            Dim CurrentFlags As UInteger = 0
+            ActiveITask.GetFlags(CurrentFlags)
 
             'clear the run only if logged on flag, leave all other flags alone
-            SeriveTask.SetFlags(TaskFlagsAroundPasswordSaving And Not TaskFlags.RunOnlyIfLoggedOn)
+            ActiveITask.SetFlags(CurrentFlags And Not TaskFlags.RunOnlyIfLoggedOn)
 
             If (Password Is Nothing) Then
-                SeriveTask.SetAccountInformation(UserAccount, Nothing)
+                ActiveITask.SetAccountInformation(UserAccount, Nothing)
             Else
 
                 Dim ComStr As IntPtr
                 ComStr = Marshal.StringToCoTaskMemUni(Password)
                 ' The password is copied to unmanaged memory only for this call and freed
                 ' straight after.
-                SeriveTask.SetAccountInformation(UserAccount, ComStr)
+                ActiveITask.SetAccountInformation(UserAccount, ComStr)
                 Marshal.FreeCoTaskMem(ComStr)
 
             End If
 
             ' Passing Nothing saves back to the file the task was loaded from. Without this
             ' call, the flag and account changes are lost.
-            CType(SeriveTask, System.Runtime.InteropServices.ComTypes.IPersistFile).Save(Nothing, False)
+            CType(ActiveITask, System.Runtime.InteropServices.ComTypes.IPersistFile).Save(Nothing, False)
 
         Finally
 
             'make sure the COM objects are aways cleaned up
-            If SeriveTask IsNot Nothing Then Marshal.ReleaseComObject(SeriveTask)
+            If ActiveITask IsNot Nothing Then Marshal.ReleaseComObject(ActiveITask)
             Marshal.ReleaseComObject(TaskScheduler)
             TaskScheduler = Nothing
         End Try
