@@ -250,7 +250,7 @@ Public Class NativeService
     ''' <remarks></remarks>
     Public Shared Function GetServices(State As ServiceStateToEnumerate, MachineName As String) As List(Of NativeService)
 
-        'Step 1 - call enum services with null buffer to find out how much space is needed
+        'Call enum services with null buffer to find out how much space is needed
         Dim BufferSizeInBytes As UInteger
         Dim ScmHandle As IntPtr = GetServiceControlManagerHandle(MachineName, ApiDefinitions.SCM_ACCESS.SC_MANAGER_ENUMERATE_SERVICE)
 
@@ -271,7 +271,7 @@ Public Class NativeService
             Nothing, _
             Nothing)
 
-        'Step 2 - get the data with the right byte buffer size
+        'Get the data with the right byte buffer size
         Dim NativeServicesBuffer As IntPtr = Marshal.AllocHGlobal(CInt(BufferSizeInBytes))
 
         Dim Services As List(Of NativeService) = New List(Of NativeService)
