@@ -67,7 +67,7 @@ Public Class NativeLogonSession
 
         Dim dwCount As UInt32
         Dim pSessionInfo = IntPtr.Zero
-        dwCount = CType(0, UInt32)
+        dwCount = 0
         ' WTSEnumerateSessions requires Reserved to be 0 and Version to be 1. The array it
         ' returns is released through pSessionBase.
         If WTSEnumerateSessions(IntPtr.Zero, 0, 1, pSessionInfo, dwCount) Then
