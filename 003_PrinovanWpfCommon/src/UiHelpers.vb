@@ -105,7 +105,7 @@ Public Class UiHelpers
             Return String.Empty
         End If
 
-        Dim b As New StringBuilder()
+        Dim SafeName As New StringBuilder()
         Dim Ignore As Boolean
 
         ' Each invalid character becomes one underscore, so the length is kept. For example,
@@ -115,18 +115,18 @@ Public Class UiHelpers
 
             For Each c As Char In Path.GetInvalidFileNameChars()
                 If OriginalFileName(i) = c Then
-                    b.Append("_")
+                    SafeName.Append("_")
                     Ignore = True
                     Exit For
                 End If
             Next
 
             If Not Ignore Then
-                b.Append(OriginalFileName(i))
+                SafeName.Append(OriginalFileName(i))
             End If
         Next
 
-        Return b.ToString()
+        Return SafeName.ToString()
     End Function
 
     ''' <summary>

@@ -12,11 +12,11 @@ Namespace Converters
         Public Function Convert(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.Convert
             ' The bound value must already hold a ProcessingState. DirectCast does not parse
             ' strings such as "Ready".
-            Dim Result As ProcessingState = DirectCast(value, ProcessingState)
+            Dim State As ProcessingState = DirectCast(value, ProcessingState)
 
             ' States with no friendly text, such as Unknown, Ready and Pending, come back as their
             ' enum names.
-            Return GetFriendlyProcessingStateString(Result)
+            Return GetFriendlyProcessingStateString(State)
         End Function
 
         Public Function ConvertBack(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.ConvertBack
