@@ -1455,7 +1455,7 @@ Public Class PermissionsReporter
                                 'Check the account type to see if the user is a machine account
                                 If NewPrincipal.Type = SecurityPrincipalDetails.PrincipalType.User _
                                 AndAlso PrincipalSearchResult.Properties.Contains("sAMAccountType") _
-                                AndAlso CInt(PrincipalSearchResult.Properties("sAMAccountType").Item(0)) = 805306369 Then
+                                AndAlso CInt(PrincipalSearchResult.Properties("sAMAccountType").Item(0)) = DomainSearcher.COMPUTER_SAM_TYPE Then
                                     NewPrincipal.Type = SecurityPrincipalDetails.PrincipalType.Computer
                                 End If
 
