@@ -3096,17 +3096,17 @@ SkipIterationForLevelLimit:
         Select Case Permissions
             Case FileSystemRights.FullControl
                 Return "Full Control"
-            Case FileSystemRights.ExecuteFile, FileSystemRights.ExecuteFile
+            Case FileSystemRights.ExecuteFile, FileSystemRights.Traverse
                 Return "Traverse Folder / Execute File"
-            Case FileSystemRights.ReadData, FileSystemRights.ReadData
+            Case FileSystemRights.ReadData, FileSystemRights.ListDirectory
                 Return "List Folder / Read Data"
             Case FileSystemRights.ReadAttributes
                 Return "Read Attributes"
             Case FileSystemRights.ReadExtendedAttributes
                 Return "Read Extended Attributes"
-            Case FileSystemRights.WriteData, FileSystemRights.WriteData
+            Case FileSystemRights.WriteData, FileSystemRights.CreateFiles
                 Return "Create Files / Write Data"
-            Case FileSystemRights.AppendData, FileSystemRights.AppendData
+            Case FileSystemRights.AppendData, FileSystemRights.CreateDirectories
                 Return "Create Folders / Append Data"
             Case FileSystemRights.WriteAttributes
                 Return "Write Attributes"
