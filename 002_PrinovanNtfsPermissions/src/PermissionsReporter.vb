@@ -1290,14 +1290,14 @@ Public Class PermissionsReporter
                                                 Log.WriteDebugEntry("Found SID. Performing lookup")
                                                 ' objectSid comes back as the binary SID; offset 0
                                                 ' converts the whole array to a SecurityIdentifier.
-                                                Dim MemberSid = New SecurityPrincipalDetails With {.Sid = (New SecurityIdentifier(CType(LocalDE.Properties("objectSid").Value, Byte()), 0)).Value}
+                                                Dim MemberDetails = New SecurityPrincipalDetails With {.Sid = (New SecurityIdentifier(CType(LocalDE.Properties("objectSid").Value, Byte()), 0)).Value}
                                                 ' Member groups are expanded further only when
                                                 ' nested membership is needed. NestedGroupSids is
                                                 ' passed on so a group already expanded for this ACE
                                                 ' is not expanded again.
-                                                LookupSidDetails(MemberSid, CurrentDirectoryPath, GetNestedGroupMembers, NestedGroupSids)
+                                                LookupSidDetails(MemberDetails, CurrentDirectoryPath, GetNestedGroupMembers, NestedGroupSids)
                                                 Log.WriteDebugEntry("Finished looking up SID details. Adding member to group membership list")
-                                                NewPrincipal.GroupMembers.Add(MemberSid.ShallowCopy)
+                                                NewPrincipal.GroupMembers.Add(MemberDetails.ShallowCopy)
                                             Else
                                                 'if here then this is a foreign security principal probably
                                                 Log.WriteDebugEntry("Unable to get SID from local group member " & LocalMember.ToString)
