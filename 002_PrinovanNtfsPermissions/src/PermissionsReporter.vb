@@ -2372,23 +2372,23 @@ SkipIterationForLevelLimit:
         ' combined like a single item.
         For FilterItemPosition = 0 To Filter.Children.Count - 1
 
-            Dim CurrentFilterMatchesPermissionActive As Boolean = False
+            Dim CurrentFilterItemMatches As Boolean = False
 
             ' Groups are evaluated by recursion and add no text of their own to
             ' FilterStatusDetails.
             If Filter.Children(FilterItemPosition).IsGroup = True Then
                 Log.WriteDebugEntry("Entering filter group " & Chr(34) & Filter.Children(FilterItemPosition).DisplayText & Chr(34))
-                CurrentFilterMatchesPermissionActive = NodeMatchesFilter(Node, Filter.Children(FilterItemPosition))
+                CurrentFilterItemMatches = NodeMatchesFilter(Node, Filter.Children(FilterItemPosition))
             Else
                 Log.WriteDebugEntry("Checking permissions entry against filter item " & Chr(34) & Filter.Children(FilterItemPosition).DisplayText & Chr(34) &
                                     ". Permission = " & Node.Principal.PrincipalName & " on directory " & Node.FullPath)
-                CurrentFilterMatchesPermissionActive = MatchFilterItem(Node, Filter.Children(FilterItemPosition))
-                Log.WriteDebugEntry("Match result for filter item " & Filter.Children(FilterItemPosition).DisplayText & " = " & CurrentFilterMatchesPermissionActive.ToString)
+                CurrentFilterItemMatches = MatchFilterItem(Node, Filter.Children(FilterItemPosition))
+                Log.WriteDebugEntry("Match result for filter item " & Filter.Children(FilterItemPosition).DisplayText & " = " & CurrentFilterItemMatches.ToString)
             End If
 
             ' FilterStatusDetails accumulates one line per evaluated item, so the text shows why
             ' the node matched or not.
-            If CurrentFilterMatchesPermissionActive = True Then
+            If CurrentFilterItemMatches = True Then
 
                 If Filter.Children(FilterItemPosition).IsGroup = False Then Node.FilterStatusDetails &= "This permission entry matches the filter item " & Chr(34) & Filter.Children(FilterItemPosition).DisplayText & Chr(34) & "." & vbNewLine
 
