@@ -84,23 +84,23 @@ Public Class ReportComparer
 						' Set when the inheritance state differs between the reports. It only
 						' suppresses the DirectoryNoChange item and does not stop the
 						' recursion below.
-						Dim InheritencePrevented As Boolean = False
+						Dim InheritanceChanged As Boolean = False
 
 						' Only switches between DirectoryComplete and DirectoryNotInheriting
 						' are reported. Any other node type raises nothing here.
 						If Initial.Type = PermissionsTreeNode.PermissionsTreeNodeType.DirectoryNotInheriting Then
 							If Later.Type = PermissionsTreeNode.PermissionsTreeNodeType.DirectoryComplete Then
-								InheritencePrevented = True
+								InheritanceChanged = True
 								OnChangeFound(ComparisonResultItem.ChangeType.NowInheriting, Initial.FullPath, "Directory only inherits permissions in more recent report")
 							End If
 						ElseIf Initial.Type = PermissionsTreeNode.PermissionsTreeNodeType.DirectoryComplete Then
 							If Later.Type = PermissionsTreeNode.PermissionsTreeNodeType.DirectoryNotInheriting Then
-								InheritencePrevented = True
+								InheritanceChanged = True
 								OnChangeFound(ComparisonResultItem.ChangeType.NoLongerInheriting, Initial.FullPath, "Directory only inherits permissions in initial report")
 							End If
 						End If
 
-						If Not InheritencePrevented Then
+						If Not InheritanceChanged Then
 							If Not ChangesOnly Then
 								OnChangeFound(ComparisonResultItem.ChangeType.DirectoryNoChange, Initial.FullPath, "Directory exists in both reports and inheritence settings have not changed")
 							End If
@@ -186,10 +186,10 @@ Public Class ReportComparer
 						End If
 					Else
 						' Directories pair by DisplayText, and the first match wins.
-						' ChangeInheritence is set only when both sides have the same
+						' InheritanceUnchanged is set only when both sides have the same
 						' inheritance type.
 						Dim Partner As PermissionsTreeNode = Nothing
-						Dim ChangeInheritence As Boolean = False
+						Dim InheritanceUnchanged As Boolean = False
 
 						If Later.Children IsNot Nothing Then
 							For Each Matching In Later.Children
@@ -202,7 +202,7 @@ Public Class ReportComparer
 									' recursed, but it raises no inheritance item.
 									If Node.Type = PermissionsTreeNode.PermissionsTreeNodeType.DirectoryComplete Then
 										If Matching.Type = PermissionsTreeNode.PermissionsTreeNodeType.DirectoryComplete Then
-											ChangeInheritence = True
+											InheritanceUnchanged = True
 											Exit For
 										ElseIf Matching.Type = PermissionsTreeNode.PermissionsTreeNodeType.DirectoryNotInheriting Then
 											OnChangeFound(ComparisonResultItem.ChangeType.NoLongerInheriting, Node.FullPath, "Directory only inherits permissions in initial report")
@@ -212,7 +212,7 @@ Public Class ReportComparer
 										End If
 									ElseIf Node.Type = PermissionsTreeNode.PermissionsTreeNodeType.DirectoryNotInheriting Then
 										If Matching.Type = PermissionsTreeNode.PermissionsTreeNodeType.DirectoryNotInheriting Then
-											ChangeInheritence = True
+											InheritanceUnchanged = True
 											Exit For
 										ElseIf Matching.Type = PermissionsTreeNode.PermissionsTreeNodeType.DirectoryComplete Then
 											OnChangeFound(ComparisonResultItem.ChangeType.NowInheriting, Node.FullPath, "Directory only inherits permissions in more recent report")
@@ -229,7 +229,7 @@ Public Class ReportComparer
 
 						If Partner IsNot Nothing Then
 							If Not ChangesOnly Then
-								If ChangeInheritence Then
+								If InheritanceUnchanged Then
 									OnChangeFound(ComparisonResultItem.ChangeType.DirectoryNoChange, Node.FullPath, "Directory exists in both reports and inheritence settings have not changed")
 								End If
 							End If
