@@ -15,10 +15,10 @@ Public Class ObservableCollectionSerializationSurrogate(Of T)
     ''' </summary>
     Public Sub GetObjectData(obj As Object, info As SerializationInfo, context As StreamingContext) Implements ISerializationSurrogate.GetObjectData
 
-        Dim _tmp(0 To DirectCast(obj, ObservableCollection(Of T)).Count - 1) As T
+        Dim Items(0 To DirectCast(obj, ObservableCollection(Of T)).Count - 1) As T
 
-        DirectCast(obj, ObservableCollection(Of T)).CopyTo(_tmp, 0)
-        info.AddValue(_itemskey, _tmp)
+        DirectCast(obj, ObservableCollection(Of T)).CopyTo(Items, 0)
+        info.AddValue(_itemskey, Items)
     End Sub
 
     Public Function SetObjectData(obj As Object, _
