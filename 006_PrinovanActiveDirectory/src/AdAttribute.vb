@@ -16,7 +16,7 @@ Public Class AdAttribute
     ''' This is bit &amp;H10000 of userAccountControl. PasswordNeverExpires tests it, and
     ''' PasswordExpirationDate returns Nothing when it is set.
     ''' </summary>
-    Private Const F1MSK_LOGONDISABLED As Integer = &H10000 'Password never expires flag (65536)
+    Private Const ADS_UF_DONT_EXPIRE_PASSWD As Integer = &H10000 'Password never expires flag (65536)
 
     'Constructors
     Public Sub New()
@@ -690,7 +690,7 @@ Public Class AdAttribute
                         Dim dblUacFlags As Integer = CInt(AdObject.Properties("userAccountControl")(0))
                         If dblUacFlags = 0 Then Throw New ApplicationException("Unable to get value for Password Never Expires attribute, could not read userAccountControl attribute. This is likely to be due to not having the required permissions to query this attribute")
 
-                        Return (dblUacFlags And F1MSK_LOGONDISABLED) <> 0
+                        Return (dblUacFlags And ADS_UF_DONT_EXPIRE_PASSWD) <> 0
                     Else
                         Return Nothing
                     End If
@@ -893,7 +893,7 @@ Public Class AdAttribute
                         ' The never-expires bit returns Nothing straight away. When
                         ' userAccountControl is absent, this check is skipped and the date is
                         ' still computed from pwdLastSet.
-                        If (dblUacFlags And F1MSK_LOGONDISABLED) <> 0 Then Return Nothing
+                        If (dblUacFlags And ADS_UF_DONT_EXPIRE_PASSWD) <> 0 Then Return Nothing
                     End If
 
                     If AdObject.Properties.Contains("pwdLastSet") Then
