@@ -546,13 +546,13 @@ Public Class AdAttribute
 
                 Case AttributeType.DisabledUserComputer
                     If AdObject.Properties.Contains("userAccountControl") Then
-                        Dim dblUacFlags As Integer = CInt(AdObject.Properties("userAccountControl")(0))
+                        Dim UacFlags As Integer = CInt(AdObject.Properties("userAccountControl")(0))
                         ' A userAccountControl of 0 is taken to mean the attribute could not
                         ' be read, and the read aborts rather than reporting False. Every flag
                         ' below that reads this attribute follows the same rule.
-                        If dblUacFlags = 0 Then Throw New ApplicationException("Unable to get value for Disabled attribute, could not read userAccountControl attribute. This is likely to be due to not having the required permissions to query this attribute")
+                        If UacFlags = 0 Then Throw New ApplicationException("Unable to get value for Disabled attribute, could not read userAccountControl attribute. This is likely to be due to not having the required permissions to query this attribute")
 
-                        Return (dblUacFlags And 2) <> 0
+                        Return (UacFlags And 2) <> 0
                     Else
                         Return Nothing
                     End If
@@ -687,10 +687,10 @@ Public Class AdAttribute
 
                 Case AttributeType.PasswordNeverExpires
                     If AdObject.Properties.Contains("userAccountControl") Then
-                        Dim dblUacFlags As Integer = CInt(AdObject.Properties("userAccountControl")(0))
-                        If dblUacFlags = 0 Then Throw New ApplicationException("Unable to get value for Password Never Expires attribute, could not read userAccountControl attribute. This is likely to be due to not having the required permissions to query this attribute")
+                        Dim UacFlags As Integer = CInt(AdObject.Properties("userAccountControl")(0))
+                        If UacFlags = 0 Then Throw New ApplicationException("Unable to get value for Password Never Expires attribute, could not read userAccountControl attribute. This is likely to be due to not having the required permissions to query this attribute")
 
-                        Return (dblUacFlags And ADS_UF_DONT_EXPIRE_PASSWD) <> 0
+                        Return (UacFlags And ADS_UF_DONT_EXPIRE_PASSWD) <> 0
                     Else
                         Return Nothing
                     End If
@@ -738,12 +738,12 @@ Public Class AdAttribute
 
                 Case AttributeType.GPOUserVersion '(Upper 2 bytes = User version)
                     If AdObject.Properties.Contains("versionNumber") Then
-                        Dim TempNumb As Integer = CInt(AdObject.Properties("versionNumber")(0))
+                        Dim VersionNumber As Integer = CInt(AdObject.Properties("versionNumber")(0))
                         ' versionNumber holds two 16 bit counters. GetBytes returns the least
                         ' significant byte first on a little-endian host, so bytes 2 and 3 are
                         ' the upper half: &H00030005 gives a user version of 3. ToInt16 is
                         ' signed, so a half above 32767 comes out negative.
-                        Dim UserVersion As Integer = System.BitConverter.ToInt16(System.BitConverter.GetBytes(TempNumb), 2)
+                        Dim UserVersion As Integer = System.BitConverter.ToInt16(System.BitConverter.GetBytes(VersionNumber), 2)
 
                         Return UserVersion
                     Else
@@ -752,10 +752,10 @@ Public Class AdAttribute
 
                 Case AttributeType.GPOComputerVersion '(Lower 2 bytes = Computer version)
                     If AdObject.Properties.Contains("versionNumber") Then
-                        Dim TempNumb As Integer = CInt(AdObject.Properties("versionNumber")(0))
+                        Dim VersionNumber As Integer = CInt(AdObject.Properties("versionNumber")(0))
                         ' Bytes 0 and 1 are the lower half; in the example above the computer
                         ' version is 5.
-                        Dim ComputerVersion As Integer = System.BitConverter.ToInt16(System.BitConverter.GetBytes(TempNumb), 0)
+                        Dim ComputerVersion As Integer = System.BitConverter.ToInt16(System.BitConverter.GetBytes(VersionNumber), 0)
                         Return ComputerVersion
                     Else
                         Return Nothing
@@ -778,17 +778,17 @@ Public Class AdAttribute
                                 ' lockoutDuration is a negative interval in 100 ns ticks; a 30
                                 ' minute duration is stored as -18000000000.
                                 Dim LargeInteger As Native.IADsLargeInteger = DirectCast(Domain.Properties("lockoutDuration").Value, Native.IADsLargeInteger)
-                                Dim NeverExpireValue As Long = DomainSearcher.GetTicksFromIADSLargeInteger(LargeInteger)
-                                Dim lngLockoutDuration As TimeSpan = TimeSpan.FromTicks(NeverExpireValue)
+                                Dim LockoutDurationTicks As Long = DomainSearcher.GetTicksFromIADSLargeInteger(LargeInteger)
+                                Dim LockoutDuration As TimeSpan = TimeSpan.FromTicks(LockoutDurationTicks)
 
                                 ' TimeSpan.MinValue is kept as it is, both because negating
                                 ' its tick count would overflow and because it is the marker
                                 ' tested below. Any other value is negated into a positive
                                 ' duration, so -18000000000 ticks becomes 30 minutes.
-                                If lngLockoutDuration = TimeSpan.MinValue Then
-                                    _LockoutDuration = lngLockoutDuration
+                                If LockoutDuration = TimeSpan.MinValue Then
+                                    _LockoutDuration = LockoutDuration
                                 Else
-                                    _LockoutDuration = TimeSpan.FromTicks(0 - NeverExpireValue)
+                                    _LockoutDuration = TimeSpan.FromTicks(0 - LockoutDurationTicks)
                                 End If
 
                             Catch ex As Exception
@@ -803,11 +803,11 @@ Public Class AdAttribute
                         If _LockoutDuration = TimeSpan.MinValue Then
                             Return True
                         Else
-                            Dim LockDur As DateTime = DomainSearcher.GetDateFromADInterval(AdObject, "lockoutTime")
+                            Dim LockoutTime As DateTime = DomainSearcher.GetDateFromADInterval(AdObject, "lockoutTime")
                             ' The account is locked while lockoutTime plus the duration is
                             ' still later than the local clock. With 30 minutes, a lock set 29
                             ' minutes ago gives True and one set 31 minutes ago gives False.
-                            Return LockDur + _LockoutDuration > Now
+                            Return LockoutTime + _LockoutDuration > Now
                         End If
                     Else
                         Return False
@@ -887,13 +887,13 @@ Public Class AdAttribute
 
                 Case AttributeType.PasswordExpirationDate
                     If AdObject.Properties.Contains("userAccountControl") Then
-                        Dim dblUacFlags As Integer = CInt(AdObject.Properties("userAccountControl")(0))
-                        If dblUacFlags = 0 Then Throw New ApplicationException("Unable to get value for Password Expiration Date attribute, could not read userAccountControl attribute. This is likely to be due to not having the required permissions to query this attribute")
+                        Dim UacFlags As Integer = CInt(AdObject.Properties("userAccountControl")(0))
+                        If UacFlags = 0 Then Throw New ApplicationException("Unable to get value for Password Expiration Date attribute, could not read userAccountControl attribute. This is likely to be due to not having the required permissions to query this attribute")
 
                         ' The never-expires bit returns Nothing straight away. When
                         ' userAccountControl is absent, this check is skipped and the date is
                         ' still computed from pwdLastSet.
-                        If (dblUacFlags And ADS_UF_DONT_EXPIRE_PASSWD) <> 0 Then Return Nothing
+                        If (UacFlags And ADS_UF_DONT_EXPIRE_PASSWD) <> 0 Then Return Nothing
                     End If
 
                     If AdObject.Properties.Contains("pwdLastSet") Then
@@ -923,10 +923,10 @@ Public Class AdAttribute
 
                 Case AttributeType.PasswordNotRequired
                     If AdObject.Properties.Contains("userAccountControl") Then
-                        Dim dblUacFlags As Integer = CInt(AdObject.Properties("userAccountControl")(0))
-                        If dblUacFlags = 0 Then Throw New ApplicationException("Unable to get value for Password Not Required attribute, could not read userAccountControl attribute. This is likely to be due to not having the required permissions to query this attribute")
+                        Dim UacFlags As Integer = CInt(AdObject.Properties("userAccountControl")(0))
+                        If UacFlags = 0 Then Throw New ApplicationException("Unable to get value for Password Not Required attribute, could not read userAccountControl attribute. This is likely to be due to not having the required permissions to query this attribute")
 
-                        Return (dblUacFlags And &H20) <> 0
+                        Return (UacFlags And &H20) <> 0
                     Else
                         Return Nothing
                     End If
@@ -1087,20 +1087,20 @@ Public Class AdAttribute
 
                 Case AttributeType.RequireSmartCard
                     If AdObject.Properties.Contains("userAccountControl") Then
-                        Dim dblUacFlags As Integer = CInt(AdObject.Properties("userAccountControl")(0))
-                        If dblUacFlags = 0 Then Throw New ApplicationException("Unable to get value for Smart Card Required For Logon attribute, could not read userAccountControl attribute. This is likely to be due to not having the required permissions to query this attribute")
+                        Dim UacFlags As Integer = CInt(AdObject.Properties("userAccountControl")(0))
+                        If UacFlags = 0 Then Throw New ApplicationException("Unable to get value for Smart Card Required For Logon attribute, could not read userAccountControl attribute. This is likely to be due to not having the required permissions to query this attribute")
 
-                        Return (dblUacFlags And &H40000) <> 0
+                        Return (UacFlags And &H40000) <> 0
                     Else
                         Return Nothing
                     End If
 
                 Case AttributeType.ReversibleEncryption
                     If AdObject.Properties.Contains("userAccountControl") Then
-                        Dim dblUacFlags As Integer = CInt(AdObject.Properties("userAccountControl")(0))
-                        If dblUacFlags = 0 Then Throw New ApplicationException("Unable to get value for Store Password Using Reversible Encryption attribute, could not read userAccountControl attribute. This is likely to be due to not having the required permissions to query this attribute")
+                        Dim UacFlags As Integer = CInt(AdObject.Properties("userAccountControl")(0))
+                        If UacFlags = 0 Then Throw New ApplicationException("Unable to get value for Store Password Using Reversible Encryption attribute, could not read userAccountControl attribute. This is likely to be due to not having the required permissions to query this attribute")
 
-                        Return (dblUacFlags And &H80) <> 0
+                        Return (UacFlags And &H80) <> 0
                     Else
                         Return Nothing
                     End If
@@ -1602,8 +1602,8 @@ Public Class AdAttribute
         ' XmlSerializer writes the public read/write properties and skips those marked
         ' XmlIgnore. The read-only display properties are not stored and are recomputed after
         ' loading.
-        Dim xs As New Xml.Serialization.XmlSerializer(GetType(List(Of AdAttribute)))
-        xs.Serialize(StreamToWriteTo, Attributes)
+        Dim Serializer As New Xml.Serialization.XmlSerializer(GetType(List(Of AdAttribute)))
+        Serializer.Serialize(StreamToWriteTo, Attributes)
     End Sub
 
     ''' <summary>
@@ -1615,8 +1615,8 @@ Public Class AdAttribute
     Public Shared Function ConvertListFromXML(ByVal XmlFileStream As IO.Stream) As List(Of AdAttribute)
         ' Values are set through the property setters, so the Type setter runs while loading.
         ' A Guid set after Type replaces any GUID the setter generated.
-        Dim xs As New Xml.Serialization.XmlSerializer(GetType(List(Of AdAttribute)))
-        Return DirectCast(xs.Deserialize(XmlFileStream), List(Of AdAttribute))
+        Dim Serializer As New Xml.Serialization.XmlSerializer(GetType(List(Of AdAttribute)))
+        Return DirectCast(Serializer.Deserialize(XmlFileStream), List(Of AdAttribute))
     End Function
 
     ''' <summary>
@@ -1830,9 +1830,9 @@ Public Class AdAttribute
         ' this off. A Case with no body returns an attribute with only Type and this flag set.
         ' Such an attribute has empty names and an Unknown ValueType, so AllowedOperators is
         ' Nothing and GetValue uses the built-in switch.
-        Dim Value As New AdAttribute With {.AllowDirectLdapQuery = True, .Type = AttribType}
+        Dim NewAttribute As New AdAttribute With {.AllowDirectLdapQuery = True, .Type = AttribType}
 
-        With Value
+        With NewAttribute
             Select Case AttribType
                 Case AttributeType.AccountExpires
                     .LdapName = "accountExpires"
@@ -2592,7 +2592,7 @@ Public Class AdAttribute
             End Select
         End With
 
-        Return Value
+        Return NewAttribute
     End Function
 
     ''' <summary>
