@@ -586,7 +586,7 @@ Public Class AdAttribute
                     ' This default applies when sAMAccountType is absent or unreadable, so
                     ' such objects take the user path. Only &H30000001 selects the computer
                     ' path.
-                    Dim AccountType As Integer = &H30000000
+                    Dim AccountType As Integer = DomainSearcher.USER_SAM_TYPE
 
                     Try
                         If AdObject.Properties.Contains("sAMAccountType") Then AccountType = CInt(AdObject.Properties("sAMAccountType")(0))
@@ -596,7 +596,7 @@ Public Class AdAttribute
 
                     Dim LastLogon As DateTime = Nothing
 
-                    If AccountType = &H30000001 Then
+                    If AccountType = DomainSearcher.COMPUTER_SAM_TYPE Then
                         LastLogon = DomainSearcher.GetComputerLastLogonTime(AdObject)
                     Else
                         LastLogon = DomainSearcher.GetUserLastLogonTime(AdObject)

@@ -14,7 +14,7 @@ Public Module ExtensionMethods
                 Dim FunctionalLevelValue As Integer = CInt(localDomainEntry.Properties("msDS-Behavior-Version").Value)
                 ' Values 0 to 6 are cast straight to the enum, which relies on its numbers
                 ' matching the attribute. Anything higher is reported as AboveWindows2012R2.
-                If FunctionalLevelValue > 6 Then
+                If FunctionalLevelValue > DomainInfo.DomainFunctionalLevel.Windows2012R2 Then
                     'Deals with Server 2016? Or greater
                     AschFunctionalLevel = DomainInfo.DomainFunctionalLevel.AboveWindows2012R2
                 Else
