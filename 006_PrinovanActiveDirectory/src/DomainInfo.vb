@@ -120,18 +120,18 @@ Public Class DomainInfo
     End Function
 
     Public Shared Function GetLocalDomainName() As String
-        Using d = System.DirectoryServices.ActiveDirectory.Domain.GetCurrentDomain
-            Return d.Name
+        Using DomainObject = System.DirectoryServices.ActiveDirectory.Domain.GetCurrentDomain
+            Return DomainObject.Name
         End Using
     End Function
 
     Public Shared Function GetGlobalCatalogServer(Domain As String, Username As String, Password As String) As String
         ' The domain, forest and catalog objects are all disposed. The catalog's name is read
         ' before that happens, so only a plain string leaves this method.
-        Using d = System.DirectoryServices.ActiveDirectory.Domain.GetDomain(GetDomainContext(Domain, Username, Password)),
-            f = d.Forest,
-            g = f.FindGlobalCatalog()
-            Return g.Name
+        Using DomainObject = System.DirectoryServices.ActiveDirectory.Domain.GetDomain(GetDomainContext(Domain, Username, Password)),
+            ForestObject = DomainObject.Forest,
+            Catalog = ForestObject.FindGlobalCatalog()
+            Return Catalog.Name
         End Using
     End Function
 
