@@ -425,12 +425,12 @@ Public Class DomainSearcher
                     .AddRange(New String() {"distinguishedName", "objectSid"})
                 End With
                 Using AllResults As SearchResultCollection = ds.FindAll
-                    For Each de As SearchResult In AllResults
+                    For Each Result As SearchResult In AllResults
                         If ReturnAsSids = True Then
                             ' A result without objectSid throws, and the error is rewrapped below.
-                            PrimaryMembers.Add(New SecurityIdentifier(DirectCast(de.Properties("objectSid")(0), Byte()), 0).Value)
+                            PrimaryMembers.Add(New SecurityIdentifier(DirectCast(Result.Properties("objectSid")(0), Byte()), 0).Value)
                         Else
-                            PrimaryMembers.Add(CStr(de.Properties("distinguishedName")(0)))
+                            PrimaryMembers.Add(CStr(Result.Properties("distinguishedName")(0)))
                         End If
                     Next
                 End Using
@@ -457,8 +457,8 @@ Public Class DomainSearcher
                 ds.PageSize = 1000
                 ds.PropertiesToLoad.Add("distinguishedName")
                 Using AllResults As SearchResultCollection = ds.FindAll
-                    For Each de As SearchResult In AllResults
-                        PrimaryMembers.Add(CStr(de.Properties("distinguishedName")(0)))
+                    For Each Result As SearchResult In AllResults
+                        PrimaryMembers.Add(CStr(Result.Properties("distinguishedName")(0)))
                     Next
                 End Using
             End Using
@@ -1083,10 +1083,10 @@ Public Class DomainSearcher
 
         ' The return value holds only the escaped bytes. The caller must wrap it as
         ' (objectSid=...). An invalid SID string throws from the SecurityIdentifier constructor.
-        Dim EncodedFilter As New SecurityIdentifier(Sid)
+        Dim SecurityId As New SecurityIdentifier(Sid)
         Dim StrBuilder As New System.Text.StringBuilder
-        Dim SidByteArray(EncodedFilter.BinaryLength - 1) As Byte
-        EncodedFilter.GetBinaryForm(SidByteArray, 0)
+        Dim SidByteArray(SecurityId.BinaryLength - 1) As Byte
+        SecurityId.GetBinaryForm(SidByteArray, 0)
 
         For i As Integer = 0 To SidByteArray.Length - 1
             StrBuilder.Append("\" & Hex(SidByteArray(i)).PadLeft(2, "0"c))
@@ -1104,9 +1104,9 @@ Public Class DomainSearcher
         ' byte order LDAP needs for objectGUID. For example, 00112233-4455-6677-8899-aabbccddeeff
         ' becomes \33\22\11\00\55\44\77\66\88\99\AA\BB\CC\DD\EE\FF. An invalid string throws from
         ' the Guid constructor.
-        Dim SidByteArray() As Byte = DirectoryGuid.ToByteArray
-        For i As Integer = 0 To SidByteArray.Length - 1
-            strBuilder.Append("\" & Hex(SidByteArray(i)).PadLeft(2, "0"c))
+        Dim GuidByteArray() As Byte = DirectoryGuid.ToByteArray
+        For i As Integer = 0 To GuidByteArray.Length - 1
+            strBuilder.Append("\" & Hex(GuidByteArray(i)).PadLeft(2, "0"c))
         Next
         Return strBuilder.ToString
 
