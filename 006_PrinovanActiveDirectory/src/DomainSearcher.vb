@@ -907,17 +907,14 @@ Public Class DomainSearcher
     End Function
 
     Public Shared Function GetInt64FromIADSLargeInteger(ByVal RawValue As Native.IADsLargeInteger) As Int64
-        Dim ILValue As Long = &H0
         ' HighPart is shifted into the top 32 bits and LowPart is masked so that its sign bit is
         ' not extended. For example, HighPart 1 and LowPart -1 give &H1FFFFFFFF (8589934591).
         ' Without the mask, the sign-extended -1 would set every bit and the result would be -1.
-        ILValue = CLng(RawValue.HighPart) << 32 Or (RawValue.LowPart And &HFFFFFFFFL)
-        Return ILValue
+        Return CLng(RawValue.HighPart) << 32 Or (RawValue.LowPart And &HFFFFFFFFL)
     End Function
 
     Public Shared Function GetTicksFromIADSLargeInteger(ByVal RawValue As Native.IADsLargeInteger) As Int64
 
-        Dim TicksValue As Long = &H0
         Dim myLowPart As Byte() = BitConverter.GetBytes(RawValue.LowPart)
         Dim myHighPart As Byte() = BitConverter.GetBytes(RawValue.HighPart)
         ' The four low bytes come first and the four high bytes after them. BitConverter uses the
@@ -927,9 +924,8 @@ Public Class DomainSearcher
 
         Array.Copy(myLowPart, 0, FinalByteArray, 0, 4)
         Array.Copy(myHighPart, 0, FinalByteArray, 4, 4)
-        TicksValue = BitConverter.ToInt64(FinalByteArray, 0)
 
-        Return TicksValue
+        Return BitConverter.ToInt64(FinalByteArray, 0)
     End Function
 
     Public Shared Function GetDateFromADInterval(ByVal Account As DirectoryEntry, ByVal AttributeName As String) As DateTime
