@@ -205,7 +205,6 @@ Public Class Paths
         End If
         ' With no unescaped comma the parent is empty.
         Dim FirstCommaIndex As Integer = FullDistinguishedName.Length - 1
-        Dim ContainerDnsIndex As Integer = 0
         For index = 1 To FullDistinguishedName.Length - 1
             If FullDistinguishedName(index) = ","c Then
                 If FullDistinguishedName(index - 1) = "\"c Then
