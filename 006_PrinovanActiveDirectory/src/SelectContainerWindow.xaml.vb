@@ -207,7 +207,7 @@ Friend Class SelectContainerWindow
             ' Loaded is set only on success. After a failure the placeholder stays, so
             ' collapsing and expanding again retries the load.
             RootNode.Loaded = True
-            LoadFinished(True, Nothing, CType(RootNodeObject, AdTreeNode), ChildCollection)
+            LoadFinished(True, Nothing, RootNode, ChildCollection)
         Catch ex As Exception
             LoadFinished(False, "The following error was encountered whilst trying to load the domain objects: " & _
                 ex.Message, Nothing, Nothing)
