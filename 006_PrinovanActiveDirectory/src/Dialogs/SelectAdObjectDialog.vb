@@ -30,8 +30,8 @@ Public Class SelectAdObjectDialog
     ''' copied back from the window after it closes, whether or not the user confirmed.
     ''' </summary>
     Public Function ShowDialog() As Boolean
-        Dim ViewModel As New SelectObjectWindow
-        With ViewModel
+        Dim Window As New SelectObjectWindow
+        With Window
             .AllowedTypes = Me.AllowedTypes
             .Title = Me.Title
             .DefaultType = Me.DefaultObjectTypeSelection
@@ -43,8 +43,8 @@ Public Class SelectAdObjectDialog
             .Username = Me.Username
             .Password = Me.Password
         End With
-        Dim RetVal As Boolean = ViewModel.ShowDialog
-        _SelectedAccounts = ViewModel.SelectedAccounts
+        Dim RetVal As Boolean = Window.ShowDialog
+        _SelectedAccounts = Window.SelectedAccounts
         Return RetVal
     End Function
 

@@ -31,8 +31,8 @@ Public Class SelectContainerDialog
     ''' call do not survive.
     ''' </summary>
     Public Function ShowDialog() As Boolean?
-        Dim ViewModel As New SelectContainerWindow
-        With ViewModel
+        Dim Window As New SelectContainerWindow
+        With Window
             .Username = Me.Username
             .Password = Me.Password
             .DomainController = Me.DomainController
@@ -42,9 +42,9 @@ Public Class SelectContainerDialog
             .AllowMultipleSelection = AllowMultipleSelections
             .DoNotEscapeAdsiChars = Me.DoNotEscapeAdsiChars
         End With
-        Dim RetVal As Boolean? = ViewModel.ShowDialog
-        Me.SelectedContainer = ViewModel.SelectedContainer
-        Me.SelectedContainers = ViewModel.SelectedContainers
+        Dim RetVal As Boolean? = Window.ShowDialog
+        Me.SelectedContainer = Window.SelectedContainer
+        Me.SelectedContainers = Window.SelectedContainers
         Return RetVal
     End Function
 

@@ -12,14 +12,14 @@ Public Class SelectDomainDialog
 #Region " Public Methods "
 
     Public Function ShowDialog() As Boolean?
-        Dim ViewModel As New SelectDomainWindow
-        ViewModel.IncludeLocalComputer = Me.IncludeLocalComputer
+        Dim Window As New SelectDomainWindow
+        Window.IncludeLocalComputer = Me.IncludeLocalComputer
         Dim RetVal As Nullable(Of Boolean)
-        RetVal = ViewModel.ShowDialog
+        RetVal = Window.ShowDialog
         ' Nothing compares as not True here. A closed window without a result therefore returns
         ' False, and SelectedDomainName keeps its previous value.
         If RetVal = True Then
-            Me.SelectedDomainName = ViewModel.SelectedDomainName
+            Me.SelectedDomainName = Window.SelectedDomainName
         Else
             Return False
         End If
