@@ -190,10 +190,10 @@ Friend Class SelectLdapAttributeWindow
         OKBtn.IsEnabled = False
         NameBox.IsEnabled = False
         StatusPanel.Visibility = Visibility.Visible
-        Dim GetNameThread As New Thread(AddressOf ConfirmAttribute)
-        GetNameThread.IsBackground = True
-        GetNameThread.Name = "GET_LDAP_ATTRIBUTE_THREAD"
-        GetNameThread.Start(LdapNameCombo.Text)
+        Dim GetAttributeThread As New Thread(AddressOf ConfirmAttribute)
+        GetAttributeThread.IsBackground = True
+        GetAttributeThread.Name = "GET_LDAP_ATTRIBUTE_THREAD"
+        GetAttributeThread.Start(LdapNameCombo.Text)
     End Sub
 
     Private Sub FadeOutCompleted(ByVal sender As Object, ByVal e As EventArgs)
