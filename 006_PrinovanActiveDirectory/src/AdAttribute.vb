@@ -1437,7 +1437,7 @@ Public Class AdAttribute
                         ' Other date attributes are compared as generalized time text:
                         ' yyyyMMdd followed by 000000.0Z, which is midnight at the start of
                         ' that day.
-                        Return "(&(" & Me.LdapName & ">=" & Paths.GetLdapDateString(Today) & ")(" & Me.LdapName & "<=" & DateValue.Year & DateValue.Month.ToString.PadLeft(2, CChar("0")) & DateValue.Day.ToString.PadLeft(2, CChar("0")) & "000000.0Z))"
+                        Return "(&(" & Me.LdapName & ">=" & Paths.GetLdapDateString(Today) & ")(" & Me.LdapName & "<=" & Paths.GetLdapDateString(DateValue) & "))"
                 End Select
 
             Case AdAttributeOperator.PropertyOperatorType.Is
@@ -1498,7 +1498,7 @@ Public Class AdAttribute
                         Return "(&(!pwdLastSet=0)(pwdLastSet<=" & CDate(Value).ToFileTimeUtc & "))"
                     Case Else
                         'Also add in instance where attribute value is not set to ensure there are no nulls that can cause odd behaviour in LDAP
-                        Return "(|(!" & Me.LdapName & "=*)(" & Me.LdapName & "<=" & CDate(Value).Year & CDate(Value).Month.ToString.PadLeft(2, CChar("0")) & CDate(Value).Day.ToString.PadLeft(2, CChar("0")) & "000000.0Z))"
+                        Return "(|(!" & Me.LdapName & "=*)(" & Me.LdapName & "<=" & Paths.GetLdapDateString(CDate(Value)) & "))"
                 End Select
             Case AdAttributeOperator.PropertyOperatorType.IsLargerThan
                 ' LDAP filters have only >= and <=, so IsLargerThan and IsLessThan include the
@@ -1515,7 +1515,7 @@ Public Class AdAttribute
                     Case Else
                         ' This compares against midnight at the start of the given day, so any
                         ' time on that day counts as more recent.
-                        Return "(" & Me.LdapName & ">=" & CDate(Value).Year & CDate(Value).Month.ToString.PadLeft(2, CChar("0")) & CDate(Value).Day.ToString.PadLeft(2, CChar("0")) & "000000.0Z)"
+                        Return "(" & Me.LdapName & ">=" & Paths.GetLdapDateString(CDate(Value)) & ")"
                 End Select
 
             Case AdAttributeOperator.PropertyOperatorType.IsNot
@@ -1554,7 +1554,7 @@ Public Class AdAttribute
                         Return "(&(!pwdLastSet=0)(!pwdLastSet<=" & Today.AddDays(CInt(Value)).ToFileTimeUtc & "))"
                     Case Else
                         Dim DateValue As Date = Today.AddDays(CInt(Value))
-                        Return "(!" & Me.LdapName & "<=" & DateValue.Year & DateValue.Month.ToString.PadLeft(2, CChar("0")) & DateValue.Day.ToString.PadLeft(2, CChar("0")) & "000000.0Z)"
+                        Return "(!" & Me.LdapName & "<=" & Paths.GetLdapDateString(DateValue) & ")"
                 End Select
 
             Case AdAttributeOperator.PropertyOperatorType.IsNotWithinTheLast
@@ -1568,8 +1568,7 @@ Public Class AdAttribute
                         Return "(!pwdLastSet>=" & Today.Subtract(TimeSpan.FromDays(CInt(Value))).ToFileTimeUtc & ")"
                     Case Else
                         Dim DateValue As Date = Today.Subtract(TimeSpan.FromDays(CInt(Value)))
-                        Dim DateText As String = DateValue.Year & DateValue.Month.ToString.PadLeft(2, CChar("0")) & DateValue.Day.ToString.PadLeft(2, CChar("0")) & "000000.0Z"
-                        Return "(|(" & Me.LdapName & "<=" & DateText & ")(" & Me.LdapName & ">=" & Today.Year & Today.Month.ToString.PadLeft(2, CChar("0")) & Today.Day.ToString.PadLeft(2, CChar("0")) & "000000.0Z))"
+                        Return "(|(" & Me.LdapName & "<=" & Paths.GetLdapDateString(DateValue) & ")(" & Me.LdapName & ">=" & Paths.GetLdapDateString(Today) & "))"
                 End Select
 
             Case AdAttributeOperator.PropertyOperatorType.WithinTheLast
@@ -1582,7 +1581,7 @@ Public Class AdAttribute
                         Return "(&(!pwdLastSet=0)(pwdLastSet>=" & Today.Subtract(TimeSpan.FromDays(CInt(Value))).ToFileTimeUtc & "))"
                     Case Else
                         Dim DateValue As Date = Today.Subtract(TimeSpan.FromDays(CInt(Value)))
-                        Return "(&(" & Me.LdapName & "<=" & Paths.GetLdapDateString(Today) & ")(" & Me.LdapName & ">=" & DateValue.Year & DateValue.Month.ToString.PadLeft(2, CChar("0")) & DateValue.Day.ToString.PadLeft(2, CChar("0")) & "000000.0Z))"
+                        Return "(&(" & Me.LdapName & "<=" & Paths.GetLdapDateString(Today) & ")(" & Me.LdapName & ">=" & Paths.GetLdapDateString(DateValue) & "))"
                 End Select
 
             Case Else
