@@ -19,29 +19,29 @@ Partial Public Module Core
     ''' formats write the table's rows, the tree formats the roots. The window's export (through
     ''' LoadSaveProgressDialog) and the command line run both export through here.
     ''' </summary>
-    Public Sub ExportReport(FilePath As String, ExportOptions As ExportSettings, _reportResultsTable As IEnumerable(Of PermissionsTreeNode),
-                            _reportResults As IEnumerable(Of PermissionsTreeNode), _errorList As IEnumerable(Of ErrorDetails),
+    Public Sub ExportReport(FilePath As String, ExportOptions As ExportSettings, Table As IEnumerable(Of PermissionsTreeNode),
+                            Roots As IEnumerable(Of PermissionsTreeNode), Errors As IEnumerable(Of ErrorDetails),
                             ExcludeDisabledAccounts As Boolean, ExcludeUnresolvable As Boolean)
         Select Case ExportOptions.SelectedFormat
             Case ExportSettings.ExportFormat.Csv
-                Core.ExportToCsv(FilePath, _reportResultsTable, ExportOptions.SelectedColumnTypes, ExportOptions.ResultsOnly)
+                Core.ExportToCsv(FilePath, Table, ExportOptions.SelectedColumnTypes, ExportOptions.ResultsOnly)
 
             Case ExportSettings.ExportFormat.Excel2007, ExportSettings.ExportFormat.Excel2003
-                Core.ExportToExcel(FilePath, _reportResultsTable,
+                Core.ExportToExcel(FilePath, Table,
                                     ExportOptions.SelectedColumnTypes,
                                     ExportOptions.ShowPathsOnce, ExportOptions.SeparateMembers,
                                     ExportOptions.SelectedFormat = ExportSettings.ExportFormat.Excel2007,
-                                    ExportOptions.ExcelWrap, ExportOptions.ResultsOnly, _errorList,
+                                    ExportOptions.ExcelWrap, ExportOptions.ResultsOnly, Errors,
                                     ExcludeDisabledAccounts, ExcludeUnresolvable)
 
             Case ExportSettings.ExportFormat.Html
-                Core.ExportToHtml(FilePath, _reportResultsTable, ExportOptions.SelectedColumnTypes, ExportOptions.ResultsOnly)
+                Core.ExportToHtml(FilePath, Table, ExportOptions.SelectedColumnTypes, ExportOptions.ResultsOnly)
 
             Case ExportSettings.ExportFormat.Ntpr
-                Core.ExportToNtpr(FilePath, _reportResults)
+                Core.ExportToNtpr(FilePath, Roots)
 
             Case ExportSettings.ExportFormat.HtmlTree
-                Core.ExportToHtmlTree(FilePath, _reportResults, Core.SettingsForOpenReport.ExpandGroups AndAlso ExportOptions.SeparateMembers,
+                Core.ExportToHtmlTree(FilePath, Roots, Core.SettingsForOpenReport.ExpandGroups AndAlso ExportOptions.SeparateMembers,
                                       ExportOptions.HtmlTreeSimpleOnly, ExportOptions.HtmlTreeExpandable, ExportOptions.ResultsOnly)
 
         End Select

@@ -40,12 +40,12 @@ Public Class LoadSaveProgressDialog
     Private Sub ExportReport()
         Dim ErrorMessage As String = String.Empty
         Try
-            Dim _reportResultsTable = Core.ReportResultsTable
-            Dim _reportResults = Core.ReportResults
+            Dim Table = Core.ReportResultsTable
+            Dim Roots = Core.ReportResults
             ' This stays Nothing unless SeparateErrors is set. Only the Excel export takes it.
-            Dim _errorList As Collections.ObjectModel.ObservableCollection(Of ErrorDetails) = Nothing
+            Dim Errors As Collections.ObjectModel.ObservableCollection(Of ErrorDetails) = Nothing
             If ExportOptions.SeparateErrors Then
-                _errorList = Core.ErrorList
+                Errors = Core.ErrorList
             End If
 
             ' ExportManualRoot limits the export to one subtree. Tree formats get it as the only
@@ -53,19 +53,19 @@ Public Class LoadSaveProgressDialog
             Select Case ExportOptions.SelectedFormat
                 Case ExportSettings.ExportFormat.Ntpr, ExportSettings.ExportFormat.HtmlTree
                     If ExportManualRoot IsNot Nothing Then
-                        _reportResults = New Collections.ObjectModel.ObservableCollection(Of PermissionsTreeNode) From {ExportManualRoot}
+                        Roots = New Collections.ObjectModel.ObservableCollection(Of PermissionsTreeNode) From {ExportManualRoot}
                     End If
 
                 Case Else
                     If ExportManualRoot IsNot Nothing Then
-                        Dim _manualTable As New SortableObservableCollection(Of PermissionsTreeNode)
-                        _manualTable.Add(ExportManualRoot)
-                        _reportResultsTable = _manualTable
+                        Dim ManualTable As New SortableObservableCollection(Of PermissionsTreeNode)
+                        ManualTable.Add(ExportManualRoot)
+                        Table = ManualTable
                     End If
 
             End Select
 
-            Core.ExportReport(FilePath, ExportOptions, _reportResultsTable, _reportResults, _errorList, ExcludeDisabledAccounts, ExcludeUnresolvable)
+            Core.ExportReport(FilePath, ExportOptions, Table, Roots, Errors, ExcludeDisabledAccounts, ExcludeUnresolvable)
         Catch ex As OutOfMemoryException
             ' Caught on its own so a very large report gets practical advice instead of the bare
             ' exception text.
