@@ -219,13 +219,13 @@ Public Class AddFolderDialog
         ProgBar.Visibility = Windows.Visibility.Visible
 
         'Start a background thread to enumerate the shares on the server
-        Dim FileThread As New Thread(AddressOf GetShares)
-        FileThread.Name = "ENUM_SHARES_THREAD"
+        Dim worker As New Thread(AddressOf GetShares)
+        worker.Name = "ENUM_SHARES_THREAD"
         ' A background thread does not keep the process alive if the app exits mid-enumeration.
-        FileThread.IsBackground = True
+        worker.IsBackground = True
         ' The server name is read here on the UI thread and passed in, since the worker thread
         ' cannot read the TextBox.
-        FileThread.Start(ServerNameBox.Text)
+        worker.Start(ServerNameBox.Text)
     End Sub
 
     ''' <summary>

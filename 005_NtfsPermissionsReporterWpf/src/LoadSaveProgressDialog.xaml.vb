@@ -22,19 +22,19 @@ Public Class LoadSaveProgressDialog
             TitleLbl.Text = "Exporting report to file..."
         End If
 
-        Dim thrExportReport As System.Threading.Thread = Nothing
+        Dim worker As System.Threading.Thread = Nothing
 
         If IsLoad Then
-            thrExportReport = New System.Threading.Thread(AddressOf LoadReport)
-            thrExportReport.Name = "LOAD_NTPR_THREAD"
+            worker = New System.Threading.Thread(AddressOf LoadReport)
+            worker.Name = "LOAD_NTPR_THREAD"
         Else
-            thrExportReport = New System.Threading.Thread(AddressOf ExportReport)
-            thrExportReport.Name = "EXPORT_REPORT_THREAD"
+            worker = New System.Threading.Thread(AddressOf ExportReport)
+            worker.Name = "EXPORT_REPORT_THREAD"
         End If
         ' A background thread does not keep the process alive if the application exits during a
         ' long load or export.
-        thrExportReport.IsBackground = True
-        thrExportReport.Start()
+        worker.IsBackground = True
+        worker.Start()
     End Sub
 
     Private Sub ExportReport()
