@@ -238,16 +238,16 @@ Public Class AddFolderDialog
         'List that will hold the results
         Dim Results As New List(Of CheckableShare)
         'Name of the server to enumerate
-        Dim server_name As String = CType(Server, String)
+        Dim ServerName As String = CType(Server, String)
 
         ' If enumeration throws partway through, Results may hold some shares, but the non-empty
         ' ErrorMessage makes GetSharesFinished discard them.
         Try
             'Enumerate shares on the remote computer and add them to the results
-            For Each share As SharedFolderInfo In GetSharedFolders(server_name)
+            For Each share As SharedFolderInfo In GetSharedFolders(ServerName)
                 ' Builds the path as "\\" + server + "\" + share, for example "\\fs01\Data". This
                 ' relies on the earlier check that the server name contains no backslash.
-                Results.Add(New CheckableShare With {.DisplayText = share.Name, .Description = share.Description, .UncPath = "\\" & server_name & "\" & share.Name})
+                Results.Add(New CheckableShare With {.DisplayText = share.Name, .Description = share.Description, .UncPath = "\\" & ServerName & "\" & share.Name})
             Next
         Catch ex As Exception
             'Save the error message
