@@ -243,19 +243,19 @@ Public Class ConfigureFilterWindow
                 Dim StringWindow As New EnterStringDialog
                 StringWindow.PromptLbl.Text = "Domain name is:"
                 If StringWindow.ShowDialog Then
-                    Dim TargetPathItem As New FilterItem With {.PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.IsOperator),
+                    Dim NetbiosNameItem As New FilterItem With {.PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.IsOperator),
                            .Value = DirectCast(StringWindow.Tag, FilterValue),
                            .TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.DomainNetbiosName)}
 
-                    Dim LinkTargetItem As New FilterItem With {.PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.IsOperator),
+                    Dim DnsNameItem As New FilterItem With {.PropertyOperator = New FilterPropertyOperator(FilterPropertyOperator.PropertyOperatorType.IsOperator),
                            .Value = DirectCast(StringWindow.Tag, FilterValue),
                            .TargetProperty = New FilterTargetProperty(FilterTargetProperty.TargetPropertyType.DomainDnsName),
                            .OperatorToPrevious = FilterItem.FilterCombinationOperator.OrOperator}
 
-                    AddNewItemToTree(TargetPathItem)
+                    AddNewItemToTree(NetbiosNameItem)
                     ' Both conditions use the one value from the dialog and are joined with OR, so
                     ' either the NetBIOS or the DNS domain name may match.
-                    AddNewItemToTree(LinkTargetItem)
+                    AddNewItemToTree(DnsNameItem)
                 End If
 
             Case QuickFilterItem.QuickFilterType.SpecifiedPrincipalExplicitDenied
