@@ -38,16 +38,16 @@ Public Class ExportOptionsDialog
             End If
         End If
 
-        Dim cl As New List(Of PermissionsColumnType)
+        Dim selectedColumns As New List(Of PermissionsColumnType)
         For Each col In _Columns
             If col.Checked Then
-                cl.Add(col.ColumnType)
+                selectedColumns.Add(col.ColumnType)
             End If
         Next
 
         ' Ntpr may be exported with no columns because its column list is disabled. Every
         ' other format needs at least one ticked column.
-        If f <> ExportSettings.ExportFormat.Ntpr AndAlso cl.Count = 0 Then
+        If f <> ExportSettings.ExportFormat.Ntpr AndAlso selectedColumns.Count = 0 Then
             MessageBox.Show("Please select at least one column to be included in the export", "No Columns Selected", MessageBoxButton.OK, MessageBoxImage.Exclamation)
             Return
         End If
@@ -70,7 +70,7 @@ Public Class ExportOptionsDialog
             If SeparateMembersChk.IsChecked.Value Then
                 ' The Account column is the hyperlink to each group's member list, so it must be
                 ' included.
-                If Not cl.Contains(PermissionsColumnType.PrincipalName) Then
+                If Not selectedColumns.Contains(PermissionsColumnType.PrincipalName) Then
                     MessageBox.Show("When using the option to show members on a separate sheet you must select to include the Account column as this will be used as a hyperlink to view the group members", "Invalid Selection", MessageBoxButton.OK, MessageBoxImage.Exclamation)
                     Return
                 End If
@@ -88,7 +88,7 @@ Public Class ExportOptionsDialog
         ' These three are stored for every format. The column list may be empty only for
         ' Ntpr.
         settings.ResultsOnly = ResultsOnlyChk.IsChecked.Value
-        settings.SelectedColumnTypes = cl
+        settings.SelectedColumnTypes = selectedColumns
         settings.SelectedFormat = f
 
         SelectedSettings = settings
@@ -108,17 +108,17 @@ Public Class ExportOptionsDialog
 
         For i = 0 To PermissionsColumn.AllColumns.Keys.Count - 1
             Dim ct = PermissionsColumn.AllColumns.Keys(i)
-            Dim bProp As Boolean
+            Dim isSelected As Boolean
             ' A saved column list is used only if it is non-empty. An empty list, as an Ntpr
             ' export can save, falls back to Core.VisibleColumns.
             If SelectedSettings IsNot Nothing AndAlso SelectedSettings.SelectedColumnTypes.Count <> 0 Then
-                bProp = SelectedSettings.SelectedColumnTypes.Contains(ct)
+                isSelected = SelectedSettings.SelectedColumnTypes.Contains(ct)
 
             Else
-                bProp = Core.VisibleColumns.Contains(ct)
+                isSelected = Core.VisibleColumns.Contains(ct)
             End If
 
-            _Columns.Add(New CheckableColumn(ct, bProp))
+            _Columns.Add(New CheckableColumn(ct, isSelected))
         Next
 
         ColumnsListbox.ItemsSource = _Columns
