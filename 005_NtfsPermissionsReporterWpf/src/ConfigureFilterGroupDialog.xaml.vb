@@ -70,22 +70,22 @@ Public Class ConfigureFilterGroupDialog
 
         ' A new item is always built, even when editing, so callers must take FilterGroup
         ' again after a True result rather than expect the old object to change.
-        Dim FilterItem As New FilterItem
+        Dim NewGroup As New FilterItem
 
-        FilterItem.IsGroup = True
+        NewGroup.IsGroup = True
 
         ' With no previous item the operator keeps the FilterItem default, matching the
         ' disabled box.
         If PreviousItem IsNot Nothing Then
             If OperatorBox.SelectedIndex = 0 Then
-                FilterItem.OperatorToPrevious = FilterItem.FilterCombinationOperator.AndOperator
+                NewGroup.OperatorToPrevious = FilterItem.FilterCombinationOperator.AndOperator
             Else
-                FilterItem.OperatorToPrevious = FilterItem.FilterCombinationOperator.OrOperator
+                NewGroup.OperatorToPrevious = FilterItem.FilterCombinationOperator.OrOperator
             End If
 
         End If
 
-        Me.FilterGroup = FilterItem
+        Me.FilterGroup = NewGroup
 
         Me.DialogResult = True
 

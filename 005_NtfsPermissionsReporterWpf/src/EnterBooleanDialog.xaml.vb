@@ -16,14 +16,14 @@ Public Class EnterBooleanDialog
             Exit Sub
         End If
 
-        Dim Filter As New FilterValue
+        Dim Value As New FilterValue
         ' True means True or Allow, and False means False or Deny.
-        Filter.RawValue = TrueRadio.IsChecked
+        Value.RawValue = TrueRadio.IsChecked
         ' The label text sets the mode. When the labels read Allow, the value is marked AllowDeny.
         If TrueRadioLbl.Text = "Allow" Then
-            Filter.Options = FilterValue.ValueOption.IsAllowOrDeny
+            Value.Options = FilterValue.ValueOption.IsAllowOrDeny
         End If
-        Me.Tag = Filter
+        Me.Tag = Value
 
         DialogResult = True
     End Sub
