@@ -133,7 +133,7 @@ Partial Public Class ConfigureFilterItemDialog
 
         Dim selectedProperty As FilterTargetProperty = DirectCast(Me.TargetPropertiesBox.SelectedItem, FilterTargetProperty)
         'String to use as a prompt in the dialog
-        Dim promptString As String = DirectCast(Me.TargetPropertiesBox.SelectedItem, FilterTargetProperty).DisplayText & " " & DirectCast(Me.TargetOperatorBox.SelectedItem, FilterPropertyOperator).DisplayText.ToLower & ": "
+        Dim promptString As String = selectedProperty.DisplayText & " " & DirectCast(Me.TargetOperatorBox.SelectedItem, FilterPropertyOperator).DisplayText.ToLower & ": "
 
         ' Branches are tested in order and the first match wins, so the permission value types
         ' take precedence over the principal Type checks below.
