@@ -36,8 +36,7 @@ Public Class AddExcludedDirectoryDialog
     Using dialog As New System.Windows.Forms.FolderBrowserDialog()
       dialog.Description = "Select the directory you want to exclude"
       dialog.ShowNewFolderButton = False
-      Dim result As System.Windows.Forms.DialogResult = dialog.ShowDialog
-      If result = System.Windows.Forms.DialogResult.OK Then
+      If dialog.ShowDialog = System.Windows.Forms.DialogResult.OK Then
         ' Fills only the path box and leaves the radios as they are, so in Name mode the browsed
         ' path is ignored on OK.
         DirectoryPathBox.Text = dialog.SelectedPath

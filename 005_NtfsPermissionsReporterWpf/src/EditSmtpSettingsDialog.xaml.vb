@@ -71,7 +71,7 @@ Public Class EditSmtpSettingsDialog
       SendingWindow.ShowDialog()
     Catch ex As Exception
       ' Wrapped exceptions often carry the more specific network or authentication cause.
-      If ex.InnerException Is Nothing = True Then
+      If ex.InnerException Is Nothing Then
         MessageBox.Show("Error sending test email: " & ex.Message, "Error Sending Test Email", MessageBoxButton.OK, MessageBoxImage.Warning)
       Else
         MessageBox.Show("Error sending test email: " & ex.InnerException.Message, "Error Sending Test Email", MessageBoxButton.OK, MessageBoxImage.Warning)
