@@ -36,7 +36,6 @@ Public Class SendingEmailWindow
         _AllowClose = True
         Me.ProgBar.IsIndeterminate = False
         Me.CancelBtn.IsEnabled = True
-        _AllowClose = True
         If String.IsNullOrEmpty(ErrorMessage) Then
             Me.StatusImg.Source = New BitmapImage(New Uri("\..\Images\ok_16.png", UriKind.Relative))
             Me.StatusLbl.Text = "Email submitted to SMTP server successfully"
