@@ -868,8 +868,7 @@ Public Class AdAttribute
                     If AdObject.Properties.Contains("msNPAllowDialin") Then
                         ' When msNPAllowDialin is present it maps to allow or deny. When it is
                         ' absent the third choice applies, matching the DialInValue enum.
-                        Dim TempResult As Boolean = CBool(AdObject.Properties("msNPAllowDialin")(0))
-                        If TempResult Then
+                        If CBool(AdObject.Properties("msNPAllowDialin")(0)) Then
                             Return "Allow access"
                         Else
                             Return "Deny access"
