@@ -5,7 +5,7 @@ Imports Xunit
 Public Class SortableObservableCollectionTests
 
     ''' <summary>
-    ''' 002's collection and 003's, the one that the WPF lists bind to.
+    ''' The engine's collection and PrinovanWpfCommon's, the one that the WPF lists bind to.
     ''' </summary>
     <Fact>
     Public Sub SortTellsBoundViewsOfTheNewOrder()
